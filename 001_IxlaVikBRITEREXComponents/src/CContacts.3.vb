@@ -1,0 +1,45 @@
+Option Strict Off
+Option Explicit On
+
+Imports System.Data.OleDb
+Imports System.Math
+Imports IxlaVik.CAMFADO
+Imports IxlaVik.CAMFADO.ADOMODE
+
+Partial Public Class CContacts
+    Inherits CAMFCollection
+
+    ''' <summary>
+    ''' Inserts one EventDates row in its own transaction; any exception is swallowed, so nothing is
+    ''' saved and the caller is not told.
+    ''' </summary>
+    Private Sub saveEventDate(ByVal EventId As Integer, ByVal dat As Date)
+        Try
+            ' Connection and transaction variables
+            Dim m_Connection, m_Transaction As Object
+            ' command objects for updates and inserts
+            Dim m_Command As New CAMFADO.Command(Me.m_Session.AdoMode)
+
+            ' Firstly insert the new EventDates record
+            m_Connection = m_Session.Connect2Database()
+            m_Transaction = m_Connection.BeginTransaction()
+            m_Command.Command() = m_Connection.CreateCommand
+            m_Command.Connection() = m_Connection
+            m_Command.Transaction() = m_Transaction
+            ' No column list is given, so the table's columns must be the event number then the
+            ' date.
+            m_Command.CommandText = "INSERT INTO EventDates values(" & CStr(EventId) & ",?)"
+            m_Command.Parameters.Clear()
+            ' The ? placeholder binds by position, so only parameter order counts.
+            m_Command.Parameters.Add("FolderName", m_Command.GetAdoType(DataTypeEnum.adDate)).Value = dat
+            m_Command.ExecuteNonQuery()
+            m_Transaction.Commit()
+        Catch ex As Exception
+
+        End Try
+        System.GC.WaitForPendingFinalizers()
+        System.GC.Collect()
+    End Sub
+
+
+End Class
