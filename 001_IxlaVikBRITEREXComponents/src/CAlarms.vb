@@ -24,7 +24,7 @@ Partial Public Class CAlarms
         Try
             cmd.Connection = m_Session.Connect2Database()
             cmd.CommandText = "SELECT * FROM Alarms WHERE ALA_ID=?"
-            cmd.Parameters.Add("ID", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = AlarmID
+            cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = AlarmID
             r = cmd.ExecuteReader()
             If r.Read Then
                 oAlarm = New CAlarm
@@ -57,7 +57,7 @@ Partial Public Class CAlarms
             mycn = m_Session.Connect2Database()
             tr = mycn.BeginTransaction()
 
-            cmd.Tr = mycn.CreateCommand()
+            cmd.InnerCommand = mycn.CreateCommand()
             cmd.Connection = mycn
             cmd.Transaction = tr
 
@@ -84,17 +84,17 @@ Partial Public Class CAlarms
             End If
             cmd.CommandText = "INSERT INTO Alarms (ALA_FolderID,ALA_CategoryID,ALA_NotificationID,ALA_RecurrenceID,ALA_AttachementID,ALA_Text,ALA_StartDate,ALA_ReminderDate,ALA_Status,ALA_Reminder,ALA_ColorCodingID) VALUES (?,?,?,?,?,?,?,?,?,?,?)"
             cmd.Parameters.Clear()
-            cmd.Parameters.Add("FolderID", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.FolderID
-            cmd.Parameters.Add("CategoryID", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.CategoryID
-            cmd.Parameters.Add("NotificationID", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.NotificationID
-            cmd.Parameters.Add("RecurrenceID", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.RecurrenceID
-            cmd.Parameters.Add("AttachementID", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.AttachementID
-            cmd.Parameters.Add("Text", cmd.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = oAlarm.Text
-            cmd.Parameters.Add("StartDate", cmd.GetAdoType(ADOX.DataTypeEnum.adDate)).Value = oAlarm.StartDate
-            cmd.Parameters.Add("ReminderDate", cmd.GetAdoType(ADOX.DataTypeEnum.adDate)).Value = oAlarm.ReminderDate
-            cmd.Parameters.Add("Status", cmd.GetAdoType(ADOX.DataTypeEnum.adSmallInt)).Value = oAlarm.Status
-            cmd.Parameters.Add("Reminder", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.Reminder
-            cmd.Parameters.Add("ColorCoding", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.ColorCodingID
+            cmd.Parameters.Add("FolderID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.FolderID
+            cmd.Parameters.Add("CategoryID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.CategoryID
+            cmd.Parameters.Add("NotificationID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.NotificationID
+            cmd.Parameters.Add("RecurrenceID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.RecurrenceID
+            cmd.Parameters.Add("AttachementID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.AttachementID
+            cmd.Parameters.Add("Text", cmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oAlarm.Text
+            cmd.Parameters.Add("StartDate", cmd.GetAdoType(AMFADOType.briterexDate)).Value = oAlarm.StartDate
+            cmd.Parameters.Add("ReminderDate", cmd.GetAdoType(AMFADOType.briterexDate)).Value = oAlarm.ReminderDate
+            cmd.Parameters.Add("Status", cmd.GetAdoType(AMFADOType.briterexSmallInt)).Value = oAlarm.Status
+            cmd.Parameters.Add("Reminder", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.Reminder
+            cmd.Parameters.Add("ColorCoding", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.ColorCodingID
             cmd.ExecuteScalar()
             cmd.Parameters.Clear()
             cmd.CommandText = "SELECT @@IDENTITY"
@@ -131,7 +131,7 @@ Partial Public Class CAlarms
             mycn = m_Session.Connect2Database()
             tr = mycn.BeginTransaction()
 
-            cmd.Tr = mycn.CreateCommand()
+            cmd.InnerCommand = mycn.CreateCommand()
             cmd.Connection = mycn
             cmd.Transaction = tr
 
@@ -158,17 +158,17 @@ Partial Public Class CAlarms
             End If
             cmd.CommandText = "INSERT INTO Alarms (ALA_FolderID,ALA_CategoryID,ALA_NotificationID,ALA_RecurrenceID,ALA_AttachementID,ALA_Text,ALA_StartDate,ALA_ReminderDate,ALA_Status,ALA_Reminder,ALA_ColorCodingID) VALUES (?,?,?,?,?,?,?,?,?,?,?)"
             cmd.Parameters.Clear()
-            cmd.Parameters.Add("FolderID", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.FolderID
-            cmd.Parameters.Add("CategoryID", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.CategoryID
-            cmd.Parameters.Add("NotificationID", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.NotificationID
-            cmd.Parameters.Add("RecurrenceID", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.RecurrenceID
-            cmd.Parameters.Add("AttachementID", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.AttachementID
-            cmd.Parameters.Add("Text", cmd.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = oAlarm.Text
-            cmd.Parameters.Add("StartDate", cmd.GetAdoType(ADOX.DataTypeEnum.adDate)).Value = oAlarm.StartDate
-            cmd.Parameters.Add("ReminderDate", cmd.GetAdoType(ADOX.DataTypeEnum.adDate)).Value = oAlarm.ReminderDate
-            cmd.Parameters.Add("Status", cmd.GetAdoType(ADOX.DataTypeEnum.adSmallInt)).Value = oAlarm.Status
-            cmd.Parameters.Add("Reminder", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.Reminder
-            cmd.Parameters.Add("ColorCoding", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.ColorCodingID
+            cmd.Parameters.Add("FolderID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.FolderID
+            cmd.Parameters.Add("CategoryID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.CategoryID
+            cmd.Parameters.Add("NotificationID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.NotificationID
+            cmd.Parameters.Add("RecurrenceID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.RecurrenceID
+            cmd.Parameters.Add("AttachementID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.AttachementID
+            cmd.Parameters.Add("Text", cmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oAlarm.Text
+            cmd.Parameters.Add("StartDate", cmd.GetAdoType(AMFADOType.briterexDate)).Value = oAlarm.StartDate
+            cmd.Parameters.Add("ReminderDate", cmd.GetAdoType(AMFADOType.briterexDate)).Value = oAlarm.ReminderDate
+            cmd.Parameters.Add("Status", cmd.GetAdoType(AMFADOType.briterexSmallInt)).Value = oAlarm.Status
+            cmd.Parameters.Add("Reminder", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.Reminder
+            cmd.Parameters.Add("ColorCoding", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.ColorCodingID
             cmd.ExecuteScalar()
             cmd.Parameters.Clear()
             cmd.CommandText = "SELECT @@IDENTITY"
@@ -201,7 +201,7 @@ Partial Public Class CAlarms
             mycn = m_Session.Connect2Database()
             tr = mycn.BeginTransaction()
 
-            cmd.Tr = mycn.CreateCommand()
+            cmd.InnerCommand = mycn.CreateCommand()
             cmd.Connection = mycn
             cmd.Transaction = tr
 
@@ -261,19 +261,19 @@ Partial Public Class CAlarms
 
             cmd.CommandText = "UPDATE Alarms SET ALA_FolderID=?,ALA_CategoryID=?,ALA_NotificationID=?,ALA_RecurrenceID=?,ALA_AttachementID=?,ALA_Text=?,ALA_StartDate=?,ALA_ReminderDate=?,ALA_Status=?,ALA_Reminder=?,ALA_ColorCodingID=?,ALA_DateLastUpdate=? WHERE ALA_ID=?"
             cmd.Parameters.Clear()
-            cmd.Parameters.Add("FolderID", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.FolderID
-            cmd.Parameters.Add("CategoryID", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.CategoryID
-            cmd.Parameters.Add("NotificationID", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.NotificationID
-            cmd.Parameters.Add("RecurrenceID", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.RecurrenceID
-            cmd.Parameters.Add("AttachementID", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.AttachementID
-            cmd.Parameters.Add("Text", cmd.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = oAlarm.Text
-            cmd.Parameters.Add("StartDate", cmd.GetAdoType(ADOX.DataTypeEnum.adDate)).Value = oAlarm.StartDate
-            cmd.Parameters.Add("ReminderDate", cmd.GetAdoType(ADOX.DataTypeEnum.adDate)).Value = oAlarm.ReminderDate
-            cmd.Parameters.Add("Status", cmd.GetAdoType(ADOX.DataTypeEnum.adSmallInt)).Value = oAlarm.Status
-            cmd.Parameters.Add("Reminder", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.Reminder
-            cmd.Parameters.Add("ColorCoding", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.ColorCodingID
-            cmd.Parameters.Add("DateLastUpdate", cmd.GetAdoType(ADOX.DataTypeEnum.adDate)).Value = Now
-            cmd.Parameters.Add("ID", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.ID
+            cmd.Parameters.Add("FolderID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.FolderID
+            cmd.Parameters.Add("CategoryID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.CategoryID
+            cmd.Parameters.Add("NotificationID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.NotificationID
+            cmd.Parameters.Add("RecurrenceID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.RecurrenceID
+            cmd.Parameters.Add("AttachementID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.AttachementID
+            cmd.Parameters.Add("Text", cmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oAlarm.Text
+            cmd.Parameters.Add("StartDate", cmd.GetAdoType(AMFADOType.briterexDate)).Value = oAlarm.StartDate
+            cmd.Parameters.Add("ReminderDate", cmd.GetAdoType(AMFADOType.briterexDate)).Value = oAlarm.ReminderDate
+            cmd.Parameters.Add("Status", cmd.GetAdoType(AMFADOType.briterexSmallInt)).Value = oAlarm.Status
+            cmd.Parameters.Add("Reminder", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.Reminder
+            cmd.Parameters.Add("ColorCoding", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.ColorCodingID
+            cmd.Parameters.Add("DateLastUpdate", cmd.GetAdoType(AMFADOType.briterexDate)).Value = Now
+            cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.ID
             cmd.ExecuteScalar()
             tr.Commit()
             oAlarm.ResetFlags()
@@ -302,7 +302,7 @@ Partial Public Class CAlarms
             End If
             mycn = m_Session.Connect2Database()
             tr = mycn.BeginTransaction()
-            cmd.Tr = mycn.CreateCommand()
+            cmd.InnerCommand = mycn.CreateCommand()
             cmd.Connection = mycn
             cmd.Transaction = tr
 
@@ -324,7 +324,7 @@ Partial Public Class CAlarms
             End If
             cmd.CommandText = "DELETE FROM Alarms WHERE ALA_ID=?"
             cmd.Parameters.Clear()
-            cmd.Parameters.Add("ID", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = oAlarm.ID
+            cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.ID
             cmd.ExecuteNonQuery()
             tr.Commit()
         Catch ex As Exception
@@ -349,7 +349,7 @@ Partial Public Class CAlarms
         Try
             cmd.Connection = m_Session.Connect2Database()
             cmd.CommandText = "SELECT * FROM Alarms WHERE ALA_FolderID=? ORDER BY ALA_Text"
-            cmd.Parameters.Add("ID", cmd.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = folderID
+            cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = folderID
             Dim r As Object
             r = cmd.ExecuteReader()
             Clear()
@@ -401,7 +401,7 @@ Partial Public Class CAlarms
         Try
             cmd.Connection = m_Session.Connect2Database()
             cmd.CommandText = "SELECT * FROM Alarms WHERE datediff('d',ALA_ReminderDate,Now())=0 ORDER BY ALA_Text"
-            cmd.Parameters.Add("ID", cmd.GetAdoType(ADOX.DataTypeEnum.adDate)).Value = reminderDate
+            cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexDate)).Value = reminderDate
             Dim r As Object
             r = cmd.ExecuteReader()
             Clear()
@@ -745,7 +745,7 @@ Partial Public Class CAlarms
                 strSQL = "SELECT Top 1 * FROM Alarms WHERE ALA_FolderID=? ORDER BY " & OrderBy & " ASC, ALA_ID ASC"
             End If
             cmd.CommandText = strSQL
-            cmd.Parameters.Add("FolderID", cmd.GetAdoType(ADOX.DataTypeEnum.adInteger)).Value = oAlarm.FolderID
+            cmd.Parameters.Add("FolderID", cmd.GetAdoType(AMFADOType.briterexInteger)).Value = oAlarm.FolderID
             mR = cmd.ExecuteReader()
             If mR.Read Then
                 GotoFirst = New CAlarm
@@ -783,7 +783,7 @@ Partial Public Class CAlarms
                 strsql = "SELECT Top 1 * FROM Alarms WHERE ALA_FolderID=? ORDER BY " & OrderBy & " DESC, ALA_ID DESC"
             End If
             cmd.CommandText = strsql
-            cmd.Parameters.Add("FolderID", cmd.GetAdoType(ADOX.DataTypeEnum.adInteger)).Value = oAlarm.FolderID
+            cmd.Parameters.Add("FolderID", cmd.GetAdoType(AMFADOType.briterexInteger)).Value = oAlarm.FolderID
             r = cmd.ExecuteReader()
             If r.Read Then
                 GotoLast = New CAlarm
@@ -822,7 +822,7 @@ Partial Public Class CAlarms
                 strSQL = "SELECT * FROM Alarms WHERE ALA_FolderID=? ORDER BY " & OrderBy & " ASC, ALA_ID ASC"
             End If
             cmd.CommandText = strSQL
-            cmd.Parameters.Add("FolderID", cmd.GetAdoType(ADOX.DataTypeEnum.adInteger)).Value = oAlarm.FolderID
+            cmd.Parameters.Add("FolderID", cmd.GetAdoType(AMFADOType.briterexInteger)).Value = oAlarm.FolderID
             mR = cmd.ExecuteReader()
             While mR.Read
                 If IDFound Then
@@ -862,7 +862,7 @@ Partial Public Class CAlarms
                 strSQL = "SELECT * FROM Alarms WHERE ALA_FolderID=? ORDER BY " & orderBy & "  DESC, ALA_ID DESC"
             End If
             cmd.CommandText = strSQL
-            cmd.Parameters.Add("FolderID", cmd.GetAdoType(ADOX.DataTypeEnum.adInteger)).Value = oAlarm.FolderID
+            cmd.Parameters.Add("FolderID", cmd.GetAdoType(AMFADOType.briterexInteger)).Value = oAlarm.FolderID
             mR = cmd.ExecuteReader()
             While mR.Read
                 If IDFound Then

@@ -49,7 +49,7 @@ Partial Public Class CCategories
 			
 			'select category
 			cmd.CommandText = "SELECT * FROM Categories WHERE CAT_ID=?"
-			cmd.Parameters.Add("ID", cmd.GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = CategoryID
+			cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = CategoryID
 			
 			'execute the query and return a data reader
 			r = cmd.ExecuteReader
@@ -101,7 +101,7 @@ Partial Public Class CCategories
 			trans = cn.BeginTransaction
 			
 			'create command object for connection
-			cmd.AdoCommand = cn.CreateCommand
+			cmd.InnerCommand = cn.CreateCommand
 			cmd.Connection = cn
 			cmd.Transaction = trans
 			
@@ -109,8 +109,8 @@ Partial Public Class CCategories
 			"(CAT_Name,CAT_Color) " & _
 			"VALUES " & _
 			"(?,?)"
-			cmd.Parameters.Add("Name", cmd.GetAdoType(ADODB.DataTypeEnum.adVarChar)).Value = oCategory.Name()
-			cmd.Parameters.Add("Color", cmd.GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = oCategory.Color()
+			cmd.Parameters.Add("Name", cmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oCategory.Name()
+			cmd.Parameters.Add("Color", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oCategory.Color()
 			Call cmd.ExecuteNonQuery()
 			
 			'get category ID
@@ -158,7 +158,7 @@ Partial Public Class CCategories
 			trans = cn.BeginTransaction
 			
 			'create command object for connection
-			cmd.AdoCommand = cn.CreateCommand
+			cmd.InnerCommand = cn.CreateCommand
 			cmd.Connection = cn
 			cmd.Transaction = trans
 			
@@ -168,10 +168,10 @@ Partial Public Class CCategories
 			"CAT_Color=?," & _
 			"CAT_DateLastUpdate=? " & _
 			"WHERE CAT_ID=?"
-			cmd.Parameters.Add("Name", cmd.GetAdoType(ADODB.DataTypeEnum.adVarChar)).Value = oCategory.Name()
-			cmd.Parameters.Add("Color", cmd.GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = oCategory.Color()
-			cmd.Parameters.Add("DateLastUpdate", cmd.GetAdoType(ADODB.DataTypeEnum.adDate)).Value = Convert.ToDateTime(Now())
-			cmd.Parameters.Add("ID", cmd.GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = oCategory.ID
+			cmd.Parameters.Add("Name", cmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oCategory.Name()
+			cmd.Parameters.Add("Color", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oCategory.Color()
+			cmd.Parameters.Add("DateLastUpdate", cmd.GetAdoType(AMFADOType.briterexDate)).Value = Convert.ToDateTime(Now())
+			cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oCategory.ID
 			Call cmd.ExecuteNonQuery()
 			
 			Call oCategory.ResetFlags()
@@ -209,38 +209,38 @@ Partial Public Class CCategories
 			trans = cn.BeginTransaction
 			
 			'create command object for connection
-			cmd.AdoCommand = cn.CreateCommand
+			cmd.InnerCommand = cn.CreateCommand
 			cmd.Connection = cn
 			cmd.Transaction = trans
 			
 			'delete category in the DB
 			cmd.CommandText = "DELETE FROM Categories WHERE CAT_ID=?"
-			cmd.Parameters.Add("ID", cmd.GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = lngCategoryID
+			cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = lngCategoryID
 			Call cmd.ExecuteNonQuery()
 			
 			'reset alarms
 			cmd.CommandText = "UPDATE Alarms SET ALA_CategoryID = -1 WHERE ALA_CategoryID=?"
-			cmd.Parameters.Add("ID", cmd.GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = lngCategoryID
+			cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = lngCategoryID
 			Call cmd.ExecuteNonQuery()
 			
 			'reset events
 			cmd.CommandText = "UPDATE Events SET EVE_CategoryID = -1 WHERE EVE_CategoryID=?"
-			cmd.Parameters.Add("ID", cmd.GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = lngCategoryID
+			cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = lngCategoryID
 			Call cmd.ExecuteNonQuery()
 			
 			'reset notes
 			cmd.CommandText = "UPDATE Notes SET NOT_CategoryID = -1 WHERE NOT_CategoryID=?"
-			cmd.Parameters.Add("ID", cmd.GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = lngCategoryID
+			cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = lngCategoryID
 			Call cmd.ExecuteNonQuery()
 			
 			'reset tasks
 			cmd.CommandText = "UPDATE Tasks SET TSK_CategoryID = -1 WHERE TSK_CategoryID=?"
-			cmd.Parameters.Add("ID", cmd.GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = lngCategoryID
+			cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = lngCategoryID
 			Call cmd.ExecuteNonQuery()
 			
 			'reset contacts
 			cmd.CommandText = "UPDATE Contacts SET CNT_CategoryID = -1 WHERE CNT_CategoryID=?"
-			cmd.Parameters.Add("ID", cmd.GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = lngCategoryID
+			cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = lngCategoryID
 			Call cmd.ExecuteNonQuery()
 			
 			'commit transaction
@@ -283,7 +283,7 @@ Partial Public Class CCategories
 			'select category
 			strQuery = "SELECT * FROM Categories WHERE CAT_Name=?"
 			cmd.CommandText = strQuery
-			cmd.Parameters.Add("Name", cmd.GetAdoType(ADODB.DataTypeEnum.adVarChar)).Value = strCategoryName
+			cmd.Parameters.Add("Name", cmd.GetAdoType(AMFADOType.briterexVarChar)).Value = strCategoryName
 			
 			'execute the query and return a data reader
 			r = cmd.ExecuteReader
@@ -327,7 +327,7 @@ Partial Public Class CCategories
 			'select category
 			strQuery = "SELECT CAT_Name FROM Categories WHERE CAT_ID=?"
 			cmd.CommandText = strQuery
-			cmd.Parameters.Add("CategoryID", cmd.GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = CategoryID
+			cmd.Parameters.Add("CategoryID", cmd.GetAdoType(AMFADOType.briterexInteger)).Value = CategoryID
 			
 			'execute the query and return a data reader
 			r = cmd.ExecuteReader

@@ -40,7 +40,7 @@ Partial Public Class CColorCodings
             'Build SQL statement
             oCommand.CommandText = "SELECT * FROM ColorCodings WHERE COL_ID=?"
             'Build parameter list
-            oCommand.Parameters.Add("ID", oCommand.GetAdoType(ADOParamEnum.adBigInt)).Value = ColorCodingID
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = ColorCodingID
 
             oReader = oCommand.ExecuteReader()
 
@@ -75,8 +75,8 @@ Partial Public Class CColorCodings
             'Build SQL statement
             oCommand.CommandText = "INSERT INTO ColorCodings (COL_Name,COL_Color) VALUES (?,?)"
             'Build parameter list
-            oCommand.Parameters.Add("Name", oCommand.GetAdoType(ADOParamEnum.adVarChar)).Value = oColorCoding.Name
-            oCommand.Parameters.Add("Color", oCommand.GetAdoType(ADOParamEnum.adBigInt)).Value = oColorCoding.Color
+            oCommand.Parameters.Add("Name", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oColorCoding.Name
+            oCommand.Parameters.Add("Color", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oColorCoding.Color
 
             oCommand.ExecuteNonQuery()
             oCommand.Parameters.Clear()
@@ -110,10 +110,10 @@ Partial Public Class CColorCodings
             'Build SQL statement
             oCommand.CommandText = "UPDATE ColorCodings SET COL_Name=?,COL_Color=?,COL_DateLastUpdate=? WHERE COL_ID=?"
             ' Build parameter list
-            oCommand.Parameters.Add("Name", oCommand.GetAdoType(ADOParamEnum.adVarChar)).Value = oColorCoding.Name
-            oCommand.Parameters.Add("Color", oCommand.GetAdoType(ADOParamEnum.adBigInt)).Value = oColorCoding.Color
-            oCommand.Parameters.Add("DateLastUpdate", oCommand.GetAdoType(ADOParamEnum.adDate)).Value = CDate(Now)
-            oCommand.Parameters.Add("ID", oCommand.GetAdoType(ADOParamEnum.adBigInt)).Value = oColorCoding.ID
+            oCommand.Parameters.Add("Name", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oColorCoding.Name
+            oCommand.Parameters.Add("Color", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oColorCoding.Color
+            oCommand.Parameters.Add("DateLastUpdate", oCommand.GetAdoType(AMFADOType.briterexDate)).Value = CDate(Now)
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oColorCoding.ID
 
             oCommand.ExecuteNonQuery()
 
@@ -141,7 +141,7 @@ Partial Public Class CColorCodings
             ' Use a database connection so we can use a transaction
             oConn = m_Session.Connect2Database()
             oTrans = oConn.BeginTransaction
-            oCommand.Cmd = oConn.CreateCommand()
+            oCommand.InnerCommand = oConn.CreateCommand()
 
             ' Assign transaction object for a pending local transaction
             oCommand.Connection = oConn
@@ -150,37 +150,37 @@ Partial Public Class CColorCodings
             ' DELETE COLOR CODING
             oCommand.CommandText = "DELETE FROM ColorCodings WHERE COL_ID=?"
             ' Build parameter list
-            oCommand.Parameters.Add("ID", oCommand.GetAdoType(ADOParamEnum.adBigInt)).Value = lngColorCodingID
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = lngColorCodingID
             oCommand.ExecuteNonQuery()
 
             ' UPDATE ALARMS WITH THE DELETED COLORCODING
             oCommand.CommandText = "UPDATE Alarms SET ALA_ColorCodingID = -1 WHERE ALA_ColorCodingID=?"
             '   build parameter list
-            oCommand.Parameters.Add("ID", oCommand.GetAdoType(ADOParamEnum.adBigInt)).Value = lngColorCodingID
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = lngColorCodingID
             oCommand.ExecuteNonQuery()
 
             ' UPDATE EVENTS WITH THE DELETED COLORCODING
             oCommand.CommandText = "UPDATE Events SET EVE_ColorCodingID = -1 WHERE EVE_ColorCodingID=?"
             '   build parameter list
-            oCommand.Parameters.Add("ID", oCommand.GetAdoType(ADOParamEnum.adBigInt)).Value = lngColorCodingID
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = lngColorCodingID
             oCommand.ExecuteNonQuery()
 
             ' UPDATE NOTES WITH THE DELETED COLORCODING
             oCommand.CommandText = "UPDATE Notes SET NOT_ColorCodingID = -1 WHERE NOT_ColorCodingID=?"
             '   build parameter list
-            oCommand.Parameters.Add("ID", oCommand.GetAdoType(ADOParamEnum.adBigInt)).Value = lngColorCodingID
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = lngColorCodingID
             oCommand.ExecuteNonQuery()
 
             ' UPDATE TASKS WITH THE DELETED COLORCODING
             oCommand.CommandText = "UPDATE Tasks SET TSK_ColorCodingID = -1 WHERE TSK_ColorCodingID=?"
             '   build parameter list
-            oCommand.Parameters.Add("ID", oCommand.GetAdoType(ADOParamEnum.adBigInt)).Value = lngColorCodingID
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = lngColorCodingID
             oCommand.ExecuteNonQuery()
 
             ' UPDATE CONTACTS WITH THE DELETED COLORCODING
             oCommand.CommandText = "UPDATE Contacts SET CNT_ColorCodingID = -1 WHERE CNT_ColorCodingID=?"
             '   build parameter list
-            oCommand.Parameters.Add("ID", oCommand.GetAdoType(ADOParamEnum.adBigInt)).Value = lngColorCodingID
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = lngColorCodingID
             oCommand.ExecuteNonQuery()
 
             ' Note that in this example, committing or rolling back the
@@ -218,7 +218,7 @@ Partial Public Class CColorCodings
             strSQL = "SELECT * FROM ColorCodings WHERE COL_Name=?"
             oCommand.CommandText = strSQL
             ' Build parameter list
-            oCommand.Parameters.Add("Name", oCommand.GetAdoType(ADOParamEnum.adVarChar)).Value = strColorCodingName
+            oCommand.Parameters.Add("Name", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = strColorCodingName
 
             oReader = oCommand.ExecuteReader()
 
@@ -250,7 +250,7 @@ Partial Public Class CColorCodings
             strSQL = "SELECT COL_Name FROM ColorCodings WHERE COL_ID=?"
             oCommand.CommandText = strSQL
             'Build parameter list
-            oCommand.Parameters.Add("ColorCodingID", oCommand.GetAdoType(ADOParamEnum.adInteger)).Value = ColorCodingID
+            oCommand.Parameters.Add("ColorCodingID", oCommand.GetAdoType(AMFADOType.briterexInteger)).Value = ColorCodingID
 
             oReader = oCommand.ExecuteReader()
 

@@ -40,7 +40,7 @@ Partial Public Class CContacts
 
             Con = m_Session.Connect2Database
             Trans = Con.BeginTransaction()
-            rst.ActiveConnection = Con.CreateCommand()
+            rst.InnerCommand = Con.CreateCommand()
             rst.Connection = Con
             rst.Transaction = Trans
             ' This check runs after the transaction has begun, so on exit no command has used it

@@ -23,7 +23,7 @@ Partial Public Class CContacts
             ' Firstly insert the new EventDates record
             m_Connection = m_Session.Connect2Database()
             m_Transaction = m_Connection.BeginTransaction()
-            m_Command.Command() = m_Connection.CreateCommand
+            m_Command.InnerCommand() = m_Connection.CreateCommand
             m_Command.Connection() = m_Connection
             m_Command.Transaction() = m_Transaction
             ' No column list is given, so the table's columns must be the event number then the
@@ -31,7 +31,7 @@ Partial Public Class CContacts
             m_Command.CommandText = "INSERT INTO EventDates values(" & CStr(EventId) & ",?)"
             m_Command.Parameters.Clear()
             ' The ? placeholder binds by position, so only parameter order counts.
-            m_Command.Parameters.Add("FolderName", m_Command.GetAdoType(DataTypeEnum.adDate)).Value = dat
+            m_Command.Parameters.Add("FolderName", m_Command.GetAdoType(AMFADOType.briterexDate)).Value = dat
             m_Command.ExecuteNonQuery()
             m_Transaction.Commit()
         Catch ex As Exception

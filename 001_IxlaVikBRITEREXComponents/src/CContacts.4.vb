@@ -17,7 +17,7 @@ Partial Public Class CContacts
 			Dim oConnection As Object = m_Session.Connect2Database
 			oTrans = oConnection.BeginTransaction
 
-			oCommand.Command = oConnection.CreateCommand
+			oCommand.InnerCommand = oConnection.CreateCommand
 			oCommand.Connection = oConnection
 			oCommand.Transaction = oTrans
 
@@ -52,96 +52,96 @@ Partial Public Class CContacts
 			oCommand.Parameters.Clear()
 
 			' Add parameters one by one
-			oCommand.Parameters.Add("FolderID", oCommand.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = _
+			oCommand.Parameters.Add("FolderID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = _
 			  oContact.FolderID
 			' The ? placeholders carry no names, so every Add must keep the order of the column
 			' list above: 46 columns and 46 parameters. Inserting or moving one shifts every later
 			' value into the wrong column.
-			oCommand.Parameters.Add("CategoryID", oCommand.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = _
+			oCommand.Parameters.Add("CategoryID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = _
 			  oContact.CategoryID
-			oCommand.Parameters.Add("LastName", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("LastName", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.LastName
-			oCommand.Parameters.Add("FirstName", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("FirstName", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.FirstName
-			oCommand.Parameters.Add("MI", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("MI", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.MI
-			oCommand.Parameters.Add("Suffix", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("Suffix", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.Suffix
-			oCommand.Parameters.Add("Dear", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("Dear", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.Dear
-			oCommand.Parameters.Add("Address", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("Address", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.Address
-			oCommand.Parameters.Add("City", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("City", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.City
-			oCommand.Parameters.Add("State", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("State", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.State
-			oCommand.Parameters.Add("Country", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("Country", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.Country
-			oCommand.Parameters.Add("PostalCode", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("PostalCode", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.PostalCode
-			oCommand.Parameters.Add("Region", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("Region", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.Region
-			oCommand.Parameters.Add("Phone", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("Phone", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.Phone
-			oCommand.Parameters.Add("MobilePhone", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("MobilePhone", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.MobilePhone
-			oCommand.Parameters.Add("Email", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("Email", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.Email
-			oCommand.Parameters.Add("URL", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("URL", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.URL
-			oCommand.Parameters.Add("JobTitle", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("JobTitle", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.JobTitle
-			oCommand.Parameters.Add("BirthDate", oCommand.GetAdoType(ADOX.DataTypeEnum.adDate)).Value = _
+			oCommand.Parameters.Add("BirthDate", oCommand.GetAdoType(AMFADOType.briterexDate)).Value = _
 			  oContact.BirthDate
-			oCommand.Parameters.Add("Anniversary", oCommand.GetAdoType(ADOX.DataTypeEnum.adDate)).Value = _
+			oCommand.Parameters.Add("Anniversary", oCommand.GetAdoType(AMFADOType.briterexDate)).Value = _
 			  oContact.Anniversary
-			oCommand.Parameters.Add("Company", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("Company", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.Company
-			oCommand.Parameters.Add("WorkAddress", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("WorkAddress", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.WorkAddress
-			oCommand.Parameters.Add("WorkCity", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("WorkCity", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.WorkCity
-			oCommand.Parameters.Add("WorkState", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("WorkState", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.WorkState
-			oCommand.Parameters.Add("WorkCountry", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("WorkCountry", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.WorkCountry
-			oCommand.Parameters.Add("WorkPostalCode", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("WorkPostalCode", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.WorkPostalCode
-			oCommand.Parameters.Add("WorkRegion", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("WorkRegion", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.WorkRegion
-			oCommand.Parameters.Add("WorkPhone", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("WorkPhone", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.WorkPhone
-			oCommand.Parameters.Add("WorkExtension", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("WorkExtension", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.WorkExtension
-			oCommand.Parameters.Add("WorkFax", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("WorkFax", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.WorkFax
-			oCommand.Parameters.Add("WorkEmail", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("WorkEmail", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.WorkEmail
-			oCommand.Parameters.Add("WorkURL", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("WorkURL", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.WorkURL
-			oCommand.Parameters.Add("WorkDepartment", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("WorkDepartment", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.WorkDepartment
-			oCommand.Parameters.Add("WorkOffice", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("WorkOffice", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.WorkOffice
-			oCommand.Parameters.Add("Profession", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("Profession", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.Profession
-			oCommand.Parameters.Add("AssistantName", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("AssistantName", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.AssistantName
-			oCommand.Parameters.Add("LastMeetingDate", oCommand.GetAdoType(ADOX.DataTypeEnum.adDate)).Value = _
+			oCommand.Parameters.Add("LastMeetingDate", oCommand.GetAdoType(AMFADOType.briterexDate)).Value = _
 			  oContact.LastmeetingDate
-			oCommand.Parameters.Add("ReferredBy", oCommand.GetAdoType(ADOX.DataTypeEnum.adVarChar)).Value = _
+			oCommand.Parameters.Add("ReferredBy", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = _
 			  oContact.ReferredBy
-			oCommand.Parameters.Add("Notes", oCommand.GetAdoType(ADOX.DataTypeEnum.adLongVarChar)).Value = _
+			oCommand.Parameters.Add("Notes", oCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = _
 			  oContact.Notes
-			oCommand.Parameters.Add("CustomField1", oCommand.GetAdoType(ADOX.DataTypeEnum.adLongVarChar)).Value = _
+			oCommand.Parameters.Add("CustomField1", oCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = _
 			  oContact.CustomField1
-			oCommand.Parameters.Add("CustomField2", oCommand.GetAdoType(ADOX.DataTypeEnum.adLongVarChar)).Value = _
+			oCommand.Parameters.Add("CustomField2", oCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = _
 			  oContact.CustomField2
 			' The stored timestamp comes from Now here, not from oContact; oContact.DateLastUpdate
 			' gets a separate Now after commit, so the two can differ slightly.
-			oCommand.Parameters.Add("DateLastUpdate", oCommand.GetAdoType(ADOX.DataTypeEnum.adDate)).Value = _
+			oCommand.Parameters.Add("DateLastUpdate", oCommand.GetAdoType(AMFADOType.briterexDate)).Value = _
 			  Now
-			oCommand.Parameters.Add("DefaultPhone", oCommand.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = _
+			oCommand.Parameters.Add("DefaultPhone", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = _
 			  oContact.DefaultPhoneNo
 
 			' With no photo, an empty MemoryStream has Length 0, so Buffer(-1) is a zero-length
@@ -151,10 +151,10 @@ Partial Public Class CContacts
 				Dim Buffer(oMemStream.Length - 1) As Byte
 
 				oMemStream.Read(Buffer, 0, Buffer.Length)
-				oCommand.Parameters.Add("Photo1", oCommand.GetAdoType(ADOX.DataTypeEnum.adLongVarBinary)).Value = _
+				oCommand.Parameters.Add("Photo1", oCommand.GetAdoType(AMFADOType.briterexLongVarBinary)).Value = _
 				  Buffer
 			Else
-				oCommand.Parameters.Add("Photo1", oCommand.GetAdoType(ADOX.DataTypeEnum.adLongVarBinary)).Value = _
+				oCommand.Parameters.Add("Photo1", oCommand.GetAdoType(AMFADOType.briterexLongVarBinary)).Value = _
 				  oContact.Photo1
 			End If
 			If oContact.Photo2 Is Nothing Then
@@ -162,13 +162,13 @@ Partial Public Class CContacts
 				Dim Buffer(oMemStream.Length - 1) As Byte
 
 				oMemStream.Read(Buffer, 0, Buffer.Length)
-				oCommand.Parameters.Add("Photo2", oCommand.GetAdoType(ADOX.DataTypeEnum.adLongVarBinary)).Value = _
+				oCommand.Parameters.Add("Photo2", oCommand.GetAdoType(AMFADOType.briterexLongVarBinary)).Value = _
 				  Buffer
 			Else
-				oCommand.Parameters.Add("Photo2", oCommand.GetAdoType(ADOX.DataTypeEnum.adLongVarBinary)).Value = _
+				oCommand.Parameters.Add("Photo2", oCommand.GetAdoType(AMFADOType.briterexLongVarBinary)).Value = _
 				  oContact.Photo2
 			End If
-			oCommand.Parameters.Add("ColorCoding", oCommand.GetAdoType(ADOX.DataTypeEnum.adBigInt)).Value = _
+			oCommand.Parameters.Add("ColorCoding", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = _
 			  oContact.ColorCodingID
 
 			' Execute SQL statement against connection object...

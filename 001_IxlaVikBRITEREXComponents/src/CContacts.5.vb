@@ -18,7 +18,7 @@ Partial Public Class CContacts
         Try
             oConn = m_Session.Connect2Database()
             oTransaction = oConn.BeginTransaction()
-            cmd.m_cmdOLE = oConn.CreateCommand()
+            cmd.InnerCommand = oConn.CreateCommand()
             cmd.Connection = oConn
             cmd.Transaction = oTransaction
             ' Data-viewer sessions get a warning and leave before any SQL runs, so nothing is

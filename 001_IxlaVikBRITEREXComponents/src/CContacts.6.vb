@@ -6,6 +6,12 @@ Imports System.IO
 Partial Public Class CContacts
     Inherits CAMFCollection
 
+    ' table and column names used in the SQL below
+    Private Const DB_TABLE_CONTACTS As String = "Contacts", DB_TABLE_CATEGORIES As String = "Categories", DB_TABLE_PHONELOGS As String = "PhoneLogs", DB_TABLE_CONTACTS_2_CONTACTLISTS As String = "ContactListsMap"
+    Private Const db_Contact_ID As String = "CNT_ID", db_Contact_FolderID As String = "CNT_FolderID", db_Contact_CategoryID As String = "CNT_CategoryID", db_Contact_LastName As String = "CNT_LastName", db_Contact_FirstName As String = "CNT_FirstName", db_Contact_MI As String = "CNT_MI"
+    Private Const db_Category_ID As String = "CAT_ID", db_Category_Name As String = "CAT_Name", db_Contact2List_ContactID As String = "CLM_ContactID", db_Contact2List_ContactListID As String = "CLM_ContactListID", db_PhoneLog_ContactID As String = "PL_ContactID"
+    Private Const db_Event_Type As String = "EVE_Type", db_Event_LinkID As String = "EVE_LinkID", db_Event_FolderID As String = "EVE_FolderID", db_Folder_Protected As String = "FLD_Protected", db_Folder_Name As String = "FLD_Name"
+
 	' holds a reference to the CSession object
 
     Public Sub Delete(ByVal ContactID As Long)
@@ -24,7 +30,7 @@ Partial Public Class CContacts
         Try
             oRS = m_Session.Connect2Database
             oTrans = oRS.BeginTransaction
-            cmddelete.AdoCommand = oRS.CreateCommand
+            cmddelete.InnerCommand = oRS.CreateCommand
             cmddelete.Connection = oRS
             cmddelete.Transaction = oTrans
             ' A data viewer leaves here before anything is deleted. The transaction is never
@@ -38,7 +44,7 @@ Partial Public Class CContacts
             ' deletes as well.
             cmddelete.CommandText = "DELETE FROM " & DB_TABLE_CONTACTS & " WHERE " & db_Contact_ID & "=?"
             cmddelete.Parameters.Clear()
-            cmddelete.Parameters.Add("ID", cmddelete.GetAdoType(FieldTypeEnum.ecLong)).Value = ContactID
+            cmddelete.Parameters.Add("ID", cmddelete.GetAdoType(AMFADOType.briterexBigInt)).Value = ContactID
             cmddelete.ExecuteNonQuery()
 
             cmddelete.CommandText = "DELETE FROM " & DB_TABLE_CONTACTS_2_CONTACTLISTS & " WHERE " & "  " & db_Contact2List_ContactID & "=?"
@@ -154,7 +160,7 @@ Partial Public Class CContacts
                 strSQL = "SELECT * From " & DB_TABLE_CONTACTS & " inner join " & DB_TABLE_CONTACTS_2_CONTACTLISTS & " on " & DB_TABLE_CONTACTS_2_CONTACTLISTS & "." & db_Contact2List_ContactID & "=" & DB_TABLE_CONTACTS & "." & db_Contact_ID & " WHERE " & DB_TABLE_CONTACTS_2_CONTACTLISTS & "." & db_Contact2List_ContactListID & "=?"
                 ' The list ID goes in as a parameter. The join keeps only contacts that have a
                 ' link row for this list.
-                .Parameters.Add("ContactListID", .GetAdoType(FieldTypeEnum.ecInteger)).Value = ContactListID
+                .Parameters.Add("ContactListID", .GetAdoType(AMFADOType.briterexInteger)).Value = ContactListID
                 .CommandText = strSQL
 
                 oRS = .ExecuteReader
@@ -282,7 +288,7 @@ Partial Public Class CContacts
             'open recordset
             With cmCommand
                 .CommandText = strSQL
-                .Parameters.Add("FolderID", .GetAdoType(FieldTypeEnum.ecInteger)).Value = udtContact.FolderID
+                .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = udtContact.FolderID
                 oRS = .ExecuteReader
             End With
 
@@ -351,7 +357,7 @@ Partial Public Class CContacts
             'open recordset
             With cmCommand
                 .CommandText = strSQL
-                .Parameters.Add("FolderID", .GetAdoType(FieldTypeEnum.ecInteger)).Value = udtContact.FolderID
+                .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = udtContact.FolderID
                 oRS = .ExecuteReader
             End With
             With oRS
@@ -430,7 +436,7 @@ Partial Public Class CContacts
             'open recordset
             With cmCommand
                 .CommandText = strSQL
-                .Parameters.Add("FolderID", .GetAdoType(FieldTypeEnum.ecInteger)).Value = udtContact.FolderID
+                .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = udtContact.FolderID
                 oRS = .ExecuteReader
             End With
             bIssOrderBy = False
@@ -500,7 +506,7 @@ Partial Public Class CContacts
             'open recordset
             With cmCommand
                 .CommandText = strSQL
-                .Parameters.Add("FolderID", .GetAdoType(FieldTypeEnum.ecInteger)).Value = udtContact.FolderID
+                .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = udtContact.FolderID
                 oRS = .ExecuteReader
             End With
 

@@ -232,7 +232,7 @@ Partial Public Class CContacts
     ''' </summary>
     Public Function LoadContactsSameCompany(ByVal ContactID As Int64) As Boolean
         Dim oData As Object
-        Dim oCommand As IxlaVik.CAMFADO.Command = New IxlaVik.CAMFADO.Command(m_Session.AdoMode)
+        Dim oCommand As CAMFADO.Command = New CAMFADO.Command(m_Session.AdoMode)
         Dim sSQL As String
         Dim oContact As CContact = Nothing
         Try
@@ -289,7 +289,7 @@ Partial Public Class CContacts
             ' Every statement below runs through this one command inside this transaction, so the
             ' list change and the member update commit or roll back together.
             oTransaction = oCon.BeginTransaction
-            oCommand.Command = oCon.CreateCommand
+            oCommand.InnerCommand = oCon.CreateCommand
             oCommand.Connection = oCon
             oCommand.Transaction = oTransaction
             If (ContactListID > 0) Then
@@ -349,7 +349,7 @@ Partial Public Class CContacts
         Try
             oCon = m_Session.Connect2Database
             oTransaction = oCon.BeginTransaction
-            oCommand.Command = oCon.CreateCommand
+            oCommand.InnerCommand = oCon.CreateCommand
             oCommand.Connection = oCon
             oCommand.Transaction = oTransaction
             If (ContactListID > 0) Then

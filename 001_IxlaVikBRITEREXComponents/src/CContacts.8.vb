@@ -39,7 +39,7 @@ Partial Public Class CContacts
 
             Dim sSQL As String
             sSQL = "DELETE FROM lstContactLists WHERE  CL_ID=?"
-            oCommand.Parameters.Add("ContactListID", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexLong)).Value = ContactListID
+            oCommand.Parameters.Add("ContactListID", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = ContactListID
 
             oCommand.CommandText = sSQL
             oCommand.ExecuteNonQuery()
@@ -61,13 +61,13 @@ Partial Public Class CContacts
     ''' </summary>
     Public Function getDefaultPhoneNo(ByVal DefaultPhoneNo As Integer) As String
         Select Case DefaultPhoneNo
-            Case CEnum.cphPhoneType.cphPHone_Home
+            Case CContact.DEFAULTPHONE.DP_HOME
                 getDefaultPhoneNo = "Home"
-            Case CEnum.cphPhoneType.cphPHone_Mobile
+            Case CContact.DEFAULTPHONE.DP_MOBILE
                 getDefaultPhoneNo = "Mobile"
-            Case CEnum.cphPhoneType.cphPHone_Work
+            Case CContact.DEFAULTPHONE.DP_WORK
                 getDefaultPhoneNo = "Work"
-            Case CEnum.cphPhoneType.cphPHone_WorkExt
+            Case CContact.DEFAULTPHONE.DP_WORKPLUSEXT
                 getDefaultPhoneNo = "Work + Extension"
         End Select
     End Function
@@ -84,7 +84,7 @@ Partial Public Class CContacts
             getContactIDByEmail = Nothing
 
             sSQL = "SELECT * FROM Contacts WHERE CNT_Email= ?"
-            oCommand.Parameters.Add("Email", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexAdVarWChar)).Value = Email
+            oCommand.Parameters.Add("Email", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarWChar)).Value = Email
 
             oCommand.CommandText = sSQL
             oRS = oCommand.ExecuteReader

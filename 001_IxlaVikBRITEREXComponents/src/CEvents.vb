@@ -58,7 +58,7 @@ Public Class CEvents
             oCommand = New CAMFADO.Command(m_Session.AdoMode)
             Dim connect = m_Session.Connect2Database
             Dim MyTrans = connect.BeginTransaction
-            oCommand.ADOCommand = connect.CreateCommand
+            oCommand.InnerCommand = connect.CreateCommand
             oCommand.Connection = connect
             oCommand.Transaction = MyTrans  'Associate transaction with connection
             ' No column list is given, so the EventDates columns must be in the order event ID,
@@ -86,7 +86,7 @@ Public Class CEvents
             oConnect = m_Session.Connect2Database
             MyTrans = oConnect.BeginTransaction
 
-            oCommand.ADOCommand = oConnect.CreateCommand
+            oCommand.InnerCommand = oConnect.CreateCommand
             oCommand.Connection = oConnect
             oCommand.Transaction = MyTrans
 
@@ -198,7 +198,7 @@ Public Class CEvents
             connection = m_Session.Connect2Database ' Get Access ADOCommand object, not the ADO.NET command
             transaction = connection.BeginTransaction
 
-            oCommand.ADOCommand = connection.CreateCommand
+            oCommand.InnerCommand = connection.CreateCommand
             oCommand.Connection = connection
             oCommand.Transaction = transaction  ' Associate transaction with connection
 
@@ -230,7 +230,7 @@ Public Class CEvents
             oCommand.Parameters.Add("Type", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oEvent.EType
             oCommand.Parameters.Add("LinkID", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oEvent.LinkID
             oCommand.Parameters.Add("ColorCoding", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oEvent.ColorCodingID
-            oCommand.Parameters.Add("ScheduleSendingDate", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexDateTime)).Value = oEvent.ScheduleSendingDate
+            oCommand.Parameters.Add("ScheduleSendingDate", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = oEvent.ScheduleSendingDate
             oCommand.Parameters.Add("ScheduleStatus", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexInteger)).Value = oEvent.ScheduleStatus
             oCommand.ExecuteNonQuery()
 
@@ -286,7 +286,7 @@ Public Class CEvents
             connection = m_Session.Connect2Database ' Get Access ADOCommand object, not the ADO.NET command
             transaction = connection.BeginTransaction
 
-            oCommand.ADOCommand = connection.CreateCommand
+            oCommand.InnerCommand = connection.CreateCommand
             oCommand.Connection = connection
             oCommand.Transaction = transaction  ' Associate transaction with connection
 
@@ -313,7 +313,7 @@ Public Class CEvents
             oCommand.Parameters.Add("Type", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oEvent.EType
             oCommand.Parameters.Add("LinkID", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oEvent.LinkID
             oCommand.Parameters.Add("ColorCoding", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oEvent.ColorCodingID
-            oCommand.Parameters.Add("ScheduleSendingDate", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexDateTime)).Value = oEvent.ScheduleSendingDate
+            oCommand.Parameters.Add("ScheduleSendingDate", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = oEvent.ScheduleSendingDate
             oCommand.Parameters.Add("ScheduleStatus", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexInteger)).Value = oEvent.ScheduleStatus
             oCommand.ExecuteNonQuery()
 
@@ -366,7 +366,7 @@ Public Class CEvents
             transaction = connection.BeginTransaction
 
             '*** Open connection to default database
-            oCommand.ADOCommand = connection.CreateCommand
+            oCommand.InnerCommand = connection.CreateCommand
             oCommand.Connection = connection
             oCommand.Transaction = transaction  ' Associate transaction with connection
 
@@ -429,7 +429,7 @@ Public Class CEvents
             oCommand.Parameters.Add("Type", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oEvent.EType
             oCommand.Parameters.Add("LinkID", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oEvent.LinkID
             oCommand.Parameters.Add("ColorCoding", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oEvent.ColorCodingID
-            oCommand.Parameters.Add("ScheduleSendingDate", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexDateTime)).Value = oEvent.ScheduleSendingDate
+            oCommand.Parameters.Add("ScheduleSendingDate", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = oEvent.ScheduleSendingDate
             oCommand.Parameters.Add("ScheduleStatus", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexInteger)).Value = oEvent.ScheduleStatus
             oCommand.Parameters.Add("ID", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oEvent.ID
             oCommand.ExecuteNonQuery()
@@ -474,7 +474,7 @@ Public Class CEvents
             connection = m_Session.Connect2Database
             transaction = connection.BeginTransaction
 
-            oCommand.ADOCommand = connection.CreateCommand
+            oCommand.InnerCommand = connection.CreateCommand
             oCommand.Connection = connection
             oCommand.Transaction = transaction  ' Associate transaction with connection
 
@@ -1655,14 +1655,14 @@ Public Class CEvents
             oConnect = m_Session.Connect2Database
             MyTrans = oConnect.BeginTransaction
 
-            oCommand.ADOCommand = oConnect.CreateCommand
+            oCommand.InnerCommand = oConnect.CreateCommand
             oCommand.Connection = oConnect
             oCommand.Transaction = MyTrans  ' Associate transaction with connection
 
             ' Update event
             oCommand.CommandText = "UPDATE Events SET EVE_ScheduleSendingDate=? WHERE EVE_ID=?"
             oCommand.Parameters.Clear()
-            oCommand.Parameters.Add("ScheduleSendingDate", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexDateTime)).Value = oEvent.ScheduleSendingDate
+            oCommand.Parameters.Add("ScheduleSendingDate", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = oEvent.ScheduleSendingDate
             oCommand.Parameters.Add("ID", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oEvent.ID
             oCommand.ExecuteNonQuery()
 
@@ -1703,7 +1703,7 @@ Public Class CEvents
             ' Set command text
             SqlString = "SELECT * FROM Events WHERE EVE_ScheduleSendingDate=? AND EVE_ScheduleStatus=?"
             oCommand.CommandText = SqlString
-            oCommand.Parameters.Add("ScheduleSendingDate", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexDateTime)).Value = SendignDate
+            oCommand.Parameters.Add("ScheduleSendingDate", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = SendignDate
             oCommand.Parameters.Add("ScheduleStatus", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexInteger)).Value = Status
 
             'Execute query, load results

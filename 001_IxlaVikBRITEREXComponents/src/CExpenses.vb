@@ -52,7 +52,7 @@ Public Class CExpenses
             ' Connect to the database.
             m_oCmd.Connection = m_Session.Connect2Database()
             m_oCmd.CommandText = "SELECT * FROM Expenses WHERE EXP_ID=?"
-            m_oCmd.Parameters.Add("ID", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = ExpenseID
+            m_oCmd.Parameters.Add("ID", m_oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = ExpenseID
             m_rs = m_oCmd.ExecuteReader()
             If m_rs.Read Then
                 Load = New CExpense
@@ -86,20 +86,20 @@ Public Class CExpenses
 
                 ' The placeholders are positional, so the parameters must be added in the same
                 ' order as the column list above.
-                m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = oExpense.FolderID
-                m_oCmd.Parameters.Add("CategoryID", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = oExpense.CategoryID
-                m_oCmd.Parameters.Add("Date", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adDBDate)).Value = oExpense.ExpDate
-                m_oCmd.Parameters.Add("Time", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adDate)).Value = oExpense.ExpTime
-                m_oCmd.Parameters.Add("Duration", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adVarChar)).Value = oExpense.Duration
-                m_oCmd.Parameters.Add("Cost", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adNumeric)).Value = oExpense.Cost
-                m_oCmd.Parameters.Add("PaymentMethod", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = oExpense.PaymentMethod
-                m_oCmd.Parameters.Add("Vendor", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adVarChar)).Value = oExpense.Vendor
-                m_oCmd.Parameters.Add("Title", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adVarChar)).Value = oExpense.Title
-                m_oCmd.Parameters.Add("Description", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adVarChar)).Value = oExpense.Description
-                m_oCmd.Parameters.Add("Notes", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adVarChar)).Value = oExpense.Notes
-                m_oCmd.Parameters.Add("Type", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = oExpense.EType
-                m_oCmd.Parameters.Add("Reimbursed", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adBoolean)).Value = oExpense.Reimbursed
-                m_oCmd.Parameters.Add("Curr", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adVarChar)).Value = oExpense.Curr
+                m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oExpense.FolderID
+                m_oCmd.Parameters.Add("CategoryID", m_oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oExpense.CategoryID
+                m_oCmd.Parameters.Add("Date", m_oCmd.GetAdoType(AMFADOType.briterexDBDate)).Value = oExpense.ExpDate
+                m_oCmd.Parameters.Add("Time", m_oCmd.GetAdoType(AMFADOType.briterexDate)).Value = oExpense.ExpTime
+                m_oCmd.Parameters.Add("Duration", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Duration
+                m_oCmd.Parameters.Add("Cost", m_oCmd.GetAdoType(AMFADOType.briterexNumeric)).Value = oExpense.Cost
+                m_oCmd.Parameters.Add("PaymentMethod", m_oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oExpense.PaymentMethod
+                m_oCmd.Parameters.Add("Vendor", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Vendor
+                m_oCmd.Parameters.Add("Title", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Title
+                m_oCmd.Parameters.Add("Description", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Description
+                m_oCmd.Parameters.Add("Notes", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Notes
+                m_oCmd.Parameters.Add("Type", m_oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oExpense.EType
+                m_oCmd.Parameters.Add("Reimbursed", m_oCmd.GetAdoType(AMFADOType.briterexBoolean)).Value = oExpense.Reimbursed
+                m_oCmd.Parameters.Add("Curr", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Curr
                 m_oCmd.ExecuteNonQuery()
                 m_oCmd.Parameters.Clear()
                 ' The new key is read on the same command and connection right after the insert.
@@ -132,23 +132,23 @@ Public Class CExpenses
                     & "SET EXP_FolderID=?,EXP_CategoryID=?,EXP_Date=?,EXP_Time=?,EXP_Duration=?,EXP_Cost=?,EXP_PaymentMethod=?," _
                     & "EXP_Vendor=?,EXP_Title=?,EXP_Description=?,EXP_Notes=?,EXP_Type=?,EXP_Reimbursed=?,EXP_Curr=? WHERE EXP_ID=?"
 
-                m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = oExpense.FolderID
-                m_oCmd.Parameters.Add("CategoryID", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = oExpense.CategoryID
-                m_oCmd.Parameters.Add("Date", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adDBDate)).Value = oExpense.ExpDate
-                m_oCmd.Parameters.Add("Time", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adDate)).Value = oExpense.ExpTime
-                m_oCmd.Parameters.Add("Duration", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adVarChar)).Value = oExpense.Duration
-                m_oCmd.Parameters.Add("Cost", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adNumeric)).Value = oExpense.Cost
-                m_oCmd.Parameters.Add("PaymentMethod", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = oExpense.PaymentMethod
-                m_oCmd.Parameters.Add("Vendor", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adVarChar)).Value = oExpense.Vendor
-                m_oCmd.Parameters.Add("Title", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adVarChar)).Value = oExpense.Title
-                m_oCmd.Parameters.Add("Description", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adVarChar)).Value = oExpense.Description
-                m_oCmd.Parameters.Add("Notes", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adVarChar)).Value = oExpense.Notes
-                m_oCmd.Parameters.Add("Type", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = oExpense.EType
-                m_oCmd.Parameters.Add("Reimbursed", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adBoolean)).Value = oExpense.Reimbursed
-                m_oCmd.Parameters.Add("Curr", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adVarChar)).Value = oExpense.Curr
+                m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = oExpense.FolderID
+                m_oCmd.Parameters.Add("CategoryID", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = oExpense.CategoryID
+                m_oCmd.Parameters.Add("Date", m_oCmd.GetAdoType(AMFADOType.briterexDBDate)).Value = oExpense.ExpDate
+                m_oCmd.Parameters.Add("Time", m_oCmd.GetAdoType(AMFADOType.briterexDate)).Value = oExpense.ExpTime
+                m_oCmd.Parameters.Add("Duration", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Duration
+                m_oCmd.Parameters.Add("Cost", m_oCmd.GetAdoType(AMFADOType.briterexNumeric)).Value = oExpense.Cost
+                m_oCmd.Parameters.Add("PaymentMethod", m_oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oExpense.PaymentMethod
+                m_oCmd.Parameters.Add("Vendor", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Vendor
+                m_oCmd.Parameters.Add("Title", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Title
+                m_oCmd.Parameters.Add("Description", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Description
+                m_oCmd.Parameters.Add("Notes", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Notes
+                m_oCmd.Parameters.Add("Type", m_oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oExpense.EType
+                m_oCmd.Parameters.Add("Reimbursed", m_oCmd.GetAdoType(AMFADOType.briterexBoolean)).Value = oExpense.Reimbursed
+                m_oCmd.Parameters.Add("Curr", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Curr
                 ' The key goes last because WHERE EXP_ID=? is the last placeholder in the
                 ' statement.
-                m_oCmd.Parameters.Add("ID", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = oExpense.ID
+                m_oCmd.Parameters.Add("ID", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = oExpense.ID
                 m_oCmd.ExecuteNonQuery()
 
                 ' The existing key was updated.
@@ -173,7 +173,7 @@ Public Class CExpenses
 
                 m_oCmd.Connection = m_Session.Connect2Database()
                 m_oCmd.CommandText = "DELETE FROM Expenses WHERE EXP_ID=?"
-                m_oCmd.Parameters.Add("ID", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = lngExpenseID
+                m_oCmd.Parameters.Add("ID", m_oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = lngExpenseID
 
                 m_oCmd.ExecuteNonQuery()
             End If
@@ -360,7 +360,7 @@ Public Class CExpenses
             End If
 
             m_oCmd.CommandText = strSql
-            m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = udtExpense.FolderID
+            m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = udtExpense.FolderID
 
             m_rs = m_oCmd.ExecuteReader()
 
@@ -405,7 +405,7 @@ Public Class CExpenses
             End If
 
             m_oCmd.CommandText = strSql
-            m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = udtExpense.FolderID
+            m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = udtExpense.FolderID
 
             m_rs = m_oCmd.ExecuteReader()
 
@@ -456,7 +456,7 @@ Public Class CExpenses
             End If
 
             m_oCmd.CommandText = strSql
-            m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = udtExpense.FolderID
+            m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = udtExpense.FolderID
 
             m_rs = m_oCmd.ExecuteReader()
 
@@ -511,7 +511,7 @@ Public Class CExpenses
             End If
 
             m_oCmd.CommandText = strSql
-            m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = udtExpense.FolderID
+            m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = udtExpense.FolderID
 
             m_rs = m_oCmd.ExecuteReader()
 
@@ -555,24 +555,24 @@ Public Class CExpenses
             ' The reimbursed flag is always part of the filter, so a report holds either
             ' reimbursed or unreimbursed expenses, never both. Both dates are inclusive.
             m_oCmd.CommandText = "SELECT * FROM Expenses WHERE EXP_Date>=? AND EXP_Date<=? AND EXP_Reimbursed=? "
-            m_oCmd.Parameters.Add("FromDate", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adDBDate)).Value = expDateFrom
-            m_oCmd.Parameters.Add("ToDate", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adDBDate)).Value = expDateTo
-            m_oCmd.Parameters.Add("Reimbursed", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adBoolean)).Value = expReimbursed
+            m_oCmd.Parameters.Add("FromDate", m_oCmd.GetAdoType(AMFADOType.briterexDBDate)).Value = expDateFrom
+            m_oCmd.Parameters.Add("ToDate", m_oCmd.GetAdoType(AMFADOType.briterexDBDate)).Value = expDateTo
+            m_oCmd.Parameters.Add("Reimbursed", m_oCmd.GetAdoType(AMFADOType.briterexBoolean)).Value = expReimbursed
             ' A category or type of 0 or less means no filter on that field. Each optional
             ' placeholder is appended together with its parameter so that their positions stay in
             ' step.
             If expCategory > 0 Then
                 m_oCmd.CommandText = m_oCmd.CommandText & " AND EXP_CategoryID=?"
-                m_oCmd.Parameters.Add("CategoryID", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = expCategory
+                m_oCmd.Parameters.Add("CategoryID", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = expCategory
             End If
             If expType > 0 Then
                 m_oCmd.CommandText = m_oCmd.CommandText & " AND EXP_Type=?"
-                m_oCmd.Parameters.Add("Type", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = expType
+                m_oCmd.Parameters.Add("Type", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = expType
             End If
             If olnlyFolder Then
                 ' Include only current folder
                 m_oCmd.CommandText = m_oCmd.CommandText & " AND EXP_FolderID=?"
-                m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = expFolder
+                m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = expFolder
             Else
                 'Include all children folders also
                 oFolders = New CFolders(m_Session)
@@ -618,34 +618,34 @@ Public Class CExpenses
             ' Connect to the database.
             m_oCmd.Connection = m_Session.Connect2Database()
             m_oCmd.CommandText = "SELECT * FROM Expenses WHERE EXP_Date>=? AND EXP_Date<=?  AND EXP_Reimbursed=? AND EXP_Title like ? AND EXP_Description like ? "
-            m_oCmd.Parameters.Add("FromDate", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adDBDate)).Value = expDateFrom
-            m_oCmd.Parameters.Add("ToDate", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adDBDate)).Value = expDateTo
-            m_oCmd.Parameters.Add("Reimbursed", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adBoolean)).Value = expReimbursed
+            m_oCmd.Parameters.Add("FromDate", m_oCmd.GetAdoType(AMFADOType.briterexDBDate)).Value = expDateFrom
+            m_oCmd.Parameters.Add("ToDate", m_oCmd.GetAdoType(AMFADOType.briterexDBDate)).Value = expDateTo
+            m_oCmd.Parameters.Add("Reimbursed", m_oCmd.GetAdoType(AMFADOType.briterexBoolean)).Value = expReimbursed
             ' Wrapping in % makes these substring matches. An empty string matches every title or
             ' description that is not null, and any % or _ in the input also acts as a wildcard.
-            m_oCmd.Parameters.Add("Title", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adVarChar)).Value = "%" & expTitle & "%"
-            m_oCmd.Parameters.Add("Description", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adVarChar)).Value = "%" & expDescription & "%"
+            m_oCmd.Parameters.Add("Title", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = "%" & expTitle & "%"
+            m_oCmd.Parameters.Add("Description", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = "%" & expDescription & "%"
             ' A bound of 0 or less is left out, so 0 means no minimum or no maximum. Both bounds
             ' are inclusive.
             If minCost > 0 Then
                 m_oCmd.CommandText = m_oCmd.CommandText & " AND EXP_Cost>=? "
-                m_oCmd.Parameters.Add("minCost", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adNumeric)).Value = minCost
+                m_oCmd.Parameters.Add("minCost", m_oCmd.GetAdoType(AMFADOType.briterexNumeric)).Value = minCost
             End If
             If maxCost > 0 Then
                 m_oCmd.CommandText = m_oCmd.CommandText & " AND EXP_Cost<=?"
-                m_oCmd.Parameters.Add("maxCost", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adNumeric)).Value = maxCost
+                m_oCmd.Parameters.Add("maxCost", m_oCmd.GetAdoType(AMFADOType.briterexNumeric)).Value = maxCost
             End If
             If expCategory > 0 Then
                 m_oCmd.CommandText = m_oCmd.CommandText & " AND EXP_CategoryID=?"
-                m_oCmd.Parameters.Add("CategoryID", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = expCategory
+                m_oCmd.Parameters.Add("CategoryID", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = expCategory
             End If
             If expType > 0 Then
                 m_oCmd.CommandText = m_oCmd.CommandText & " AND EXP_Type=?"
-                m_oCmd.Parameters.Add("Type", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = expType
+                m_oCmd.Parameters.Add("Type", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = expType
             End If
             If expPaymentMethod > 0 Then
                 m_oCmd.CommandText = m_oCmd.CommandText & " AND EXP_PaymentMethod=?"
-                m_oCmd.Parameters.Add("Method", m_oCmd.GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = expPaymentMethod
+                m_oCmd.Parameters.Add("Method", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = expPaymentMethod
             End If
             m_rs = m_oCmd.ExecuteReader
 

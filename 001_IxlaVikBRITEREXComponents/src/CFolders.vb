@@ -162,7 +162,7 @@ Public Class CFolders
             oCn = m_Session.Connect2Database()
             oTrans = oCn.BeginTransaction
 
-            oCmd.cmd = oCn.CreateCommand()
+            oCmd.InnerCommand = oCn.CreateCommand()
             oCmd.Connection = oCn
             oCmd.Transaction = oTrans
 

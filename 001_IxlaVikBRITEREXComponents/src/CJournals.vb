@@ -43,7 +43,7 @@ Public Class CJournals
                 Dim udtJournal As CJournal = Nothing
                 .Connection = m_Session.Connect2Database
                 .CommandText = "SELECT * FROM Journals WHERE JOR_ID=?"
-                .Parameters.Add("ID", .GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = JournalsID
+                .Parameters.Add("ID", .GetAdoType(AMFADOType.briterexBigInt)).Value = JournalsID
                 rstJournals = .ExecuteReader
                 If rstJournals.Read Then
                     udtJournal = New CJournal
@@ -80,7 +80,7 @@ Public Class CJournals
                 End If
                 conADOConnection = m_Session.Connect2Database
                 objADOTransaction = conADOConnection.BeginTransaction
-                .ACommand = conADOConnection.CreateCommand
+                .InnerCommand = conADOConnection.CreateCommand
                 .Connection = conADOConnection
                 .Transaction = objADOTransaction
 
@@ -149,17 +149,17 @@ Public Class CJournals
                 End If
 
                 .CommandText = "INSERT INTO Journals (JOR_Text,JOR_Date,JOR_CategoryID,JOR_FolderID,JOR_PlainText,JOR_FolderID2,JOR_Name) VALUES (?,?,?,?,?,?,?)"
-                .Parameters.Add("Text", .GetAdoType(ADODB.DataTypeEnum.adLongVarChar)).Value = oJournal.Text
-                .Parameters.Add("JournalDate", .GetAdoType(ADODB.DataTypeEnum.adDBDate)).Value = oJournal.JournalDate
-                .Parameters.Add("CategoryID", .GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = oJournal.CategoryID
-                .Parameters.Add("FolderID", .GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = oJournal.FolderID
+                .Parameters.Add("Text", .GetAdoType(AMFADOType.briterexLongVarChar)).Value = oJournal.Text
+                .Parameters.Add("JournalDate", .GetAdoType(AMFADOType.briterexDBDate)).Value = oJournal.JournalDate
+                .Parameters.Add("CategoryID", .GetAdoType(AMFADOType.briterexBigInt)).Value = oJournal.CategoryID
+                .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexBigInt)).Value = oJournal.FolderID
                 ' PlainText holds the entry text with every tag stripped. For example, "<b>Hi</b>
                 ' there" becomes "Hi there".
-                .Parameters.Add("PlainText", .GetAdoType(ADODB.DataTypeEnum.adLongVarChar)).Value = Text.RegularExpressions.Regex.Replace(oJournal.Text, "<[\/\!]*?[^<>]*?>", "", Text.RegularExpressions.RegexOptions.IgnoreCase)
-                .Parameters.Add("FolderID2", .GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = oJournal.FolderID2
+                .Parameters.Add("PlainText", .GetAdoType(AMFADOType.briterexLongVarChar)).Value = Text.RegularExpressions.Regex.Replace(oJournal.Text, "<[\/\!]*?[^<>]*?>", "", Text.RegularExpressions.RegexOptions.IgnoreCase)
+                .Parameters.Add("FolderID2", .GetAdoType(AMFADOType.briterexBigInt)).Value = oJournal.FolderID2
                 ' Add stores the name with one trailing space appended; Update stores it
                 ' unchanged.
-                .Parameters.Add("Name", .GetAdoType(ADODB.DataTypeEnum.adLongVarChar)).Value = oJournal.Name + " "
+                .Parameters.Add("Name", .GetAdoType(AMFADOType.briterexLongVarChar)).Value = oJournal.Name + " "
                 .ExecuteNonQuery()
                 .Parameters.Clear()
                 'Get ID of new annividery
@@ -195,7 +195,7 @@ Public Class CJournals
                 End If
                 conADOConnection = m_Session.Connect2Database
                 objADOTransaction = conADOConnection.BeginTransaction
-                .ACommand = conADOConnection.CreateCommand
+                .InnerCommand = conADOConnection.CreateCommand
                 .Connection = conADOConnection
                 .Transaction = objADOTransaction
 
@@ -254,14 +254,14 @@ Public Class CJournals
                 End If
 
                 .CommandText = "UPDATE Journals SET JOR_Text=?,JOR_Date=?,JOR_CategoryID=?, JOR_FolderID=?,JOR_PlainText=?,JOR_FolderID2=?,JOR_Name=?  WHERE JOR_ID=?"
-                .Parameters.Add("Text", .GetAdoType(ADODB.DataTypeEnum.adLongVarChar)).Value = oJournal.Text
-                .Parameters.Add("JournalDate", .GetAdoType(ADODB.DataTypeEnum.adDBDate)).Value = oJournal.JournalDate
-                .Parameters.Add("CategoryID", .GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = oJournal.CategoryID
-                .Parameters.Add("FolderID", .GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = oJournal.FolderID
-                .Parameters.Add("PlainText", .GetAdoType(ADODB.DataTypeEnum.adLongVarChar)).Value = Text.RegularExpressions.Regex.Replace(oJournal.Text, "<[\/\!]*?[^<>]*?>", "", Text.RegularExpressions.RegexOptions.IgnoreCase)
-                .Parameters.Add("FolderID2", .GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = oJournal.FolderID2
-                .Parameters.Add("Name", .GetAdoType(ADODB.DataTypeEnum.adLongVarChar)).Value = oJournal.Name
-                .Parameters.Add("ID", .GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = oJournal.ID
+                .Parameters.Add("Text", .GetAdoType(AMFADOType.briterexLongVarChar)).Value = oJournal.Text
+                .Parameters.Add("JournalDate", .GetAdoType(AMFADOType.briterexDBDate)).Value = oJournal.JournalDate
+                .Parameters.Add("CategoryID", .GetAdoType(AMFADOType.briterexBigInt)).Value = oJournal.CategoryID
+                .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexBigInt)).Value = oJournal.FolderID
+                .Parameters.Add("PlainText", .GetAdoType(AMFADOType.briterexLongVarChar)).Value = Text.RegularExpressions.Regex.Replace(oJournal.Text, "<[\/\!]*?[^<>]*?>", "", Text.RegularExpressions.RegexOptions.IgnoreCase)
+                .Parameters.Add("FolderID2", .GetAdoType(AMFADOType.briterexBigInt)).Value = oJournal.FolderID2
+                .Parameters.Add("Name", .GetAdoType(AMFADOType.briterexLongVarChar)).Value = oJournal.Name
+                .Parameters.Add("ID", .GetAdoType(AMFADOType.briterexBigInt)).Value = oJournal.ID
                 .ExecuteNonQuery()
                 .Parameters.Clear()
                 ' Month folders are cleaned first, so a year folder left empty by that step can be
@@ -295,7 +295,7 @@ Public Class CJournals
                 End If
                 conADOConnection = m_Session.Connect2Database
                 objADOTransaction = conADOConnection.BeginTransaction
-                .ACommand = conADOConnection.CreateCommand
+                .InnerCommand = conADOConnection.CreateCommand
                 .Connection = conADOConnection
                 .Transaction = objADOTransaction
                 Dim new_journal As CJournal = New CJournal()
@@ -322,7 +322,7 @@ Public Class CJournals
                 ' The folders are removed before the entry row, all within the same transaction.
                 .CommandText = "DELETE FROM Journals WHERE JOR_ID=?"
                 .Parameters.Clear()
-                .Parameters.Add("ID", .GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = lngJournalID
+                .Parameters.Add("ID", .GetAdoType(AMFADOType.briterexBigInt)).Value = lngJournalID
                 .ExecuteNonQuery()
                 objADOTransaction.Commit()
             Catch ex As Exception
@@ -375,7 +375,7 @@ Public Class CJournals
             Try
                 .Connection = m_Session.Connect2Database
                 .CommandText = "SELECT * FROM Journals WHERE JOR_Date=?"
-                .Parameters.Add("JournalDate", .GetAdoType(ADODB.DataTypeEnum.adDBDate)).Value = JournalDate
+                .Parameters.Add("JournalDate", .GetAdoType(AMFADOType.briterexDBDate)).Value = JournalDate
                 rstJournals = .ExecuteReader
                 Me.Clear()
                 With rstJournals
@@ -404,8 +404,8 @@ Public Class CJournals
                 .Connection = m_Session.Connect2Database
                 ' The filter is on JOR_FolderID2, not on JOR_FolderID.
                 .CommandText = "SELECT * FROM Journals WHERE JOR_Date=? and JOR_FolderID2=?"
-                .Parameters.Add("JournalDate", .GetAdoType(ADODB.DataTypeEnum.adDBDate)).Value = JournalDate
-                .Parameters.Add("FolderID2", .GetAdoType(ADODB.DataTypeEnum.adBigInt)).Value = FolderID
+                .Parameters.Add("JournalDate", .GetAdoType(AMFADOType.briterexDBDate)).Value = JournalDate
+                .Parameters.Add("FolderID2", .GetAdoType(AMFADOType.briterexBigInt)).Value = FolderID
                 rstJournals = .ExecuteReader
                 Me.Clear()
                 With rstJournals
@@ -491,7 +491,7 @@ Public Class CJournals
                     strSQL = "SELECT Top 1 * FROM Journals WHERE NOT_FolderID=? ORDER BY " & OrderBy & " ASC, NOT_ID ASC"
                 End If
                 .CommandText = strSQL
-                .Parameters.Add("FolderID", .GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = udtJournal.FolderID
+                .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = udtJournal.FolderID
                 rstJournal = .ExecuteReader
                 If rstJournal.Read Then
                     tempJournal = New CJournal
@@ -537,7 +537,7 @@ Public Class CJournals
                     strSQL = "SELECT Top 1 * FROM Journals WHERE NOT_FolderID=? ORDER BY " & OrderBy & " DESC, NOT_ID DESC"
                 End If
                 .CommandText = strSQL
-                .Parameters.Add("FolderID", .GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = udtJournal.FolderID
+                .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = udtJournal.FolderID
                 rstJournal = .ExecuteReader
                 If rstJournal.Read Then
                     tempJournal = New CJournal
@@ -585,7 +585,7 @@ Public Class CJournals
                     strSQL = "SELECT * FROM Journals WHERE NOT_FolderID=? ORDER BY " & OrderBy & " ASC, NOT_ID ASC"
                 End If
                 .CommandText = strSQL
-                .Parameters.Add("FolderID", .GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = udtJournal.FolderID
+                .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = udtJournal.FolderID
                 rstJournal = .ExecuteReader
                 blnFound = False
                 While rstJournal.Read
@@ -635,7 +635,7 @@ Public Class CJournals
                     strSQL = "SELECT * FROM Journals WHERE NOT_FolderID=? ORDER BY " & OrderBy & " DESC, NOT_ID DESC"
                 End If
                 .CommandText = strSQL
-                .Parameters.Add("FolderID", .GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = udtJournal.FolderID
+                .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = udtJournal.FolderID
                 rstJournal = .ExecuteReader
                 blnFound = False
                 While rstJournal.Read
@@ -727,14 +727,14 @@ Public Class CJournals
                 ' A month folder takes its year from the parent folder's name. A year folder uses
                 ' the current month. Any other folder uses the current year and month.
                 If udtFolder.Description = "Month" Then
-                    .Parameters.Add("Year", .GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = folder.GetFolderName(udtFolder.ParentID)
-                    .Parameters.Add("Month", .GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = MonthNumber(udtFolder.Name)
+                    .Parameters.Add("Year", .GetAdoType(AMFADOType.briterexInteger)).Value = folder.GetFolderName(udtFolder.ParentID)
+                    .Parameters.Add("Month", .GetAdoType(AMFADOType.briterexInteger)).Value = MonthNumber(udtFolder.Name)
                 ElseIf udtFolder.Description = "Year" Then
-                    .Parameters.Add("Year", .GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = udtFolder.Name
-                    .Parameters.Add("Month", .GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = Now().Month
+                    .Parameters.Add("Year", .GetAdoType(AMFADOType.briterexInteger)).Value = udtFolder.Name
+                    .Parameters.Add("Month", .GetAdoType(AMFADOType.briterexInteger)).Value = Now().Month
                 Else
-                    .Parameters.Add("Year", .GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = Now().Year
-                    .Parameters.Add("Month", .GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = Now().Month
+                    .Parameters.Add("Year", .GetAdoType(AMFADOType.briterexInteger)).Value = Now().Year
+                    .Parameters.Add("Month", .GetAdoType(AMFADOType.briterexInteger)).Value = Now().Month
                 End If
                 rstJournals = .ExecuteReader
                 If rstJournals.Read Then
@@ -782,8 +782,8 @@ Public Class CJournals
                 .Connection = m_Session.Connect2Database
                 strCriteria = "select max(JOR_Date) from Journals where year(JOR_Date)= ? and month(JOR_Date)=?"
                 .CommandText = strCriteria
-                .Parameters.Add("Year", .GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = Year
-                .Parameters.Add("Month", .GetAdoType(ADODB.DataTypeEnum.adInteger)).Value = Month
+                .Parameters.Add("Year", .GetAdoType(AMFADOType.briterexInteger)).Value = Year
+                .Parameters.Add("Month", .GetAdoType(AMFADOType.briterexInteger)).Value = Month
 
                 rstJournals = .ExecuteReader
                 If rstJournals.Read Then

@@ -39,7 +39,7 @@ Public Class CMailAttachments
 
       'Mail attachment is identified
       oCmd.CommandText = "SELECT * FROM MailAttachments WHERE MATC_ID=?"
-      oCmd.Parameters.Add("ID", oCmd.GetAdoType(adBigInt)).Value = oMATC
+      oCmd.Parameters.Add("ID", oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oMATC
       oRS = oCmd.ExecuteReader
 
       ' Only the first matching row is used; with no match the function returns Nothing.
@@ -78,10 +78,10 @@ Public Class CMailAttachments
       oCmd.CommandText = "INSERT INTO MailAttachments (MSG_ID, MATC_FileName, MATC_Content_Type, MATC_Content) VALUES (?,?,?,?)"
       ' The ? placeholders are positional, so parameters must be added in the same order as the
       ' columns in the SQL.
-      oCmd.Parameters.Add("MSG_ID", oCmd.GetAdoType(adBigInt)).Value = oMATC.MSG_ID
-      oCmd.Parameters.Add("FileName", oCmd.GetAdoType(adVarChar)).Value = oMATC.FileName
-      oCmd.Parameters.Add("Content_Type", oCmd.GetAdoType(adVarChar)).Value = oMATC.Content_Type
-	  oCmd.Parameters.Add("Content", oCmd.GetAdoType(adBinary)).Value = oMATC.Content
+      oCmd.Parameters.Add("MSG_ID", oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oMATC.MSG_ID
+      oCmd.Parameters.Add("FileName", oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oMATC.FileName
+      oCmd.Parameters.Add("Content_Type", oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oMATC.Content_Type
+	  oCmd.Parameters.Add("Content", oCmd.GetAdoType(AMFADOType.briterexBinary)).Value = oMATC.Content
       oCmd.ExecuteNonQuery()
 
       'Get the record's PK to the class
@@ -121,7 +121,7 @@ Public Class CMailAttachments
 
       'Mail attachment is identified
       oCmd.CommandText = "DELETE FROM MailAttachments WHERE MATC_ID=?"
-      oCmd.Parameters.Add("ID", oCmd.GetAdoType(adBigInt)).Value = MATCID
+      oCmd.Parameters.Add("ID", oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = MATCID
       oCmd.ExecuteNonQuery()
 
       Delete = True
@@ -140,14 +140,14 @@ Public Class CMailAttachments
     Try
       ' Unlike the other delete methods, a read-only user gets an exception carrying the eReadOnly
       ' code, which the catch below wraps with the method prefix a second time.
-      If m_Session.IsDataViewer = True Then Throw New Exception("CMailAttachments DeleteAllForMail: " & CAMFGlobals.EPrivilegesErrors.eReadOnly & " : You don't have rights to insert/edit data")
+      If m_Session.IsDataViewer = True Then Throw New Exception("CMailAttachments DeleteAllForMail: " & basGlobal.ERR_INSUFICIENT_RIGHTS & " : You don't have rights to insert/edit data")
 
       ' use the connection to database from the session object
       oCmd.Connection = m_Session.Connect2Database
 
       'Mail attachment is identified
       oCmd.CommandText = "DELETE FROM MailAttachments WHERE MSG_ID=?"
-      oCmd.Parameters.Add("MSG_ID", oCmd.GetAdoType(adBigInt)).Value = MailID
+      oCmd.Parameters.Add("MSG_ID", oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = MailID
       oCmd.ExecuteNonQuery()
 
       DeleteAllForMail = True
@@ -179,8 +179,8 @@ Public Class CMailAttachments
 
       'Mail attachment is identified
       oCmd.CommandText = "DELETE FROM MailAttachments WHERE MSG_ID = ? AND NOT MATC_ID IN (?)"
-      oCmd.Parameters.Add("MSG_ID", oCmd.GetAdoType(adBigInt)).Value = ID
-      oCmd.Parameters.Add("MATC_ID", oCmd.GetAdoType(adVarChar)).Value = strAtt
+      oCmd.Parameters.Add("MSG_ID", oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = ID
+      oCmd.Parameters.Add("MATC_ID", oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = strAtt
       oCmd.ExecuteNonQuery()
 
       DeleteOldAttachments = True
@@ -211,7 +211,7 @@ Public Class CMailAttachments
 
       'Mail attachment is identified
       oCmd.CommandText = "DELETE FROM MailAttachments WHERE MSG_ID=?"
-      oCmd.Parameters.Add("MSG_ID", oCmd.GetAdoType(adBigInt)).Value = MSGID
+      oCmd.Parameters.Add("MSG_ID", oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = MSGID
       oCmd.ExecuteNonQuery()
 
 	  DeleteByMSGID = True
@@ -238,7 +238,7 @@ Public Class CMailAttachments
 
       'Mail attachment is identified
       oCmd.CommandText = "SELECT * FROM MailAttachments WHERE MSG_ID=?"
-      oCmd.Parameters.Add("MSG_ID", oCmd.GetAdoType(adBigInt)).Value = oMSG_ID
+      oCmd.Parameters.Add("MSG_ID", oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oMSG_ID
       oRS = oCmd.ExecuteReader
 
       'Empty the collection; reset flags
@@ -271,7 +271,7 @@ Public Class CMailAttachments
 
       'Mail attachment is identified
       oCmd.CommandText = "SELECT * FROM MailAttachments WHERE MSG_ID=?"
-      oCmd.Parameters.Add("MSG_ID", oCmd.GetAdoType(adBigInt)).Value = oMSG_ID
+      oCmd.Parameters.Add("MSG_ID", oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oMSG_ID
       oRS = oCmd.ExecuteReader
 
       'Empty the collection; reset flags
@@ -305,7 +305,7 @@ Public Class CMailAttachments
 
       'Mail attachment is identified
       oCmd.CommandText = "SELECT * FROM MailAttachments WHERE MSG_ID=?"
-      oCmd.Parameters.Add("MSG_ID", oCmd.GetAdoType(adBigInt)).Value = oMSG_ID
+      oCmd.Parameters.Add("MSG_ID", oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oMSG_ID
       oRS = oCmd.ExecuteReader
 
       'Empty the collection; reset flags

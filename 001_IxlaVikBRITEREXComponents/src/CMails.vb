@@ -86,7 +86,7 @@ Public Class CMails
             oCommand.CommandText = "SELECT * FROM MailMessages " & _
                                    "WHERE MSG_ID=?"
 
-            oCommand.Parameters.Add("ID", oCommand.GetAdoType(ADO_RESOURCES.adBigInt)).Value = oMSG
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oMSG
 
             oReader = oCommand.ExecuteReader
 
@@ -176,36 +176,36 @@ Public Class CMails
             ' Parameters bind to the question marks by position, not by name, so their order must
             ' follow the 25 columns listed above. A new column needs its parameter at the same
             ' place in both lists.
-            iCommand.Parameters.Add("FolderID", iCommand.GetAdoType(ADO_RESOURCES.adBigInt)).Value = oMSG.FolderID
-            iCommand.Parameters.Add("Subject", iCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.Subject
+            iCommand.Parameters.Add("FolderID", iCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oMSG.FolderID
+            iCommand.Parameters.Add("Subject", iCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.Subject
             ' ASCIIEncoding turns every character above code 127 into "?", so the stored message
             ' bytes hold ASCII text only. PlainText is built from the original string, not from
             ' these bytes.
-            iCommand.Parameters.Add("Message", iCommand.GetAdoType(ADO_RESOURCES.adLongVarBinary)).Value = B.GetBytes(oMSG.Message)
+            iCommand.Parameters.Add("Message", iCommand.GetAdoType(AMFADOType.briterexLongVarBinary)).Value = B.GetBytes(oMSG.Message)
             ' PlainText is the message with every tag removed, e.g. "<p>Hi <b>there</b></p>"
             ' becomes "Hi there". A lone "<" with no closing ">" is kept.
-            iCommand.Parameters.Add("PlainText", iCommand.GetAdoType(ADO_RESOURCES.adLongVarChar)).Value = Regex.Replace(oMSG.Message, "<[\/\!]*?[^<>]*?>", "", RegexOptions.IgnoreCase)
-            iCommand.Parameters.Add("EmailFrom", iCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.EmailFrom
-            iCommand.Parameters.Add("EmailTo", iCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.EmailTo
-            iCommand.Parameters.Add("CC", iCommand.GetAdoType(ADO_RESOURCES.adLongVarChar)).Value = oMSG.CC
-            iCommand.Parameters.Add("BCC", iCommand.GetAdoType(ADO_RESOURCES.adLongVarChar)).Value = oMSG.BCC
-            iCommand.Parameters.Add("ReplyTo", iCommand.GetAdoType(ADO_RESOURCES.adLongVarChar)).Value = oMSG.ReplyTo
-            iCommand.Parameters.Add("DeliveredTo", iCommand.GetAdoType(ADO_RESOURCES.adLongVarChar)).Value = oMSG.DeliveredTo
-            iCommand.Parameters.Add("SendingDate", iCommand.GetAdoType(ADO_RESOURCES.adDate)).Value = oMSG.SendingDate
-            iCommand.Parameters.Add("MessageID", iCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.MessageID
-            iCommand.Parameters.Add("Content_Type", iCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.Content_Type
-            iCommand.Parameters.Add("Content_TransferEncoding", iCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.Content_TransferEncoding
-            iCommand.Parameters.Add("Content_Charset", iCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.Content_Charset
-            iCommand.Parameters.Add("Boundary", iCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.Boundary
-            iCommand.Parameters.Add("ReceiveDate", iCommand.GetAdoType(ADO_RESOURCES.adDate)).Value = oMSG.ReceiveDate
-            iCommand.Parameters.Add("ScheduleStatus", iCommand.GetAdoType(ADO_RESOURCES.adInteger)).Value = oMSG.ScheduleStatus
-            iCommand.Parameters.Add("ScheduleSubject", iCommand.GetAdoType(ADO_RESOURCES.adLongVarChar)).Value = oMSG.ScheduleSubject
-            iCommand.Parameters.Add("ScheduleRequired", iCommand.GetAdoType(ADO_RESOURCES.adLongVarChar)).Value = oMSG.ScheduleRequired
-            iCommand.Parameters.Add("ScheduleWhen", iCommand.GetAdoType(ADO_RESOURCES.adLongVarChar)).Value = oMSG.ScheduleWhen
-            iCommand.Parameters.Add("ScheduleLocation", iCommand.GetAdoType(ADO_RESOURCES.adLongVarChar)).Value = oMSG.ScheduleLocation
-            iCommand.Parameters.Add("ScheduleMode", iCommand.GetAdoType(ADO_RESOURCES.adBigInt)).Value = oMSG.ScheduleMode
-            iCommand.Parameters.Add("Priority", iCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.Priority
-            iCommand.Parameters.Add("Other", iCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.Other
+            iCommand.Parameters.Add("PlainText", iCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = Regex.Replace(oMSG.Message, "<[\/\!]*?[^<>]*?>", "", RegexOptions.IgnoreCase)
+            iCommand.Parameters.Add("EmailFrom", iCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.EmailFrom
+            iCommand.Parameters.Add("EmailTo", iCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.EmailTo
+            iCommand.Parameters.Add("CC", iCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oMSG.CC
+            iCommand.Parameters.Add("BCC", iCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oMSG.BCC
+            iCommand.Parameters.Add("ReplyTo", iCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oMSG.ReplyTo
+            iCommand.Parameters.Add("DeliveredTo", iCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oMSG.DeliveredTo
+            iCommand.Parameters.Add("SendingDate", iCommand.GetAdoType(AMFADOType.briterexDate)).Value = oMSG.SendingDate
+            iCommand.Parameters.Add("MessageID", iCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.MessageID
+            iCommand.Parameters.Add("Content_Type", iCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.Content_Type
+            iCommand.Parameters.Add("Content_TransferEncoding", iCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.Content_TransferEncoding
+            iCommand.Parameters.Add("Content_Charset", iCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.Content_Charset
+            iCommand.Parameters.Add("Boundary", iCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.Boundary
+            iCommand.Parameters.Add("ReceiveDate", iCommand.GetAdoType(AMFADOType.briterexDate)).Value = oMSG.ReceiveDate
+            iCommand.Parameters.Add("ScheduleStatus", iCommand.GetAdoType(AMFADOType.briterexInteger)).Value = oMSG.ScheduleStatus
+            iCommand.Parameters.Add("ScheduleSubject", iCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oMSG.ScheduleSubject
+            iCommand.Parameters.Add("ScheduleRequired", iCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oMSG.ScheduleRequired
+            iCommand.Parameters.Add("ScheduleWhen", iCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oMSG.ScheduleWhen
+            iCommand.Parameters.Add("ScheduleLocation", iCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oMSG.ScheduleLocation
+            iCommand.Parameters.Add("ScheduleMode", iCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oMSG.ScheduleMode
+            iCommand.Parameters.Add("Priority", iCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.Priority
+            iCommand.Parameters.Add("Other", iCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.Other
             iCommand.ExecuteNonQuery()
 
             'Clears all the parameters added to the Parameters collection.
@@ -294,34 +294,34 @@ Public Class CMails
                     "MSG_Other=? " & _
                     "WHERE MSG_ID=?"
 
-            oCommand.Parameters.Add("FolderID", oCommand.GetAdoType(ADO_RESOURCES.adInteger)).Value = oMSG.FolderID
-            oCommand.Parameters.Add("Subject", oCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.Subject
-            oCommand.Parameters.Add("Message", oCommand.GetAdoType(ADO_RESOURCES.adBinary)).Value = B.GetBytes(oMSG.Message)
-            oCommand.Parameters.Add("PlainText", oCommand.GetAdoType(ADO_RESOURCES.adLongVarChar)).Value = Regex.Replace(oMSG.Message, "<[\/\!]*?[^<>]*?>", "", RegexOptions.IgnoreCase)
-            oCommand.Parameters.Add("EmailFrom", oCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.EmailFrom
-            oCommand.Parameters.Add("EmailTo", oCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.EmailTo
-            oCommand.Parameters.Add("CC", oCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.CC
-            oCommand.Parameters.Add("BCC", oCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.BCC
-            oCommand.Parameters.Add("ReplyTo", oCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.ReplyTo
-            oCommand.Parameters.Add("DeliveredTo", oCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.DeliveredTo
-            oCommand.Parameters.Add("SendingDate", oCommand.GetAdoType(ADO_RESOURCES.adDate)).Value = oMSG.SendingDate
-            oCommand.Parameters.Add("MessageID", oCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.MessageID
-            oCommand.Parameters.Add("Content_Type", oCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.Content_Type
-            oCommand.Parameters.Add("Content_TransferEncoding", oCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.Content_TransferEncoding
-            oCommand.Parameters.Add("Content_Charset", oCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.Content_Charset
-            oCommand.Parameters.Add("Boundary", oCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.Boundary
-            oCommand.Parameters.Add("ReceiveDate", oCommand.GetAdoType(ADO_RESOURCES.adDate)).Value = oMSG.ReceiveDate
-            oCommand.Parameters.Add("ScheduleStatus", oCommand.GetAdoType(ADO_RESOURCES.adBigInt)).Value = oMSG.ScheduleStatus
-            oCommand.Parameters.Add("ScheduleSubject", oCommand.GetAdoType(ADO_RESOURCES.adLongVarChar)).Value = oMSG.ScheduleSubject
-            oCommand.Parameters.Add("ScheduleRequired", oCommand.GetAdoType(ADO_RESOURCES.adLongVarChar)).Value = oMSG.ScheduleRequired
-            oCommand.Parameters.Add("ScheduleWhen", oCommand.GetAdoType(ADO_RESOURCES.adLongVarChar)).Value = oMSG.ScheduleWhen
-            oCommand.Parameters.Add("ScheduleLocation", oCommand.GetAdoType(ADO_RESOURCES.adLongVarChar)).Value = oMSG.ScheduleLocation
-            oCommand.Parameters.Add("ScheduleMode", oCommand.GetAdoType(ADO_RESOURCES.adBigInt)).Value = oMSG.ScheduleMode
-            oCommand.Parameters.Add("Priority", oCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.Priority
-            oCommand.Parameters.Add("Other", oCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = oMSG.Other
+            oCommand.Parameters.Add("FolderID", oCommand.GetAdoType(AMFADOType.briterexInteger)).Value = oMSG.FolderID
+            oCommand.Parameters.Add("Subject", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.Subject
+            oCommand.Parameters.Add("Message", oCommand.GetAdoType(AMFADOType.briterexBinary)).Value = B.GetBytes(oMSG.Message)
+            oCommand.Parameters.Add("PlainText", oCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = Regex.Replace(oMSG.Message, "<[\/\!]*?[^<>]*?>", "", RegexOptions.IgnoreCase)
+            oCommand.Parameters.Add("EmailFrom", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.EmailFrom
+            oCommand.Parameters.Add("EmailTo", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.EmailTo
+            oCommand.Parameters.Add("CC", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.CC
+            oCommand.Parameters.Add("BCC", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.BCC
+            oCommand.Parameters.Add("ReplyTo", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.ReplyTo
+            oCommand.Parameters.Add("DeliveredTo", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.DeliveredTo
+            oCommand.Parameters.Add("SendingDate", oCommand.GetAdoType(AMFADOType.briterexDate)).Value = oMSG.SendingDate
+            oCommand.Parameters.Add("MessageID", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.MessageID
+            oCommand.Parameters.Add("Content_Type", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.Content_Type
+            oCommand.Parameters.Add("Content_TransferEncoding", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.Content_TransferEncoding
+            oCommand.Parameters.Add("Content_Charset", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.Content_Charset
+            oCommand.Parameters.Add("Boundary", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.Boundary
+            oCommand.Parameters.Add("ReceiveDate", oCommand.GetAdoType(AMFADOType.briterexDate)).Value = oMSG.ReceiveDate
+            oCommand.Parameters.Add("ScheduleStatus", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oMSG.ScheduleStatus
+            oCommand.Parameters.Add("ScheduleSubject", oCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oMSG.ScheduleSubject
+            oCommand.Parameters.Add("ScheduleRequired", oCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oMSG.ScheduleRequired
+            oCommand.Parameters.Add("ScheduleWhen", oCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oMSG.ScheduleWhen
+            oCommand.Parameters.Add("ScheduleLocation", oCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oMSG.ScheduleLocation
+            oCommand.Parameters.Add("ScheduleMode", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oMSG.ScheduleMode
+            oCommand.Parameters.Add("Priority", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.Priority
+            oCommand.Parameters.Add("Other", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.Other
             ' ID is added last because MSG_ID=? is the last placeholder. The other 25 follow the
             ' order of the SET list.
-            oCommand.Parameters.Add("ID", oCommand.GetAdoType(ADO_RESOURCES.adBigInt)).Value = oMSG.ID
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oMSG.ID
             oCommand.CommandType = CommandType.Text
             oCommand.ExecuteNonQuery()
 
@@ -368,8 +368,8 @@ Public Class CMails
             'Updates the values to the table.
             oCommand.CommandText = "UPDATE MailMessages SET MSG_Other=? WHERE MSG_ID=?"
 
-            oCommand.Parameters.Add("Other", oCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = strOther
-            oCommand.Parameters.Add("ID", oCommand.GetAdoType(ADO_RESOURCES.adBigInt)).Value = nID
+            oCommand.Parameters.Add("Other", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = strOther
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = nID
 
             oCommand.CommandType = CommandType.Text
             oCommand.ExecuteNonQuery()
@@ -419,7 +419,7 @@ Public Class CMails
             oCommand.CommandText = "DELETE FROM MailMessages " & _
                                    "WHERE MSG_ID=?"
 
-            oCommand.Parameters.Add("ID", oCommand.GetAdoType(ADO_RESOURCES.adBigInt)).Value = MSGID
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = MSGID
             oCommand.ExecuteNonQuery()
 
             TransactionObject.Commit()
@@ -480,8 +480,8 @@ Public Class CMails
                     "MSG_FolderID=? " & _
                     "WHERE MSG_ID=?"
 
-            oCommand.Parameters.Add("FolderID", oCommand.GetAdoType(ADO_RESOURCES.adBigInt)).Value = FolderID
-            oCommand.Parameters.Add("ID", oCommand.GetAdoType(ADO_RESOURCES.adBigInt)).Value = MSGID
+            oCommand.Parameters.Add("FolderID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = FolderID
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = MSGID
 
             oCommand.ExecuteNonQuery()
 
@@ -649,7 +649,7 @@ Public Class CMails
 
             ' Binding is positional, as in Load. The name "MSG_FolderID" plays no part in
             ' matching.
-            oCommand.Parameters.Add("MSG_FolderID", oCommand.GetAdoType(ADO_RESOURCES.adBigInt)).Value = oFolder_ID
+            oCommand.Parameters.Add("MSG_FolderID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oFolder_ID
 
             oReader = oCommand.ExecuteReader
 
@@ -705,7 +705,7 @@ Public Class CMails
 
             ' Only the first 254 characters of the header are compared. Shorter headers go through
             ' unchanged, and Nothing becomes an empty string.
-            oCommand.Parameters.Add("MSG_BOUNDARY", oCommand.GetAdoType(ADO_RESOURCES.adVarChar)).Value = Left(strHeader, 254)
+            oCommand.Parameters.Add("MSG_BOUNDARY", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = Left(strHeader, 254)
 
             oReader = oCommand.ExecuteReader
 
@@ -768,8 +768,8 @@ Public Class CMails
 
             ' This writes one column without a transaction, so it commits as soon as the statement
             ' runs. The caller sets oMSG.FolderID to the target folder before calling.
-            oCommand.Parameters.Add("FolderID", oCommand.GetAdoType(ADO_RESOURCES.adInteger)).Value = oMSG.FolderID
-            oCommand.Parameters.Add("ID", oCommand.GetAdoType(ADO_RESOURCES.adBigInt)).Value = oMSG.ID
+            oCommand.Parameters.Add("FolderID", oCommand.GetAdoType(AMFADOType.briterexInteger)).Value = oMSG.FolderID
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oMSG.ID
 
             oCommand.ExecuteNonQuery()
 
@@ -816,8 +816,8 @@ Public Class CMails
 
             ' Only MSG_ScheduleStatus of oMSG.ID is written, from the value already set on oMSG.
             ' No transaction is used, and the function returns 0.
-            oCommand.Parameters.Add("ScheduleStatus", oCommand.GetAdoType(ADO_RESOURCES.adInteger)).Value = oMSG.ScheduleStatus
-            oCommand.Parameters.Add("ID", oCommand.GetAdoType(ADO_RESOURCES.adBigInt)).Value = oMSG.ID
+            oCommand.Parameters.Add("ScheduleStatus", oCommand.GetAdoType(AMFADOType.briterexInteger)).Value = oMSG.ScheduleStatus
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oMSG.ID
 
             oCommand.ExecuteNonQuery()
 

@@ -32,7 +32,7 @@ Public Class CPhoneLogs
             oPhoneLog = Nothing
             oCommand.Connection = m_Session.Connect2Database()
             oCommand.CommandText = "SELECT * FROM PhoneLogs WHERE PL_ID=?"
-            oCommand.Parameters.Add("NTF_ID", oCommand.GetAdoType(AMFADO.adBigInt)).Value = PhoneLogID
+            oCommand.Parameters.Add("NTF_ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = PhoneLogID
 
             oRecordSet = oCommand.ExecuteReader()
 
@@ -75,13 +75,13 @@ Public Class CPhoneLogs
                 "VALUES(?, ? , ?, ?, ?, ?, ?)"
             ' Here we assign respective CommandText parameters to 
             ' values from the particular Phone Log object.
-            oCommand.Parameters.Add("ContactID", oCommand.GetAdoType(AMFADO.adBigInt)).Value = oPL.ContactID
-            oCommand.Parameters.Add("PhoneNumber", oCommand.GetAdoType(AMFADO.adVarChar)).Value = oPL.PhoneNumber
-            oCommand.Parameters.Add("RecordDate", oCommand.GetAdoType(AMFADO.adDate)).Value = oPL.RecordDate
-            oCommand.Parameters.Add("Subject", oCommand.GetAdoType(AMFADO.adVarChar)).Value = oPL.Subject
-            oCommand.Parameters.Add("Notes", oCommand.GetAdoType(AMFADO.adVarChar)).Value = oPL.Notes
-            oCommand.Parameters.Add("Direction", oCommand.GetAdoType(AMFADO.adInteger)).Value = oPL.Direction
-            oCommand.Parameters.Add("DateLastUpdate", oCommand.GetAdoType(AMFADO.adDate)).Value = oPL.DateLastUpdate
+            oCommand.Parameters.Add("ContactID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oPL.ContactID
+            oCommand.Parameters.Add("PhoneNumber", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oPL.PhoneNumber
+            oCommand.Parameters.Add("RecordDate", oCommand.GetAdoType(AMFADOType.briterexDate)).Value = oPL.RecordDate
+            oCommand.Parameters.Add("Subject", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oPL.Subject
+            oCommand.Parameters.Add("Notes", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oPL.Notes
+            oCommand.Parameters.Add("Direction", oCommand.GetAdoType(AMFADOType.briterexInteger)).Value = oPL.Direction
+            oCommand.Parameters.Add("DateLastUpdate", oCommand.GetAdoType(AMFADOType.briterexDate)).Value = oPL.DateLastUpdate
             ' Execute command.
             oCommand.ExecuteNonQuery()
             ' Clear Parameters collection.
@@ -119,14 +119,14 @@ Public Class CPhoneLogs
             oCommand.CommandText = "UPDATE PhoneLogs SET PL_ContactID=?, PL_PhoneNumber=?, " & _
                                    "PL_RecordDate=?, PL_Subject=?, PL_Notes=?, PL_Direction=?, " & _
                                    "PL_DateLastUpdate=? WHERE PL_ID=?"
-            oCommand.Parameters.Add("ContactID", oCommand.GetAdoType(AMFADO.adBigInt)).Value = oPL.ContactID
-            oCommand.Parameters.Add("PhoneNumber", oCommand.GetAdoType(AMFADO.adVarChar)).Value = oPL.PhoneNumber
-            oCommand.Parameters.Add("RecordDate", oCommand.GetAdoType(AMFADO.adDate)).Value = oPL.RecordDate
-            oCommand.Parameters.Add("Subject", oCommand.GetAdoType(AMFADO.adVarChar)).Value = oPL.Subject
-            oCommand.Parameters.Add("Notes", oCommand.GetAdoType(AMFADO.adVarChar)).Value = oPL.Notes
-            oCommand.Parameters.Add("Direction", oCommand.GetAdoType(AMFADO.adInteger)).Value = oPL.Direction
-            oCommand.Parameters.Add("DateLastUpdate", oCommand.GetAdoType(AMFADO.adDate)).Value = oPL.DateLastUpdate
-            oCommand.Parameters.Add("PL_ID", oCommand.GetAdoType(AMFADO.adBigInt)).Value = oPL.ID
+            oCommand.Parameters.Add("ContactID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oPL.ContactID
+            oCommand.Parameters.Add("PhoneNumber", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oPL.PhoneNumber
+            oCommand.Parameters.Add("RecordDate", oCommand.GetAdoType(AMFADOType.briterexDate)).Value = oPL.RecordDate
+            oCommand.Parameters.Add("Subject", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oPL.Subject
+            oCommand.Parameters.Add("Notes", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oPL.Notes
+            oCommand.Parameters.Add("Direction", oCommand.GetAdoType(AMFADOType.briterexInteger)).Value = oPL.Direction
+            oCommand.Parameters.Add("DateLastUpdate", oCommand.GetAdoType(AMFADOType.briterexDate)).Value = oPL.DateLastUpdate
+            oCommand.Parameters.Add("PL_ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oPL.ID
             ' Execute Command.
             oCommand.ExecuteNonQuery()
             ' Reset Flags.
@@ -153,7 +153,7 @@ Public Class CPhoneLogs
             End If
             oCommand.Connection = m_Session.Connect2Database()
             oCommand.CommandText = "DELETE FROM PhoneLogs WHERE PL_ID=?"
-            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADO.adBigInt)).Value = PhoneLogID
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = PhoneLogID
             oCommand.ExecuteNonQuery()
         Catch ex
             Throw New Exception("CPhoneLogs Delete: " & ex.Message)
@@ -225,7 +225,7 @@ Public Class CPhoneLogs
             strSQL = ""
             If directionFlag = True Then
                 strSQL &= " WHERE PL_DIRECTION=?"
-                oCommand.Parameters.Add("DIRECTION", oCommand.GetAdoType(AMFADO.adInteger)).Value = direction
+                oCommand.Parameters.Add("DIRECTION", oCommand.GetAdoType(AMFADOType.briterexInteger)).Value = direction
             End If
             If dateBeforeFlag = True Then
                 If strSQL = "" Then
@@ -233,7 +233,7 @@ Public Class CPhoneLogs
                 Else
                     strSQL &= " And PL_RecordDate<?"
                 End If
-                oCommand.Parameters.Add("beforDate", oCommand.GetAdoType(AMFADO.adDBDate)).Value = DateAdd(DateInterval.Day, 1, dateBefore)
+                oCommand.Parameters.Add("beforDate", oCommand.GetAdoType(AMFADOType.briterexDBDate)).Value = DateAdd(DateInterval.Day, 1, dateBefore)
             End If
             If dateAfterFlag = True Then
                 If strSQL = "" Then
@@ -241,7 +241,7 @@ Public Class CPhoneLogs
                 Else
                     strSQL &= " And PL_RecordDate>=?"
                 End If
-                oCommand.Parameters.Add("AfterDate", oCommand.GetAdoType(AMFADO.adDBDate)).Value = dateAfter
+                oCommand.Parameters.Add("AfterDate", oCommand.GetAdoType(AMFADOType.briterexDBDate)).Value = dateAfter
             End If
 
             strSQL = "SELECT * FROM PhoneLogs " & strSQL

@@ -106,7 +106,7 @@ Public Class CRecurrences
 
 
     ' Adds a new recurrence to the Recurrences table with the given command and returns its Recurrence ID
-    Public Function Add(ByRef oRC As CRecurrence, ByVal oCommand) As Long
+    Public Function Add(ByRef oRC As CRecurrence, ByVal oCommand As CAMFADO.Command) As Long
 
         Try
             If m_Session.IsDataViewer Then
@@ -182,7 +182,7 @@ Public Class CRecurrences
     ''' Like the command overload of Add, this uses the caller's command and connection as given
     ''' and clears any parameters already on it.
     ''' </summary>
-    Public Sub Update(ByRef oRC As CRecurrence, ByVal oCommand)
+    Public Sub Update(ByRef oRC As CRecurrence, ByVal oCommand As CAMFADO.Command)
 
         Try
             If m_Session.IsDataViewer Then
@@ -237,7 +237,7 @@ Public Class CRecurrences
     ''' Uses the caller's command and connection as given. Its parameters are cleared before the
     ''' single ID is bound.
     ''' </summary>
-    Public Function Delete(ByVal RecurrenceID As Long, ByVal oCommand)
+    Public Function Delete(ByVal RecurrenceID As Long, ByVal oCommand As CAMFADO.Command)
         Try
             If m_Session.IsDataViewer Then
                 MsgBox("You don't have rights to insert/edit data", MsgBoxStyle.Exclamation Or MsgBoxStyle.OkOnly, "BRITEREX Daily Planner and PIM")

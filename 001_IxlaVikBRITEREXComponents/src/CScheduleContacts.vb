@@ -207,7 +207,7 @@ Public Class CScheduleContacts
 
             'begin transaction
             tran = Cnx.BeginTransaction()
-            Command.rec = Cnx.CreateCommand
+            Command.InnerCommand = Cnx.CreateCommand
             Command.Connection = Cnx
             Command.Transaction = tran
 
@@ -241,7 +241,7 @@ Public Class CScheduleContacts
 
             'begin transaction
             tran = Cnx.BeginTransaction()
-            Command.rec = Cnx.CreateCommand
+            Command.InnerCommand = Cnx.CreateCommand
             Command.Connection = Cnx
             Command.Transaction = tran
 

@@ -111,10 +111,10 @@ Public Class CSession
     Public Function Connect2Database() As Object
         Try
             Dim objDB As New CAMFADO.Connection(m_AdoMode, m_AdoCacheMode)
-            objDB.Conn.Close()
-            objDB.Conn.ConnectionString = m_ConnectionString
-            objDB.Conn.Open()
-            Connect2Database = objDB.Conn
+            objDB.InnerConnection.Close()
+            objDB.InnerConnection.ConnectionString = m_ConnectionString
+            objDB.InnerConnection.Open()
+            Connect2Database = objDB.InnerConnection
         Catch ex As Exception
             Connect2Database = Nothing
         End Try
@@ -152,10 +152,10 @@ Public Class CSession
                 'Connect to Access Database
                 m_ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + DatabaseName + ";User ID=Admin" & IIf(Password <> "", ";" + "Jet OLEDB:Database Password=" + Password, "")
             End If
-            objDB.Conn.close()
-            objDB.Conn.ConnectionString = m_ConnectionString
-            objDB.Conn.Open()
-            Connect2Database = objDB.Conn
+            objDB.InnerConnection.close()
+            objDB.InnerConnection.ConnectionString = m_ConnectionString
+            objDB.InnerConnection.Open()
+            Connect2Database = objDB.InnerConnection
         Catch ex As Exception
             Throw New Exception("CSession Connect2Database: " + ex.Message)
         End Try
@@ -167,9 +167,9 @@ Public Class CSession
     Public Function Connect2Database(ByRef ConnectionString As String) As Object
         Try
             Dim objDB As New CAMFADO.Connection(m_AdoMode)
-            objDB.Conn.ConnectionString = ConnectionString
-            objDB.Conn.Open()
-            Connect2Database = objDB.Conn
+            objDB.InnerConnection.ConnectionString = ConnectionString
+            objDB.InnerConnection.Open()
+            Connect2Database = objDB.InnerConnection
         Catch ex As Exception
             Throw New Exception("CSession Connect2DatabaseCS: " + ex.Message)
         End Try
@@ -496,7 +496,7 @@ Public Class CSession
                         ' block is swallowed, and the event stays added.
                         oconn = oSession.Connect2Database()
                         otr = oconn.BeginTransaction()
-                        ocm.Cmd = oconn.CreateCommand()
+                        ocm.InnerCommand = oconn.CreateCommand()
                         ocm.Connection = oconn
                         ocm.Transaction = otr
                         sql = "insert into ViewedEvents values(? ,?, ?)"
@@ -518,7 +518,7 @@ Public Class CSession
                                 Dim otr1 As Object
                                 ocn1 = oSession.Connect2Database()
                                 otr1 = ocn1.BeginTransaction()
-                                ocm1.Cmd = ocn1.CreateCommand()
+                                ocm1.InnerCommand = ocn1.CreateCommand()
                                 ocm1.Connection = ocn1
                                 ocm1.Transaction = otr1
 
@@ -588,7 +588,7 @@ Public Class CSession
                             Dim otr As Object
                             oconn = oSession.Connect2Database()
                             otr = oconn.BeginTransaction()
-                            ocm.Cmd = oconn.CreateCommand()
+                            ocm.InnerCommand = oconn.CreateCommand()
                             ocm.Connection = oconn
                             ocm.Transaction = otr
                             sql = "insert into ViewedAlarms values(? ,?, ?)"

@@ -207,7 +207,7 @@ Inherits CAMFCollection
 				.CommandText = "SELECT * FROM lstTaskStatus WHERE TS_Name=?"
 				' The name is passed as a positional parameter to fill the ? placeholder, so its
 				' text is never placed in the SQL string.
-				.Parameters.Add("Name", .GetAdoType(ADODB.DataTypeEnum.adVarChar)).Value = lngStatus
+				.Parameters.Add("Name", .GetAdoType(AMFADOType.briterexVarChar)).Value = lngStatus
 				Dim RSTags As Object = .ExecuteReader()
 
 				If RSTags.Read() Then
@@ -461,11 +461,11 @@ Inherits CAMFCollection
 
 				' The insert and the identity query share one command built on Conn, which keeps
 				' both statements on the same connection.
-				.cmd = Conn.CreateCommand()
+				.InnerCommand = Conn.CreateCommand()
 				.Connection = Conn
 				.CommandText = "INSERT INTO lstCountries (COU_Name) VALUES (?)"
 				.Parameters.Clear()
-				.Parameters.Add("Name", .GetAdoType(ADODB.DataTypeEnum.adVarChar)).Value = oTag.Text
+				.Parameters.Add("Name", .GetAdoType(AMFADOType.briterexVarChar)).Value = oTag.Text
 				.ExecuteNonQuery()
 
 				' The SELECT has no placeholder, so the Name parameter from the insert is removed
@@ -494,11 +494,11 @@ Inherits CAMFCollection
 			Try
 				Dim Conn As Object = m_Session.Connect2Database()
 
-				.cmd = Conn.CreateCommand()
+				.InnerCommand = Conn.CreateCommand()
 				.Connection = Conn
 				.CommandText = "INSERT INTO lstStates (ST_Name) VALUES (?)"
 				.Parameters.Clear()
-				.Parameters.Add("Name", .GetAdoType(ADODB.DataTypeEnum.adVarChar)).Value = oTag.Text
+				.Parameters.Add("Name", .GetAdoType(AMFADOType.briterexVarChar)).Value = oTag.Text
 				.ExecuteNonQuery()
 
 				.Parameters.Clear()

@@ -96,7 +96,7 @@ Partial Public Class CTasks
         Try
             oConnection = m_Session.Connect2Database
             oTransaction = oConnection.BeginTransaction
-            cmdCommand.Adocmd = oConnection.CreateCommand
+            cmdCommand.InnerCommand = oConnection.CreateCommand
 
             cmdCommand.Connection = oConnection
             cmdCommand.Transaction = oTransaction
@@ -190,7 +190,7 @@ Partial Public Class CTasks
         Try
             oConnection = m_Session.Connect2Database
             oTransaction = oConnection.BeginTransaction
-            cmdCommand.Adocmd = oConnection.CreateCommand
+            cmdCommand.InnerCommand = oConnection.CreateCommand
 
             cmdCommand.Connection = oConnection
             cmdCommand.Transaction = oTransaction
@@ -274,7 +274,7 @@ Partial Public Class CTasks
         Try
             oConnection = m_Session.Connect2Database
             oTransaction = oConnection.BeginTransaction
-            cmdCommand.Adocmd = oConnection.CreateCommand
+            cmdCommand.InnerCommand = oConnection.CreateCommand
 
             cmdCommand.Connection = oConnection
             cmdCommand.Transaction = oTransaction
@@ -386,7 +386,7 @@ Partial Public Class CTasks
         Try
             oConnection = m_Session.Connect2Database
             oTransaction = oConnection.BeginTransaction
-            cmdCommand.Adocmd = oConnection.CreateCommand
+            cmdCommand.InnerCommand = oConnection.CreateCommand
 
             cmdCommand.Connection = oConnection
             cmdCommand.Transaction = oTransaction

@@ -72,7 +72,7 @@ Public Class CUsers
                 .CommandText = "SELECT * FROM Users WHERE USR_ID=?"
 
                 ' Assign parameter values and types
-                .Parameters.Add("ID", .GetAdoType(adoBigInt)).Value = UserID
+                .Parameters.Add("ID", .GetAdoType(AMFADOType.briterexBigInt)).Value = UserID
 
                 ' Execute and initialize results
                 objRS = .ExecuteReader
@@ -119,13 +119,13 @@ Public Class CUsers
 
             ' Setup SQL statements with the corresponding ADO data formats for each parameter
             cmd.CommandText = "INSERT INTO Users(USR_Name, USR_Password, USR_FullName, USR_Rights, USR_Email, USR_DateLastUpdated, USR_CreationDate) VALUES(?, ? , ?, ?, ?, ?, ?)"
-            cmd.Parameters.Add("Name", cmd.GetAdoType(adoVarChar)).Value = oUser.Name
-            cmd.Parameters.Add("Password", cmd.GetAdoType(adoVarChar)).Value = oUser.Password
-            cmd.Parameters.Add("FullName", cmd.GetAdoType(adoVarChar)).Value = oUser.FullName
-            cmd.Parameters.Add("Rights", cmd.GetAdoType(adoInteger)).Value = oUser.Rights
-            cmd.Parameters.Add("Email", cmd.GetAdoType(adoVarChar)).Value = oUser.Email
-            cmd.Parameters.Add("LastUpdate", cmd.GetAdoType(adoDate)).Value = Now()
-            cmd.Parameters.Add("CreationDate", cmd.GetAdoType(adoDate)).Value = oUser.CreationDate
+            cmd.Parameters.Add("Name", cmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oUser.Name
+            cmd.Parameters.Add("Password", cmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oUser.Password
+            cmd.Parameters.Add("FullName", cmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oUser.FullName
+            cmd.Parameters.Add("Rights", cmd.GetAdoType(AMFADOType.briterexInteger)).Value = oUser.Rights
+            cmd.Parameters.Add("Email", cmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oUser.Email
+            cmd.Parameters.Add("LastUpdate", cmd.GetAdoType(AMFADOType.briterexDate)).Value = Now()
+            cmd.Parameters.Add("CreationDate", cmd.GetAdoType(AMFADOType.briterexDate)).Value = oUser.CreationDate
 
             cmd.ExecuteNonQuery()
 
@@ -169,13 +169,13 @@ Public Class CUsers
             ' Setup SQL statements with the corresponding ADO data formats for each parameter
             cmd.CommandText = "UPDATE Users SET USR_Name=?, USR_Password=?, USR_FullName=?, USR_Rights=?, USR_Email=?, USR_DateLastUpdated=? WHERE USR_ID=?"
             ' Assign parameters for our SQL statement
-            cmd.Parameters.Add("Name", cmd.GetAdoType(adoVarChar)).Value = oUser.Name
-            cmd.Parameters.Add("Password", cmd.GetAdoType(adoVarChar)).Value = oUser.Password
-            cmd.Parameters.Add("FullName", cmd.GetAdoType(adoVarChar)).Value = oUser.FullName
-            cmd.Parameters.Add("Rights", cmd.GetAdoType(adoInteger)).Value = oUser.Rights
-            cmd.Parameters.Add("Email", cmd.GetAdoType(adoVarChar)).Value = oUser.Email
-            cmd.Parameters.Add("LastUpdate", cmd.GetAdoType(adoDate)).Value = Now()
-            cmd.Parameters.Add("ID", cmd.GetAdoType(adoBigInt)).Value = oUser.ID
+            cmd.Parameters.Add("Name", cmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oUser.Name
+            cmd.Parameters.Add("Password", cmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oUser.Password
+            cmd.Parameters.Add("FullName", cmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oUser.FullName
+            cmd.Parameters.Add("Rights", cmd.GetAdoType(AMFADOType.briterexInteger)).Value = oUser.Rights
+            cmd.Parameters.Add("Email", cmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oUser.Email
+            cmd.Parameters.Add("LastUpdate", cmd.GetAdoType(AMFADOType.briterexDate)).Value = Now()
+            cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oUser.ID
 
             ' Execute
             cmd.ExecuteNonQuery()
@@ -210,7 +210,7 @@ Public Class CUsers
                 ' Assign the current connection
                 .Connection = m_Session.Connect2Database
                 .CommandText = "DELETE FROM Users WHERE USR_ID=?"
-                .Parameters.Add("ID", cmd.GetAdoType(adoBigInt)).Value = lngUserID
+                .Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = lngUserID
                 .ExecuteNonQuery()
 
             End With
@@ -298,7 +298,7 @@ Public Class CUsers
                 .CommandText = "SELECT * FROM Users WHERE USR_Name=?"
 
                 ' Assign parameter values and types
-                .Parameters.Add("ID", .GetAdoType(adoVarChar)).Value = strConnectName
+                .Parameters.Add("ID", .GetAdoType(AMFADOType.briterexVarChar)).Value = strConnectName
 
                 ' Execute and initialize results
                 objRS = .ExecuteReader
