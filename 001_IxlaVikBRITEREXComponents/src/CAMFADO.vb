@@ -203,8 +203,8 @@ Public Class CAMFADO
                     For myparam = 0 To m_Command.Parameters.Count - 1
                         ' Parameter names must be added without "@", because the prefix is added
                         ' here.
-                        m_Command.Parameters(myparam).ParameterName = "@" & m_Command.Parameters(myparam).ParameterName
-                        m_Command.CommandText = Replace(m_Command.CommandText, "?", m_Command.Parameters(myparam).ParameterName, 1, 1)
+                        If Left(m_Command.Parameters.Item(myparam).ParameterName, 1) <> "@" Then m_Command.Parameters.Item(myparam).ParameterName = "@" & m_Command.Parameters.Item(myparam).ParameterName
+                        m_Command.CommandText = Replace(m_Command.CommandText, "?", m_Command.Parameters.Item(myparam).ParameterName, 1, 1)
                     Next
                     ' Access syntax quotes the DateDiff interval, while SQL Server takes a bare
                     ' datepart. Only the exact form "DateDiff('x'", with no space after the
@@ -332,8 +332,12 @@ Public Class CAMFADO
                             ' Scans from slot 1 upward and takes the first slot whose
                             ' used_commands entry is False. It marks that slot taken and uses the
                             ' COMMANDS entry at the same index.
+                            Dim collected As Boolean
                             While used_commands(ConnectionID)
                                 ConnectionID = ConnectionID + 1
+                                ' At the slot without a connection, collect once so that the finalizers of
+                                ' dropped wrappers give their slots back, and scan again.
+                                If COMMANDS(ConnectionID) Is Nothing And Not collected Then collected = True : GC.Collect() : GC.WaitForPendingFinalizers() : ConnectionID = 1
                             End While
                             used_commands(ConnectionID) = True
                             m_Connection = COMMANDS(ConnectionID)
@@ -348,6 +352,12 @@ Public Class CAMFADO
                 Throw New Exception("CAMFADO New: " & ex.Message)
             End Try
 
+        End Sub
+        ' Gives the slot taken in process_new back once the wrapper is collected (callers run
+        ' GC.Collect); the ID past the last slot, left when all were taken, has none to give.
+        Protected Overrides Sub Finalize()
+            If ConnectionID <= UBound(used_commands) Then used_commands(ConnectionID) = False
+            MyBase.Finalize()
         End Sub
 
         ''' <summary>

@@ -324,6 +324,14 @@ Public Class CAlarm
 				Catch ex As Exception
 				End Try
 				Try
+					Me.m_ReminderDate = .Item("ALA_ReminderDate")
+				Catch ex As Exception
+				End Try
+				Try
+					Me.m_Status = .Item("ALA_Status")
+				Catch ex As Exception
+				End Try
+				Try
 					Me.m_DateLastUpdate = .Item("ALA_DateLastUpdate")
 				Catch ex As Exception
 				End Try

@@ -31,6 +31,11 @@ Partial Public Class CAlarms
                 oAlarm.GetValuesFromRS(r)
             End If
             r.Close()
+            If Not oAlarm Is Nothing Then
+                If oAlarm.NotificationID > 0 Then oAlarm.Notification = New CNotifications(m_Session).Load(oAlarm.NotificationID)
+                If oAlarm.RecurrenceID > 0 Then oAlarm.Recurrence = New CRecurrences(m_Session).Load(oAlarm.RecurrenceID)
+                If oAlarm.AttachementID > 0 Then oAlarm.Attachement = New CAttachements(m_Session).Load(oAlarm.AttachementID)
+            End If
             r = Nothing
             cmd = Nothing
         Catch ex As Exception
@@ -400,7 +405,7 @@ Partial Public Class CAlarms
         Dim oAlarm As CAlarm
         Try
             cmd.Connection = m_Session.Connect2Database()
-            cmd.CommandText = "SELECT * FROM Alarms WHERE datediff('d',ALA_ReminderDate,Now())=0 ORDER BY ALA_Text"
+            cmd.CommandText = "SELECT * FROM Alarms WHERE datediff('d',ALA_ReminderDate,?)=0 ORDER BY ALA_Text"
             cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexDate)).Value = reminderDate
             Dim r As Object
             r = cmd.ExecuteReader()
@@ -507,7 +512,7 @@ Partial Public Class CAlarms
                     myStream.WriteLine("Type:   Yearly")
                     If oAlarm.Recurrence.SubType = 0 Then
                         myStream.WriteLine("Sub type:   Specified day")
-                        myStream.WriteLine("Month: " & basGlobal.MonthName(oAlarm.Recurrence.Options1))
+                        myStream.WriteLine("Month: " & basGlobal.MonthName(oAlarm.Recurrence.Options1 + 1))
                         myStream.WriteLine("Day: " & CStr(oAlarm.Recurrence.Options2))
                     Else
                         myStream.WriteLine("Sub type: Specified week")
@@ -531,7 +536,7 @@ Partial Public Class CAlarms
                         End Select
                         myStream.WriteLine(strTmp)
                         myStream.WriteLine("Day: " & basGlobal.DayName(oAlarm.Recurrence.Options1))
-                        myStream.WriteLine("Month: " & basGlobal.MonthName(oAlarm.Recurrence.Options2))
+                        myStream.WriteLine("Month: " & basGlobal.MonthName(oAlarm.Recurrence.Options2 + 1))
                     End If
                     Exit Select
             End Select
@@ -638,7 +643,7 @@ Partial Public Class CAlarms
                     strTmp = strTmp & "Type : Yearly" & vbCrLf
                     If oAlarm.Recurrence.SubType = 0 Then
                         strTmp = strTmp & "Sub type:   Specified day" & vbCrLf
-                        strTmp = strTmp & "Month: " & basGlobal.MonthName(oAlarm.Recurrence.Options1) & vbCrLf
+                        strTmp = strTmp & "Month: " & basGlobal.MonthName(oAlarm.Recurrence.Options1 + 1) & vbCrLf
                         strTmp = strTmp & "Day: " & CStr(oAlarm.Recurrence.Options2) & vbCrLf
                     Else
                         strTmp = strTmp & "Sub type: Specified week" & vbCrLf
@@ -662,7 +667,7 @@ Partial Public Class CAlarms
                         End Select
                         strTmp = strTmp & strDay & vbCrLf
                         strTmp = strTmp & "Day: " & basGlobal.DayName(oAlarm.Recurrence.Options1) & vbCrLf
-                        strTmp = strTmp & "Month: " & basGlobal.MonthName(oAlarm.Recurrence.Options2) & vbCrLf
+                        strTmp = strTmp & "Month: " & basGlobal.MonthName(oAlarm.Recurrence.Options2 + 1) & vbCrLf
                     End If
                     Exit Select
             End Select

@@ -277,6 +277,7 @@ Partial Public Class CContacts
             oTransaction.Commit()
             oContact.DateLastUpdate = Now
             oContact.ResetFlags()
+            Return True
         Catch ex As Exception
             ' oTransaction is still Nothing if connecting or BeginTransaction failed, so there is
             ' nothing to roll back. The rethrow keeps only the message; the original exception

@@ -230,7 +230,7 @@ Public Class CEvents
             oCommand.Parameters.Add("Type", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oEvent.EType
             oCommand.Parameters.Add("LinkID", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oEvent.LinkID
             oCommand.Parameters.Add("ColorCoding", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oEvent.ColorCodingID
-            oCommand.Parameters.Add("ScheduleSendingDate", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = oEvent.ScheduleSendingDate
+            oCommand.Parameters.Add("ScheduleSendingDate", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = IIf(oEvent.ScheduleSendingDate = "", DBNull.Value, oEvent.ScheduleSendingDate)
             oCommand.Parameters.Add("ScheduleStatus", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexInteger)).Value = oEvent.ScheduleStatus
             oCommand.ExecuteNonQuery()
 
@@ -313,7 +313,7 @@ Public Class CEvents
             oCommand.Parameters.Add("Type", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oEvent.EType
             oCommand.Parameters.Add("LinkID", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oEvent.LinkID
             oCommand.Parameters.Add("ColorCoding", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oEvent.ColorCodingID
-            oCommand.Parameters.Add("ScheduleSendingDate", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = oEvent.ScheduleSendingDate
+            oCommand.Parameters.Add("ScheduleSendingDate", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = IIf(oEvent.ScheduleSendingDate = "", DBNull.Value, oEvent.ScheduleSendingDate)
             oCommand.Parameters.Add("ScheduleStatus", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexInteger)).Value = oEvent.ScheduleStatus
             oCommand.ExecuteNonQuery()
 
@@ -429,7 +429,7 @@ Public Class CEvents
             oCommand.Parameters.Add("Type", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oEvent.EType
             oCommand.Parameters.Add("LinkID", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oEvent.LinkID
             oCommand.Parameters.Add("ColorCoding", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oEvent.ColorCodingID
-            oCommand.Parameters.Add("ScheduleSendingDate", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = oEvent.ScheduleSendingDate
+            oCommand.Parameters.Add("ScheduleSendingDate", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = IIf(oEvent.ScheduleSendingDate = "", DBNull.Value, oEvent.ScheduleSendingDate)
             oCommand.Parameters.Add("ScheduleStatus", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexInteger)).Value = oEvent.ScheduleStatus
             oCommand.Parameters.Add("ID", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oEvent.ID
             oCommand.ExecuteNonQuery()
@@ -755,7 +755,7 @@ Public Class CEvents
                     ' Options2 = month.
                     If oEvent.Recurrence.SubType = 0 Then
                         oSR.WriteLine("Sub type:   Specified day")
-                        oSR.WriteLine("Month: " & basGlobal.MonthName(oEvent.Recurrence.Options1))
+                        oSR.WriteLine("Month: " & basGlobal.MonthName(oEvent.Recurrence.Options1 + 1))
                         oSR.WriteLine("Day: " & oEvent.Recurrence.Options2)
                     Else
                         oSR.WriteLine("Sub type: Specified week")
@@ -769,7 +769,7 @@ Public Class CEvents
                         End Select
                         oSR.WriteLine(strTemp)
                         oSR.WriteLine("Day: " & basGlobal.DayName(oEvent.Recurrence.Options1))
-                        oSR.WriteLine("Month: " & basGlobal.MonthName(oEvent.Recurrence.Options2))
+                        oSR.WriteLine("Month: " & basGlobal.MonthName(oEvent.Recurrence.Options2 + 1))
                     End If
             End Select
 
@@ -889,7 +889,7 @@ Public Class CEvents
 
                     If oEvent.Recurrence.SubType = 0 Then
                         Copy = Copy & "Sub type:   Specified day" & vbNewLine
-                        Copy = Copy & "Month: " & basGlobal.MonthName(oEvent.Recurrence.Options1) & vbNewLine
+                        Copy = Copy & "Month: " & basGlobal.MonthName(oEvent.Recurrence.Options1 + 1) & vbNewLine
                         Copy = Copy & "Day: " & oEvent.Recurrence.Options2 & vbNewLine
                     Else
                         Copy = Copy & "Sub type: Specified week" & vbNewLine
@@ -903,7 +903,7 @@ Public Class CEvents
                         End Select
                         Copy = Copy & strTemp & vbNewLine
                         Copy = Copy & "Day: " & basGlobal.DayName(oEvent.Recurrence.Options1) & vbNewLine
-                        Copy = Copy & "Month: " & basGlobal.MonthName(oEvent.Recurrence.Options2) & vbNewLine
+                        Copy = Copy & "Month: " & basGlobal.MonthName(oEvent.Recurrence.Options2 + 1) & vbNewLine
                     End If
             End Select
 

@@ -480,15 +480,15 @@ Public Class CJournals
                         Exit Function
                     End If
                 End If
-                ' "NOT_CategoryID" sorts by category name through the join rather than by the ID
-                ' value. NOT_ID breaks ties so the order is stable.
-                If OrderBy = "NOT_CategoryID" Then
-                    strSQL = "SELECT Top 1 * FROM Journals LEFT JOIN Categories ON Categories.CAT_ID =Journals.NOT_CategoryID WHERE NOT_FolderID=? ORDER BY CAT_Name  ASC, NOT_ID ASC"
+                ' "JOR_CategoryID" sorts by category name through the join rather than by the ID
+                ' value. JOR_ID breaks ties so the order is stable.
+                If OrderBy = "JOR_CategoryID" Then
+                    strSQL = "SELECT Top 1 * FROM Journals LEFT JOIN Categories ON Categories.CAT_ID =Journals.JOR_CategoryID WHERE JOR_FolderID=? ORDER BY CAT_Name  ASC, JOR_ID ASC"
                 Else
                     ' OrderBy is concatenated into the SQL, so only letters, digits, underscores
                     ' and dots are accepted.
                     If Not Text.RegularExpressions.Regex.IsMatch(OrderBy & "", "^[A-Za-z0-9_\.]+$") Then Throw New Exception("Invalid sort column: " & OrderBy)
-                    strSQL = "SELECT Top 1 * FROM Journals WHERE NOT_FolderID=? ORDER BY " & OrderBy & " ASC, NOT_ID ASC"
+                    strSQL = "SELECT Top 1 * FROM Journals WHERE JOR_FolderID=? ORDER BY " & OrderBy & " ASC, JOR_ID ASC"
                 End If
                 .CommandText = strSQL
                 .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = udtJournal.FolderID
@@ -530,11 +530,11 @@ Public Class CJournals
                         Exit Function
                     End If
                 End If
-                If OrderBy = "NOT_CategoryID" Then
-                    strSQL = "SELECT Top 1 * FROM Journals LEFT JOIN Categories ON Categories.CAT_ID =Journals.NOT_CategoryID WHERE NOT_FolderID=? ORDER BY CAT_Name DESC, NOT_ID DESC"
+                If OrderBy = "JOR_CategoryID" Then
+                    strSQL = "SELECT Top 1 * FROM Journals LEFT JOIN Categories ON Categories.CAT_ID =Journals.JOR_CategoryID WHERE JOR_FolderID=? ORDER BY CAT_Name DESC, JOR_ID DESC"
                 Else
                     If Not Text.RegularExpressions.Regex.IsMatch(OrderBy & "", "^[A-Za-z0-9_\.]+$") Then Throw New Exception("Invalid sort column: " & OrderBy)
-                    strSQL = "SELECT Top 1 * FROM Journals WHERE NOT_FolderID=? ORDER BY " & OrderBy & " DESC, NOT_ID DESC"
+                    strSQL = "SELECT Top 1 * FROM Journals WHERE JOR_FolderID=? ORDER BY " & OrderBy & " DESC, JOR_ID DESC"
                 End If
                 .CommandText = strSQL
                 .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = udtJournal.FolderID
@@ -578,11 +578,11 @@ Public Class CJournals
                         Exit Function
                     End If
                 End If
-                If OrderBy = "NOT_CategoryID" Then
-                    strSQL = "SELECT  * FROM Journals LEFT JOIN Categories ON Categories.CAT_ID =Journals.NOT_CategoryID WHERE NOT_FolderID=? ORDER BY CAT_Name ASC, NOT_ID ASC"
+                If OrderBy = "JOR_CategoryID" Then
+                    strSQL = "SELECT  * FROM Journals LEFT JOIN Categories ON Categories.CAT_ID =Journals.JOR_CategoryID WHERE JOR_FolderID=? ORDER BY CAT_Name ASC, JOR_ID ASC"
                 Else
                     If Not Text.RegularExpressions.Regex.IsMatch(OrderBy & "", "^[A-Za-z0-9_\.]+$") Then Throw New Exception("Invalid sort column: " & OrderBy)
-                    strSQL = "SELECT * FROM Journals WHERE NOT_FolderID=? ORDER BY " & OrderBy & " ASC, NOT_ID ASC"
+                    strSQL = "SELECT * FROM Journals WHERE JOR_FolderID=? ORDER BY " & OrderBy & " ASC, JOR_ID ASC"
                 End If
                 .CommandText = strSQL
                 .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = udtJournal.FolderID
@@ -594,7 +594,7 @@ Public Class CJournals
                         GotoNext.GetValuesFromRS(rstJournal)
                         Exit While
                     Else
-                        If rstJournal.Item("NOT_ID") = udtJournal.ID Then blnFound = True
+                        If rstJournal.Item("JOR_ID") = udtJournal.ID Then blnFound = True
                     End If
                 End While
                 rstJournal.Close()
@@ -628,11 +628,11 @@ Public Class CJournals
                         Exit Function
                     End If
                 End If
-                If OrderBy = "NOT_CategoryID" Then
-                    strSQL = "SELECT * FROM Journals LEFT JOIN Categories ON Categories.CAT_ID =Journals.NOT_CategoryID WHERE NOT_FolderID=? ORDER BY CAT_Name DESC, NOT_ID DESC"
+                If OrderBy = "JOR_CategoryID" Then
+                    strSQL = "SELECT * FROM Journals LEFT JOIN Categories ON Categories.CAT_ID =Journals.JOR_CategoryID WHERE JOR_FolderID=? ORDER BY CAT_Name DESC, JOR_ID DESC"
                 Else
                     If Not Text.RegularExpressions.Regex.IsMatch(OrderBy & "", "^[A-Za-z0-9_\.]+$") Then Throw New Exception("Invalid sort column: " & OrderBy)
-                    strSQL = "SELECT * FROM Journals WHERE NOT_FolderID=? ORDER BY " & OrderBy & " DESC, NOT_ID DESC"
+                    strSQL = "SELECT * FROM Journals WHERE JOR_FolderID=? ORDER BY " & OrderBy & " DESC, JOR_ID DESC"
                 End If
                 .CommandText = strSQL
                 .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = udtJournal.FolderID
@@ -644,7 +644,7 @@ Public Class CJournals
                         GotoPrevious.GetValuesFromRS(rstJournal)
                         Exit While
                     Else
-                        If rstJournal.Item("NOT_ID") = udtJournal.ID Then blnFound = True
+                        If rstJournal.Item("JOR_ID") = udtJournal.ID Then blnFound = True
                     End If
                 End While
                 rstJournal.Close()

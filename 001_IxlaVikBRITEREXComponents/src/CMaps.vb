@@ -138,7 +138,8 @@ Public Class CMaps
             oProcess.StartInfo.CreateNoWindow = False
             ' Starting a URL hands it to the shell, which opens it in the default browser, and the
             ' call returns without waiting for the page.
-            oProcess.Start(oMapURL)
+            ' Mono 6.6 and later no longer hand a URL to xdg-open themselves, so it is named here.
+            oProcess.Start("xdg-open", """" & oMapURL & """")
         Catch ex As Exception
             ' Any launch failure is rethrown as a plain Exception with the method name prefixed.
             ' Only the message is kept, not the original type or stack.
@@ -154,7 +155,7 @@ Public Class CMaps
         oMapURL = "http://www.mapquest.com/directions/main.adp?go=1&do=nw&un=m&2tabval=address&cl=EN&ct=NA&1tabval=address&1y=" & m_Country1 & "&1a=" & m_Address1 & "&1c=" & m_City1 & "&1s=" & m_State1 & "&1z=" & m_Zipcode1 & "&1ah=&2y=" & m_Country2 & "&2a=" & m_Address2 & "&2c=" & m_City2 & "&2s=" & m_State2 & "&2z=" & m_Zipcode2 & "&2ah=&idx=0&id=&aid="
         Try
             oProcess.StartInfo.CreateNoWindow = False
-            oProcess.Start(oMapURL)
+            oProcess.Start("xdg-open", """" & oMapURL & """")
         Catch ex As Exception
             ' Same wrapping as in GetMap, with this method's name as the prefix.
             Throw (New Exception("CMaps GetDriving: " & ex.Message))

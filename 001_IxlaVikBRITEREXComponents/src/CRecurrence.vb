@@ -580,8 +580,8 @@ Public Class CRecurrence
                                     If WeekNumber = 4 Then
                                         If Month(dtmRes) <> Month(DateAdd(DateInterval.Day, 7, dtmRes)) Then Exit Do
                                     Else
-                                        If dtmRes.Day <= (1 + (WeekNumber + 1) * 7) And
-                                        dtmRes.Day > (1 + WeekNumber * 7) Then Exit Do
+                                        If dtmRes.Day < (1 + (WeekNumber + 1) * 7) And
+                                        dtmRes.Day >= (1 + WeekNumber * 7) Then Exit Do
                                     End If
                                 End If
                             Else
@@ -590,6 +590,7 @@ Public Class CRecurrence
                                 ' counted in sumdays.
                                 dtmRes = DateSerial(Year(dtmReference), Options2 + 1, 1)
                                 If dtmRes <= dtmReference Then dtmRes = DateAdd(DateInterval.Year, 1, dtmRes)
+                                dtmRes = DateAdd(DateInterval.Day, -1, dtmRes) ' the next step reaches day 1
                             End If
                         Loop
                     End If

@@ -279,6 +279,7 @@ Public Class CScheduleContacts
             Do While oReader.Read() = True
                 oTMP = New CScheduleContact()
                 oTMP.GetValuesFromRS(oReader)
+                AddToCollection(oTMP)
                 LoadScheduleContactWithCriteria = True
             Loop
 

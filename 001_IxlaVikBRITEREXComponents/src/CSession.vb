@@ -854,10 +854,7 @@ Public Class CSession
 
             strConnection = mvarstrConnectString
 
-            With objConnection
-                .ConnectionString = strConnection
-                .Open()
-            End With
+            objConnection = Me.Connect2Database()
             objCmd.Connection = objConnection
             strQuery = "SELECT * FROM Contacts WHERE CNT_PHONE='" + strNumber + _
                         "' or CNT_MobilePhone='" + strNumber + _
@@ -865,7 +862,7 @@ Public Class CSession
                         "' or CNT_WorkFax='" + strNumber + "'"
 
             GetContactIDByPhoneNumber = -1
-            objCmd.CommandText = strSQL
+            objCmd.CommandText = strQuery
             'execute sql
             rs = objCmd.ExecuteReader()
             If rs.Read Then

@@ -65,6 +65,11 @@ Partial Public Class CTasks
 
             rsADOObject.Close()
 
+            If Not udtTask Is Nothing Then
+                If udtTask.NotificationID > 0 Then udtTask.Notification = New CNotifications(m_Session).Load(udtTask.NotificationID)
+                If udtTask.RecurrenceID > 0 Then udtTask.Recurrence = New CRecurrences(m_Session).Load(udtTask.RecurrenceID)
+            End If
+
         Catch ex As Exception
             udtTask = Nothing
             Throw New Exception("CTasks Load: " & ex.Message)
@@ -435,6 +440,7 @@ Partial Public Class CTasks
     ''' </summary>
     Public Function LoadTasks4Folder1(ByVal lngFolderID As Integer) As Boolean
         LoadTasksWithCriteria("TSK_FolderID=" & CStr(lngFolderID) & " ORDER BY TSK_StartDate")
+        Return True
     End Function
 
     ''' <summary>
@@ -873,7 +879,7 @@ Partial Public Class CTasks
 
                             If oTask.Recurrence.SubType = 0 Then
                                 .WriteLine("Sub type:   Specified day")
-                                .WriteLine("Month: " & basGlobal.MonthName(oTask.Recurrence.Options1))
+                                .WriteLine("Month: " & basGlobal.MonthName(oTask.Recurrence.Options1 + 1))
                                 .WriteLine("Day: " & CStr(oTask.Recurrence.Options2))
                             Else
                                 .WriteLine("Sub type: Specified week")
@@ -895,7 +901,7 @@ Partial Public Class CTasks
                                 .WriteLine(Day)
 
                                 .WriteLine("Day: " & basGlobal.DayName(oTask.Recurrence.Options1))
-                                .WriteLine("Month: " & basGlobal.MonthName(oTask.Recurrence.Options2))
+                                .WriteLine("Month: " & basGlobal.MonthName(oTask.Recurrence.Options2 + 1))
                             End If
 
                     End Select
@@ -1047,7 +1053,7 @@ Partial Public Class CTasks
 
                         If oTask.Recurrence.SubType = 0 Then
                             Copy &= "Sub type:   Specified day" & vbCrLf
-                            Copy &= "Month: " & basGlobal.MonthName(oTask.Recurrence.Options1) & vbCrLf
+                            Copy &= "Month: " & basGlobal.MonthName(oTask.Recurrence.Options1 + 1) & vbCrLf
                             Copy &= "Day: " & oTask.Recurrence.Options2 & vbCrLf
                         Else
                             Copy &= "Sub type: Specified week" & vbCrLf
@@ -1069,7 +1075,7 @@ Partial Public Class CTasks
                             Copy &= Day & vbCrLf
 
                             Copy &= "Day: " & basGlobal.DayName(oTask.Recurrence.Options1) & vbCrLf
-                            Copy &= "Month: " & basGlobal.MonthName(oTask.Recurrence.Options2) & vbCrLf
+                            Copy &= "Month: " & basGlobal.MonthName(oTask.Recurrence.Options2 + 1) & vbCrLf
                         End If
 
                 End Select

@@ -181,7 +181,7 @@ Partial Public Class CAMFIO
     Public Function ImportFile2Folder(ByVal BRITEREXFolder As CFolder, ByRef FileName As String, ByVal FileFormat As IMPORT_FILE_FORMAT, Optional ByVal Mode As IMPORTEXPORT_OUTLOOK_MODE = IMPORTEXPORT_OUTLOOK_MODE.IEOM_ADDALL) As Boolean
         Try
             Select Case BRITEREXFolder.ItemsType
-                Case CFolder.FolderType.ftContacts
+                Case CFolder.FolderType.FT_CONTACTS
                     Select Case FileFormat
                         Case IMPORT_FILE_FORMAT.IMP_MDB
                             ImportFile2Folder = ImportContactsFromMDB(BRITEREXFolder, FileName)
@@ -193,7 +193,7 @@ Partial Public Class CAMFIO
                             ImportFile2Folder = ImportContactsFromOutlook(BRITEREXFolder, Mode)
                     End Select
 
-                Case CFolder.FolderType.ftEvents
+                Case CFolder.FolderType.FT_EVENTS
                     Select Case FileFormat
                         Case IMPORT_FILE_FORMAT.IMP_MDB
                             ImportFile2Folder = ImportEventsFromMDB(BRITEREXFolder, FileName)
@@ -205,7 +205,7 @@ Partial Public Class CAMFIO
                             ImportFile2Folder = ImportEventsFromOutlook(BRITEREXFolder, Mode)
                     End Select
 
-                Case CFolder.FolderType.ftTasks
+                Case CFolder.FolderType.FT_TASKS
                     Select Case FileFormat
                         Case IMPORT_FILE_FORMAT.IMP_MDB
                             ImportFile2Folder = ImportTasksFromMDB(BRITEREXFolder, FileName)
@@ -217,7 +217,7 @@ Partial Public Class CAMFIO
                             ImportFile2Folder = ImportTasksFromOutlook(BRITEREXFolder, Mode)
                     End Select
 
-                Case CFolder.FolderType.ftNotes
+                Case CFolder.FolderType.FT_NOTES
                     Select Case FileFormat
                         Case IMPORT_FILE_FORMAT.IMP_MDB
                             ImportFile2Folder = ImportNotesFromMDB(BRITEREXFolder, FileName)
@@ -229,7 +229,7 @@ Partial Public Class CAMFIO
                             ImportFile2Folder = ImportNotesFromOutlook(BRITEREXFolder, Mode)
                     End Select
 
-                Case CFolder.FolderType.ftAlarms
+                Case CFolder.FolderType.FT_ALARMS
                     Select Case FileFormat
                         Case IMPORT_FILE_FORMAT.IMP_MDB
                             ImportFile2Folder = ImportAlarmsFromMDB(BRITEREXFolder, FileName)

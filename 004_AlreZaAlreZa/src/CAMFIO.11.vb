@@ -35,9 +35,9 @@ Partial Public Class CAMFIO
 			' The Jet 4.0 OLE DB provider opens the .mdb file. The file name is inserted into the
 			' string as given.
 			strConnection = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & sFileName & ""
-			cn.Connection.ConnectionString = strConnection
-			cn.Connection.Open()
-			cmd.Connection = cn.Connection
+			cn.InnerConnection.ConnectionString = strConnection
+			cn.InnerConnection.Open()
+			cmd.Connection = cn.InnerConnection
 			cmd.CommandText = "SELECT * FROM Contacts"
 			rs = cmd.ExecuteReader()
 			basUtils.Clear()

@@ -46,7 +46,7 @@ Partial Public Class CAMFIO
                             ' added before it stay added.
                             sRecord = Split(sCurLine, sSeparator)
 
-                            udtContact.FolderID = oFolders.GetMainFolderID(IxlaVik.BRITEREXComponents.CSession.BRITEREX_CONSTANTS.TYPE_CONTACTS)
+                            udtContact.FolderID = oFolders.GetMainFolderID(CFolder.FolderType.FT_CONTACTS)
                             ' Column 0 holds the category name, not its ID.
                             udtContact.CategoryID = Me.GetCategoryIDByName(CType(sRecord(0), String))
                             udtContact.LastName = CType(sRecord(1), String)

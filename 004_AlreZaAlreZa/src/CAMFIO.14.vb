@@ -144,9 +144,9 @@ Partial Public Class CAMFIO
             strConnection = ""
             ' The Jet 4.0 OLE DB provider is only available to 32-bit processes.
             strConnection = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & DBName & ""
-            cn.Connection.ConnectionString = strConnection
-            cn.Connection.Open()
-            cmd.Connection = cn.Connection
+            cn.InnerConnection.ConnectionString = strConnection
+            cn.InnerConnection.Open()
+            cmd.Connection = cn.InnerConnection
             cmd.CommandText = "SELECT * FROM Events"
             rs = cmd.ExecuteReader()
             basUtils.Clear()

@@ -40,10 +40,10 @@ Partial Public Class CAMFIO
 			' FileName goes straight into the Jet 4.0 connection string as the data source.
 			strCnn = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & FileName & ""
 
-			Cnn.Connection.ConnectionString = strCnn
-			Cnn.Connection.Open()
+			Cnn.InnerConnection.ConnectionString = strCnn
+			Cnn.InnerConnection.Open()
 
-			Commander.Connection = Cnn.Connection
+			Commander.Connection = Cnn.InnerConnection
 			Commander.CommandText = "SELECT * FROM Tasks"
 
 			rst = Commander.ExecuteReader
@@ -234,8 +234,8 @@ AvoidCommas1:
 							Dim sp3 = Split(x.Item(10), "-")
 							BRITEREXTask.DateLastUpdate = New Date(sp3(0), sp3(1), sp3(2))
 
-							' Every task is filed in the main MAIL_FOLDER folder.
-							BRITEREXTask.FolderID = BRITEREXFolders.GetMainFolderID(BRITEREXFolderType.MAIL_FOLDER)
+							' Every task is filed in the main tasks folder.
+							BRITEREXTask.FolderID = BRITEREXFolders.GetMainFolderID(CFolder.FolderType.FT_TASKS)
 
 							If BRITEREXTasks.AddTasks(BRITEREXTask) = False Then
 								ErrorItems += 1

@@ -257,10 +257,10 @@ Partial Public Class CAMFIO
             strProvider = ""
             strProvider = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & strFileName & ""
 
-            objADOdb.Connection.ConnectionString = strProvider
-            objADOdb.Connection.Open()
+            objADOdb.InnerConnection.ConnectionString = strProvider
+            objADOdb.InnerConnection.Open()
 
-            objrstADO.Connection = objADOdb.Connection
+            objrstADO.Connection = objADOdb.InnerConnection
 
             ' The source table must have the NOT_ columns read below.
             objrstADO.CommandText = "SELECT * FROM Notes"

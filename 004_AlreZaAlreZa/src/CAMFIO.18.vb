@@ -126,7 +126,7 @@ Partial Public Class CAMFIO
                             ' throw and end the whole import through the Catch.
                             arrDateFields = Split(arrFields(3), "-", , CompareMethod.Text)
                             udtNote.DateLastUpdate = New Date(arrDateFields(0), arrDateFields(1), arrDateFields(2))
-                            udtNote.FolderID = udtFolders.GetMainFolderID(MAINFOLDER_TYPE.MAINFOLDER_TITLES_NOTES)
+                            udtNote.FolderID = udtFolders.GetMainFolderID(CFolder.FolderType.FT_NOTES)
                             If udtNotes.AddNotes(udtNote) = False Then
                                 lErrors = lErrors + 1
                             End If
@@ -192,7 +192,7 @@ Partial Public Class CAMFIO
                             ' fewer than four fields raises an index error that aborts the
                             ' import.
                             arrFields = Split(sLine, sDelimiter, , CompareMethod.Text)
-                            udtNote.FolderID = udtFolders.GetMainFolderID(MAINFOLDER_TYPE.MAINFOLDER_TITLES_NOTES)
+                            udtNote.FolderID = udtFolders.GetMainFolderID(CFolder.FolderType.FT_NOTES)
                             udtNote.CategoryID = GetCategoryIDByName(arrFields(0))
                             udtNote.Title = arrFields(1)
                             udtNote.Text = arrFields(2)
@@ -297,7 +297,7 @@ Partial Public Class CAMFIO
                 oItem = Nothing
                 oItem = aNote
                 If Not oItem Is Nothing Then
-                    udtNote.FolderID = udtFolders.GetMainFolderID(MAINFOLDER_TYPE.MAINFOLDER_TITLES_NOTES)
+                    udtNote.FolderID = udtFolders.GetMainFolderID(CFolder.FolderType.FT_NOTES)
                     udtNote.Text = aNote.Body
                     udtNote.Title = aNote.Subject
                     udtNote.DateLastUpdate = CheckOutlookNullDate(aNote.LastModificationTime)
@@ -357,9 +357,9 @@ Partial Public Class CAMFIO
             m_sConnection = ""
             m_sConnection = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & m_lMDBPath & ""
 
-            udtConnection.Connection.ConnectionString = m_sConnection
-            udtConnection.Connection.Open()
-            oBRITEREXAdo.Connection = udtConnection.Connection
+            udtConnection.InnerConnection.ConnectionString = m_sConnection
+            udtConnection.InnerConnection.Open()
+            oBRITEREXAdo.Connection = udtConnection.InnerConnection
 
             oBRITEREXAdo.CommandText = "SELECT * FROM Alarms"
             udtRS = oBRITEREXAdo.ExecuteReader

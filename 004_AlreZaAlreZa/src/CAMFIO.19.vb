@@ -328,7 +328,7 @@ Partial Public Class CAMFIO
 
             If ContactName <> "" Then
 
-                Dim field As String = "CNT_LastName + ', ' + CNT_FirstName + ' ' + CNT_MI + '. ' + CNT_Suffix"
+                Dim field As String = "CNT_LastName & IIf(CNT_LastName <> '' And CNT_FirstName <> '', ', ', '') & CNT_FirstName & IIf(CNT_MI <> '', ' ' & CNT_MI & '.', '') & IIf(CNT_Suffix <> '', ' ' & CNT_Suffix, '')"
 
                 If objContacts.LoadContactsWithCriteria(field & " = '" & Replace(ContactName, "'", "''") & "'") Then
                     For Each objContact In objContacts
@@ -454,9 +454,9 @@ Partial Public Class CAMFIO
                 .CommandText = "INSERT INTO ViewedEvents(VE_EventID, VE_UserID,VE_Date) VALUES(?,?,?)"
                 ' The event ID is stored negated, so alarm 42 is written as -42. VE_UserID is
                 ' always 0 here.
-                .Parameters.Add("VE_EventID", .GetAdoType(IxlaVik.BRITEREXComponents.CAMFADO.FieldTypes.adBigInt)).Value = Convert.ToString(EventID * -1)
-                .Parameters.Add("VE_UserID", .GetAdoType(IxlaVik.BRITEREXComponents.CAMFADO.FieldTypes.adBigInt)).Value = 0
-                .Parameters.Add("VE_Date", .GetAdoType(IxlaVik.BRITEREXComponents.CAMFADO.FieldTypes.adDate)).Value = Now()
+                .Parameters.Add("VE_EventID", .GetAdoType(IxlaVik.BRITEREXComponents.CAMFADO.AMFADOType.briterexBigInt)).Value = Convert.ToString(EventID * -1)
+                .Parameters.Add("VE_UserID", .GetAdoType(IxlaVik.BRITEREXComponents.CAMFADO.AMFADOType.briterexBigInt)).Value = 0
+                .Parameters.Add("VE_Date", .GetAdoType(IxlaVik.BRITEREXComponents.CAMFADO.AMFADOType.briterexDate)).Value = Now()
                 .ExecuteNonQuery()
                 .Parameters.Clear()
             End With

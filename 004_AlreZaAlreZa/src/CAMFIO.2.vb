@@ -63,14 +63,14 @@ Partial Public Class CAMFIO
             ' The path is wrapped in double quotes so that paths containing spaces or semicolons
             ' still parse as one Data Source value.
             ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=""" & xFile & """"
-            oConnection.Connection.ConnectionString = ConnectionString
-            oConnection.Connection.Open()
+            oConnection.InnerConnection.ConnectionString = ConnectionString
+            oConnection.InnerConnection.Open()
             ' The template may or may not already contain a Contacts table. The error from
             ' dropping a missing table is swallowed so the CREATE below always starts from an
             ' empty table.
             Try
                 oCommand.CommandText = "Drop table Contacts"
-                oCommand.Connection = oConnection.Connection
+                oCommand.Connection = oConnection.InnerConnection
                 oCommand.ExecuteNonQuery()
             Catch oEx As Exception
 
@@ -79,7 +79,7 @@ Partial Public Class CAMFIO
             ' Every other column is NOT NULL, so each parameter must carry a value, including the
             ' photos.
             oCommand.CommandText = SQLStatement
-            oCommand.Connection = oConnection.Connection
+            oCommand.Connection = oConnection.InnerConnection
             oCommand.ExecuteNonQuery()
             For Each oContact In oContacts
                 ' OLE DB binds ? placeholders by position, not by the names given to
@@ -89,50 +89,50 @@ Partial Public Class CAMFIO
                 ' The command is reused for every contact, so the previous contact's parameters
                 ' are removed first. Without this they would pile up ahead of the new ones.
                 oCommand.Parameters.Clear()
-                oCommand.Parameters.Add("FolderID", oCommand.GetAdoType(AMFADO.AdoTypes.adBigInt)).Value = oContact.FolderID
-                oCommand.Parameters.Add("CategoryID", oCommand.GetAdoType(AMFADO.AdoTypes.adBigInt)).Value = oContact.CategoryID
-                oCommand.Parameters.Add("LastName", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.LastName
-                oCommand.Parameters.Add("FirstName", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.FirstName
-                oCommand.Parameters.Add("MI", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.MI
-                oCommand.Parameters.Add("Suffix", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.Suffix
-                oCommand.Parameters.Add("Dear", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.Dear
-                oCommand.Parameters.Add("Address", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.Address
-                oCommand.Parameters.Add("City", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.City
-                oCommand.Parameters.Add("State", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.State
-                oCommand.Parameters.Add("Country", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.Country
-                oCommand.Parameters.Add("PostalCode", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.PostalCode
-                oCommand.Parameters.Add("Region", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.Region
-                oCommand.Parameters.Add("Phone", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.Phone
-                oCommand.Parameters.Add("MobilePhone", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.MobilePhone
-                oCommand.Parameters.Add("Email", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.Email
-                oCommand.Parameters.Add("URL", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.URL
-                oCommand.Parameters.Add("JobTitle", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.JobTitle
-                oCommand.Parameters.Add("BirthDate", oCommand.GetAdoType(AMFADO.AdoTypes.adDate)).Value = oContact.BirthDate
-                oCommand.Parameters.Add("Anniversary", oCommand.GetAdoType(AMFADO.AdoTypes.adDate)).Value = oContact.Anniversary
-                oCommand.Parameters.Add("Company", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.Company
-                oCommand.Parameters.Add("WorkAddress", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.WorkAddress
-                oCommand.Parameters.Add("WorkCity", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.WorkCity
-                oCommand.Parameters.Add("WorkState", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.WorkState
-                oCommand.Parameters.Add("WorkCountry", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.WorkCountry
-                oCommand.Parameters.Add("WorkPostalCode", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.WorkPostalCode
-                oCommand.Parameters.Add("WorkRegion", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.WorkRegion
-                oCommand.Parameters.Add("WorkPhone", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.WorkPhone
-                oCommand.Parameters.Add("WorkExtension", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.WorkExtension
-                oCommand.Parameters.Add("WorkFax", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.WorkFax
-                oCommand.Parameters.Add("WorkEmail", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.WorkEmail
-                oCommand.Parameters.Add("WorkURL", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.WorkURL
-                oCommand.Parameters.Add("WorkDepartment", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.WorkDepartment
-                oCommand.Parameters.Add("WorkOffice", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.WorkOffice
-                oCommand.Parameters.Add("Profession", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.Profession
-                oCommand.Parameters.Add("AssistantName", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.AssistantName
-                oCommand.Parameters.Add("LastMeetingDate", oCommand.GetAdoType(AMFADO.AdoTypes.adDate)).Value = oContact.LastmeetingDate
-                oCommand.Parameters.Add("ReferredBy", oCommand.GetAdoType(AMFADO.AdoTypes.adVarChar)).Value = oContact.ReferredBy
-                oCommand.Parameters.Add("Notes", oCommand.GetAdoType(AMFADO.AdoTypes.adLongVarChar)).Value = oContact.Notes
-                oCommand.Parameters.Add("CustomField1", oCommand.GetAdoType(AMFADO.AdoTypes.adLongVarChar)).Value = oContact.CustomField1
-                oCommand.Parameters.Add("CustomField2", oCommand.GetAdoType(AMFADO.AdoTypes.adLongVarChar)).Value = oContact.CustomField2
+                oCommand.Parameters.Add("FolderID", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oContact.FolderID
+                oCommand.Parameters.Add("CategoryID", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oContact.CategoryID
+                oCommand.Parameters.Add("LastName", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.LastName
+                oCommand.Parameters.Add("FirstName", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.FirstName
+                oCommand.Parameters.Add("MI", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.MI
+                oCommand.Parameters.Add("Suffix", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.Suffix
+                oCommand.Parameters.Add("Dear", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.Dear
+                oCommand.Parameters.Add("Address", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.Address
+                oCommand.Parameters.Add("City", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.City
+                oCommand.Parameters.Add("State", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.State
+                oCommand.Parameters.Add("Country", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.Country
+                oCommand.Parameters.Add("PostalCode", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.PostalCode
+                oCommand.Parameters.Add("Region", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.Region
+                oCommand.Parameters.Add("Phone", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.Phone
+                oCommand.Parameters.Add("MobilePhone", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.MobilePhone
+                oCommand.Parameters.Add("Email", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.Email
+                oCommand.Parameters.Add("URL", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.URL
+                oCommand.Parameters.Add("JobTitle", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.JobTitle
+                oCommand.Parameters.Add("BirthDate", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = oContact.BirthDate
+                oCommand.Parameters.Add("Anniversary", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = oContact.Anniversary
+                oCommand.Parameters.Add("Company", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.Company
+                oCommand.Parameters.Add("WorkAddress", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.WorkAddress
+                oCommand.Parameters.Add("WorkCity", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.WorkCity
+                oCommand.Parameters.Add("WorkState", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.WorkState
+                oCommand.Parameters.Add("WorkCountry", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.WorkCountry
+                oCommand.Parameters.Add("WorkPostalCode", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.WorkPostalCode
+                oCommand.Parameters.Add("WorkRegion", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.WorkRegion
+                oCommand.Parameters.Add("WorkPhone", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.WorkPhone
+                oCommand.Parameters.Add("WorkExtension", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.WorkExtension
+                oCommand.Parameters.Add("WorkFax", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.WorkFax
+                oCommand.Parameters.Add("WorkEmail", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.WorkEmail
+                oCommand.Parameters.Add("WorkURL", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.WorkURL
+                oCommand.Parameters.Add("WorkDepartment", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.WorkDepartment
+                oCommand.Parameters.Add("WorkOffice", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.WorkOffice
+                oCommand.Parameters.Add("Profession", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.Profession
+                oCommand.Parameters.Add("AssistantName", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.AssistantName
+                oCommand.Parameters.Add("LastMeetingDate", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = oContact.LastmeetingDate
+                oCommand.Parameters.Add("ReferredBy", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oContact.ReferredBy
+                oCommand.Parameters.Add("Notes", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexLongVarChar)).Value = oContact.Notes
+                oCommand.Parameters.Add("CustomField1", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexLongVarChar)).Value = oContact.CustomField1
+                oCommand.Parameters.Add("CustomField2", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexLongVarChar)).Value = oContact.CustomField2
                 ' The export time is stored, not any timestamp held on the contact.
-                oCommand.Parameters.Add("DateLastUpdate", oCommand.GetAdoType(AMFADO.AdoTypes.adDate)).Value = Now()
-                oCommand.Parameters.Add("DefaultPhone", oCommand.GetAdoType(AMFADO.AdoTypes.adBigInt)).Value = oContact.DefaultPhoneNo
+                oCommand.Parameters.Add("DateLastUpdate", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = Now()
+                oCommand.Parameters.Add("DefaultPhone", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oContact.DefaultPhoneNo
                 ' A fresh MemoryStream has Length 0, so the array bound is 0 - 1 = -1 and the
                 ' array has zero elements. Read then copies nothing. The result is an empty binary
                 ' value that satisfies the NOT NULL oleobject column when there is no photo.
@@ -140,22 +140,22 @@ Partial Public Class CAMFIO
                     Dim oMemStream As New MemoryStream
                     Dim binaryImage1 As Byte() = New Byte(CInt(oMemStream.Length - 1)) {}
                     oMemStream.Read(binaryImage1, 0, binaryImage1.Length)
-                    oCommand.Parameters.Add("Photo1", oCommand.GetAdoType(AMFADO.AdoTypes.adLongVarBinary)).Value = binaryImage1
+                    oCommand.Parameters.Add("Photo1", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexLongVarBinary)).Value = binaryImage1
                 Else
-                    oCommand.Parameters.Add("Photo1", oCommand.GetAdoType(AMFADO.AdoTypes.adLongVarBinary)).Value = oContact.Photo1
+                    oCommand.Parameters.Add("Photo1", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexLongVarBinary)).Value = oContact.Photo1
                 End If
                 ' Same empty-array substitute as for Photo1.
                 If oContact.Photo2 Is Nothing Then
                     Dim oMemStream As New MemoryStream
                     Dim binaryImage2() As Byte = New Byte(CInt(oMemStream.Length - 1)) {}
                     oMemStream.Read(binaryImage2, 0, binaryImage2.Length)
-                    oCommand.Parameters.Add("Photo2", oCommand.GetAdoType(AMFADO.AdoTypes.adLongVarBinary)).Value = binaryImage2
+                    oCommand.Parameters.Add("Photo2", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexLongVarBinary)).Value = binaryImage2
                 Else
-                    oCommand.Parameters.Add("Photo2", oCommand.GetAdoType(AMFADO.AdoTypes.adLongVarBinary)).Value = oContact.Photo2
+                    oCommand.Parameters.Add("Photo2", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexLongVarBinary)).Value = oContact.Photo2
                 End If
 
-                oCommand.Parameters.Add("ContactListID", oCommand.GetAdoType(AMFADO.AdoTypes.adBigInt)).Value = oContact.ContactListID
-                oCommand.Parameters.Add("ColorCodingID", oCommand.GetAdoType(AMFADO.AdoTypes.adBigInt)).Value = oContact.ColorCodingID
+                oCommand.Parameters.Add("ContactListID", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oContact.ContactListID
+                oCommand.Parameters.Add("ColorCodingID", oCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oContact.ColorCodingID
                 oCommand.ExecuteNonQuery()
                 ' This is incremented only after a successful insert. If an insert fails, it holds
                 ' the number of rows written before the failure.

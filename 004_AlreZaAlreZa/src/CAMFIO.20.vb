@@ -47,11 +47,11 @@ Partial Public Class CAMFIO
             SQL.CommandText = "INSERT INTO ViewedAlarms(VA_AlarmID, VA_UserID,VA_Date) VALUES(?,?,?)"
             ' The alarm ID is stored negated, so alarm 42 is written as -42 and any match against
             ' VA_AlarmID needs the same sign change.
-            SQL.Parameters.Add("VA_AlarmID", SQL.GetAdoType(ADOFIELDTYPE.adBigInt)).Value = Convert.ToString(AlarmID * -1)
+            SQL.Parameters.Add("VA_AlarmID", SQL.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = Convert.ToString(AlarmID * -1)
             ' The viewer is always recorded as user 0.
-            SQL.Parameters.Add("VA_UserID", SQL.GetAdoType(ADOFIELDTYPE.adBigInt)).Value = 0
+            SQL.Parameters.Add("VA_UserID", SQL.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = 0
             ' Now is the local date and time of this machine.
-            SQL.Parameters.Add("VA_Date", SQL.GetAdoType(ADOFIELDTYPE.adDate)).Value = Now
+            SQL.Parameters.Add("VA_Date", SQL.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = Now
             SQL.ExecuteNonQuery()
             SQL.Parameters.Clear()
         Catch Err

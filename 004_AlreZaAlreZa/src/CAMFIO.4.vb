@@ -21,7 +21,7 @@ Imports IxlaVik.BRITEREXComponents.CCalendar
 Imports IxlaVik.BRITEREXComponents.CGlobalVariables
 Imports IxlaVik.BRITEREXComponents.CAMFData
 
-Imports Outlook = Microsoft.Office.Interop.Outlook
+Imports Outlook
 Partial Public Class CAMFIO
 
 #Region "CAMFIO - EXPORT"

@@ -76,19 +76,19 @@ Partial Public Class CAMFIO
 			' The path is wrapped in double quotes so that spaces or semicolons in it stay part of
 			' one Data Source value.
 			sConn = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & Chr(34) & sDestination & Chr(34)
-			oConn.Connection.ConnectionString = sConn
-			oConn.Connection.Open()
+			oConn.InnerConnection.ConnectionString = sConn
+			oConn.InnerConnection.Open()
 			' The copied template may already hold an Events table. Any error from the drop, such
 			' as the table being absent, is ignored so that CREATE TABLE always runs; errors from
 			' CREATE are not ignored.
 			Try
 				oCmd.CommandText = "Drop table Events"
-				oCmd.Connection = oConn.Connection
+				oCmd.Connection = oConn.InnerConnection
 				oCmd.ExecuteNonQuery()
 			Catch ex As Exception
 			End Try
 			oCmd.CommandText = sSqlDDL
-			oCmd.Connection = oConn.Connection
+			oCmd.Connection = oConn.InnerConnection
 			oCmd.ExecuteNonQuery()
 
 			' Add events
@@ -96,26 +96,26 @@ Partial Public Class CAMFIO
 				' Jet's OLE DB provider binds ? placeholders by position, not by name, so the Add
 				' calls below must follow the column list order; the parameter names are labels
 				' only.
-				oCmd.CommandText = "INSERT INTO Events (EVE_FolderID, EVE_ContactID, EVE_CategoryID, EVE_NotificationID,EVE_RecurrenceID,EVE_Text,EVE_Location,EVE_StartDate,EVE_EndDate,EVE_Reminder,EVE_DateLastUpdate,EVE_Type, EVE_LinkID,EVE_ColorCodingID) VALUES (?,?,?,?,?,?,?,?,?,?,?,?,?,?)"
+				oCmd.CommandText = "INSERT INTO Events (EVE_FolderID, EVE_ContactID, EVE_CategoryID, EVE_NotificationID,EVE_RecurrenceID,EVE_Text,EVE_Location,EVE_StartDate,EVE_EndDate,EVE_Reminder,EVE_DateLastUpdate,EVE_Type, EVE_LinkID,EVE_ColorCodingID,EVE_ScheduleSendingDate,EVE_ScheduleStatus) VALUES (?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?)"
 				' The same command is reused for every row, so parameters from the previous event
 				' must be removed first.
 				oCmd.Parameters.Clear()
-				oCmd.Parameters.Add("FolderID", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.DataTypeEnum.adBigInt)).Value = cEvent.FolderID
-				oCmd.Parameters.Add("ContactID", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.DataTypeEnum.adBigInt)).Value = cEvent.ContactID
-				oCmd.Parameters.Add("CategoryID", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.DataTypeEnum.adBigInt)).Value = cEvent.CategoryID
-				oCmd.Parameters.Add("NotificationID", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.DataTypeEnum.adBigInt)).Value = cEvent.NotificationID
-				oCmd.Parameters.Add("RecurrenceID", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.DataTypeEnum.adBigInt)).Value = cEvent.RecurrenceID
-				oCmd.Parameters.Add("EventText", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.DataTypeEnum.adVarChar)).Value = cEvent.EventText
-				oCmd.Parameters.Add("Location", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.DataTypeEnum.adVarChar)).Value = cEvent.Location
-				oCmd.Parameters.Add("StartDate", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.DataTypeEnum.adDate)).Value = cEvent.StartDate
-				oCmd.Parameters.Add("EndDate", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.DataTypeEnum.adDate)).Value = cEvent.EndDate
-				oCmd.Parameters.Add("Reminder", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.DataTypeEnum.adInteger)).Value = cEvent.Reminder
-				oCmd.Parameters.Add("DateLastUpdate", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.DataTypeEnum.adDate)).Value = cEvent.DateLastUpdate
-				oCmd.Parameters.Add("Type", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.DataTypeEnum.adVarChar)).Value = cEvent.EType
-				oCmd.Parameters.Add("LinkID", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.DataTypeEnum.adBigInt)).Value = cEvent.LinkID
-				oCmd.Parameters.Add("ColorCodingID", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.DataTypeEnum.adBigInt)).Value = cEvent.ColorCodingID
-				oCmd.Parameters.Add("ScheduleSendingDate", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.DataTypeEnum.adLongVarChar)).Value = cEvent.ScheduleSendingDate
-				oCmd.Parameters.Add("ScheduleStatus", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.DataTypeEnum.adBigInt)).Value = cEvent.ScheduleStatus
+				oCmd.Parameters.Add("FolderID", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.AMFADOType.briterexBigInt)).Value = cEvent.FolderID
+				oCmd.Parameters.Add("ContactID", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.AMFADOType.briterexBigInt)).Value = cEvent.ContactID
+				oCmd.Parameters.Add("CategoryID", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.AMFADOType.briterexBigInt)).Value = cEvent.CategoryID
+				oCmd.Parameters.Add("NotificationID", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.AMFADOType.briterexBigInt)).Value = cEvent.NotificationID
+				oCmd.Parameters.Add("RecurrenceID", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.AMFADOType.briterexBigInt)).Value = cEvent.RecurrenceID
+				oCmd.Parameters.Add("EventText", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.AMFADOType.briterexVarChar)).Value = cEvent.EventText
+				oCmd.Parameters.Add("Location", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.AMFADOType.briterexVarChar)).Value = cEvent.Location
+				oCmd.Parameters.Add("StartDate", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.AMFADOType.briterexDate)).Value = cEvent.StartDate
+				oCmd.Parameters.Add("EndDate", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.AMFADOType.briterexDate)).Value = cEvent.EndDate
+				oCmd.Parameters.Add("Reminder", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.AMFADOType.briterexInteger)).Value = cEvent.Reminder
+				oCmd.Parameters.Add("DateLastUpdate", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.AMFADOType.briterexDate)).Value = cEvent.DateLastUpdate
+				oCmd.Parameters.Add("Type", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.AMFADOType.briterexVarChar)).Value = cEvent.EType
+				oCmd.Parameters.Add("LinkID", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.AMFADOType.briterexBigInt)).Value = cEvent.LinkID
+				oCmd.Parameters.Add("ColorCodingID", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.AMFADOType.briterexBigInt)).Value = cEvent.ColorCodingID
+				oCmd.Parameters.Add("ScheduleSendingDate", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.AMFADOType.briterexLongVarChar)).Value = cEvent.ScheduleSendingDate
+				oCmd.Parameters.Add("ScheduleStatus", oCmd.GetAdoType(BRITEREXComponents.CAMFADO.AMFADOType.briterexBigInt)).Value = cEvent.ScheduleStatus
 				oCmd.ExecuteNonQuery()
 				' The count rises only after an insert succeeds, so the reported number equals the
 				' rows written before any failure.

@@ -295,19 +295,19 @@ Partial Public Class CAMFIO
             Dim cConnect As String = ""
             ' The path is quoted so that a path with spaces still parses.
             cConnect = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & Chr(34) & cDestination & Chr(34)
-            moCn.Connection.ConnectionString = cConnect
-            moCn.Connection.Open()
+            moCn.InnerConnection.ConnectionString = cConnect
+            moCn.InnerConnection.Open()
             ' Every error from the drop is ignored. If the drop fails for another reason, the
             ' create below fails instead.
             Try
                 moCmd.CommandText = "Drop table Tasks"
-                moCmd.Connection = moCn.Connection
+                moCmd.Connection = moCn.InnerConnection
                 moCmd.ExecuteNonQuery()
             Catch ex As Exception
                 'Do nothing. Table doesn't exist.
             End Try
             moCmd.CommandText = cSQLCreate
-            moCmd.Connection = moCn.Connection
+            moCmd.Connection = moCn.InnerConnection
             moCmd.ExecuteNonQuery()
             For Each oTask In oTasks
                 ' Jet binds ? placeholders by position, not by name. The Add calls below must
@@ -316,21 +316,21 @@ Partial Public Class CAMFIO
                 ' The same command is reused for every row. Without clearing, each row would
                 ' append fifteen more parameters.
                 moCmd.Parameters.Clear()
-                moCmd.Parameters.Add("FolderID", moCmd.GetAdoType(adoTypes.adBigInt)).Value() = oTask.FolderID
-                moCmd.Parameters.Add("RecurrenceID", moCmd.GetAdoType(adoTypes.adBigInt)).Value() = oTask.RecurrenceID
-                moCmd.Parameters.Add("NotificationID", moCmd.GetAdoType(adoTypes.adBigInt)).Value() = oTask.NotificationID
-                moCmd.Parameters.Add("CategoryID", moCmd.GetAdoType(adoTypes.adBigInt)).Value() = oTask.CategoryID
-                moCmd.Parameters.Add("Priority", moCmd.GetAdoType(adoTypes.adVarChar)).Value() = oTask.Priority
-                moCmd.Parameters.Add("StatusID", moCmd.GetAdoType(adoTypes.adBigInt)).Value() = oTask.StatusID
-                moCmd.Parameters.Add("Name", moCmd.GetAdoType(adoTypes.adLongVarChar)).Value() = oTask.Name
-                moCmd.Parameters.Add("Description", moCmd.GetAdoType(adoTypes.adLongVarChar)).Value() = oTask.Description
-                moCmd.Parameters.Add("DueDate", moCmd.GetAdoType(adoTypes.adDate)).Value() = oTask.DueDate
-                moCmd.Parameters.Add("StartDate", moCmd.GetAdoType(adoTypes.adDate)).Value() = oTask.StartDate
-                moCmd.Parameters.Add("AssignedTo", moCmd.GetAdoType(adoTypes.adVarChar)).Value() = oTask.AssignedTo
-                moCmd.Parameters.Add("Completed", moCmd.GetAdoType(adoTypes.adBigInt)).Value() = oTask.Completed
-                moCmd.Parameters.Add("DateCompleted", moCmd.GetAdoType(adoTypes.adDate)).Value() = oTask.DateCompleted
-                moCmd.Parameters.Add("DateLastUpdate", moCmd.GetAdoType(adoTypes.adDate)).Value() = oTask.DateLastUpdate
-                moCmd.Parameters.Add("ColorCodingID", moCmd.GetAdoType(adoTypes.adBigInt)).Value() = oTask.ColorCodingID
+                moCmd.Parameters.Add("FolderID", moCmd.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value() = oTask.FolderID
+                moCmd.Parameters.Add("RecurrenceID", moCmd.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value() = oTask.RecurrenceID
+                moCmd.Parameters.Add("NotificationID", moCmd.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value() = oTask.NotificationID
+                moCmd.Parameters.Add("CategoryID", moCmd.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value() = oTask.CategoryID
+                moCmd.Parameters.Add("Priority", moCmd.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value() = oTask.Priority
+                moCmd.Parameters.Add("StatusID", moCmd.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value() = oTask.StatusID
+                moCmd.Parameters.Add("Name", moCmd.GetAdoType(CAMFADO.AMFADOType.briterexLongVarChar)).Value() = oTask.Name
+                moCmd.Parameters.Add("Description", moCmd.GetAdoType(CAMFADO.AMFADOType.briterexLongVarChar)).Value() = oTask.Description
+                moCmd.Parameters.Add("DueDate", moCmd.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value() = oTask.DueDate
+                moCmd.Parameters.Add("StartDate", moCmd.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value() = oTask.StartDate
+                moCmd.Parameters.Add("AssignedTo", moCmd.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value() = oTask.AssignedTo
+                moCmd.Parameters.Add("Completed", moCmd.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value() = oTask.Completed
+                moCmd.Parameters.Add("DateCompleted", moCmd.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value() = oTask.DateCompleted
+                moCmd.Parameters.Add("DateLastUpdate", moCmd.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value() = oTask.DateLastUpdate
+                moCmd.Parameters.Add("ColorCodingID", moCmd.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value() = oTask.ColorCodingID
                 Call moCmd.ExecuteNonQuery()
                 ExportCount += 1
             Next

@@ -48,7 +48,7 @@ Partial Public Class CAMFIO
             Dim duedate As String = oTask.DueDate.Year & "-" & oTask.DueDate.Month & "-" & oTask.DueDate.Day
             Dim datecompleted As String = oTask.DateCompleted.Year & "-" & oTask.DateCompleted.Month & "-" & oTask.DateCompleted.Day
             Dim datelastupdate As String = oTask.DateLastUpdate.Year & "-" & oTask.DateLastUpdate.Month & "-" & oTask.DateLastUpdate.Day
-            WriteLine(iOutputFile, GetCategoryNameByID(oTask.CategoryID), oTask.Name, oTask.Description, oTask.AssignedTo, startdate, duedate, oTask.Priority, GetTaskStatusDescByID(oTask.StatusID), oTask.Completed, datecompleted, datelastupdate)
+            WriteLine(iOutputFile, GetCategoryNameByID(oTask.CategoryID), oTask.Name, oTask.Description, oTask.AssignedTo, startdate, duedate, oTask.Priority, GetTaskStatusDescByID(oTask.StatusID), CStr(oTask.Completed), datecompleted, datelastupdate)
             dItems = dItems + 1
 
          Next
@@ -237,7 +237,7 @@ Partial Public Class CAMFIO
                      ti.DateCompleted = IIf(DateTime.Compare(.DateCompleted, Date.FromOADate(0)) <> 0, .DateCompleted, Date.FromOADate(0))
                      ' Priority must be Low, Normal or High, and under Option Compare Text case
                      ' is ignored. Any other value makes Switch return Nothing.
-                     ti.Importance = Switch(.Priority = "Low", OlImportance.olImportanceLow, .Priority = "Normal", OlImportance.olImportanceNormal, .Priority = "High", OlImportance.olImportanceHigh)
+                     ti.Importance = Interaction.Switch(.Priority = "Low", OlImportance.olImportanceLow, .Priority = "Normal", OlImportance.olImportanceNormal, .Priority = "High", OlImportance.olImportanceHigh)
                      ' Status IDs 1 to 5 map to Outlook statuses. Any other ID leaves the
                      ' item's status as it was.
                      Select Case .StatusID
@@ -280,7 +280,7 @@ Partial Public Class CAMFIO
                      ti.DueDate = IIf(DateTime.Compare(.DueDate, Date.FromOADate(0)) <> 0, .DueDate, Date.FromOADate(0))
                      ti.PercentComplete = .Completed
                      ti.DateCompleted = IIf(DateTime.Compare(.DateCompleted, Date.FromOADate(0)) <> 0, .DateCompleted, Date.FromOADate(0))
-                     ti.Importance = Switch(.Priority = "Low", OlImportance.olImportanceLow, .Priority = "Normal", OlImportance.olImportanceNormal, .Priority = "High", OlImportance.olImportanceHigh)
+                     ti.Importance = Interaction.Switch(.Priority = "Low", OlImportance.olImportanceLow, .Priority = "Normal", OlImportance.olImportanceNormal, .Priority = "High", OlImportance.olImportanceHigh)
                      Select Case .StatusID
                         Case 1
                            ti.Status = OlTaskStatus.olTaskNotStarted
@@ -317,7 +317,7 @@ Partial Public Class CAMFIO
                         ti.DueDate = IIf(DateTime.Compare(.DueDate, Date.FromOADate(0)) <> 0, .DueDate, Date.FromOADate(0))
                         ti.PercentComplete = .Completed
                         ti.DateCompleted = IIf(DateTime.Compare(.DateCompleted, Date.FromOADate(0)) <> 0, .DateCompleted, Date.FromOADate(0))
-                        ti.Importance = Switch(.Priority = "Low", OlImportance.olImportanceLow, .Priority = "Normal", OlImportance.olImportanceNormal, .Priority = "High", OlImportance.olImportanceHigh)
+                        ti.Importance = Interaction.Switch(.Priority = "Low", OlImportance.olImportanceLow, .Priority = "Normal", OlImportance.olImportanceNormal, .Priority = "High", OlImportance.olImportanceHigh)
                         Select Case .StatusID
                            Case 1
                               ti.Status = OlTaskStatus.olTaskNotStarted

@@ -158,15 +158,15 @@ Partial Public Class CAMFIO
             ' The Jet 4.0 OLE DB provider is 32-bit only, so this export needs a 32-bit process.
             ' The path is quoted so spaces in it do not break the connection string.
             ConStr = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=""" & FullFileName & """"
-            oCon.Connection.ConnectionString = ConStr
-            oCon.Connection.Open()
+            oCon.InnerConnection.ConnectionString = ConStr
+            oCon.InnerConnection.Open()
 
             ' Removing a Notes table that may already exist in the template. The error is ignored,
             ' so templates with or without the table both work.
             Try
                 With oCmd
                     .CommandText = "Drop table Notes"
-                    .Connection = oCon.Connection
+                    .Connection = oCon.InnerConnection
                     .ExecuteNonQuery()
                 End With
             Catch Ex As System.Exception
@@ -174,7 +174,7 @@ Partial Public Class CAMFIO
 
             With oCmd
                 .CommandText = sql
-                .Connection = oCon.Connection
+                .Connection = oCon.InnerConnection
                 .ExecuteNonQuery()
             End With
 

@@ -119,14 +119,14 @@ Partial Public Class CAMFIO
             ' semicolons stays one Data Source value.
             sConnStringMDB = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & Chr(34) & sDestinationFileName & Chr(34)
 
-            oConn.Connection.ConnectionString = sConnStringMDB
-            oConn.Connection.Open()
+            oConn.InnerConnection.ConnectionString = sConnStringMDB
+            oConn.InnerConnection.Open()
 
             ' The copied database may not hold an Alarms table, so any error from the drop is
             ' ignored and the export goes on to create the table.
             Try
                 oADOCommand.CommandText = "Drop table Alarms"
-                oADOCommand.Connection = oConn.Connection
+                oADOCommand.Connection = oConn.InnerConnection
                 oADOCommand.ExecuteNonQuery()
             Catch ex As Exception
                 'table not found
@@ -134,7 +134,7 @@ Partial Public Class CAMFIO
 
             'run the sql statement to build the empty table
             oADOCommand.CommandText = sCreateTable
-            oADOCommand.Connection = oConn.Connection
+            oADOCommand.Connection = oConn.InnerConnection
             oADOCommand.ExecuteNonQuery()
 
             'loop thru the file and do the inserts one by one
@@ -207,7 +207,7 @@ Partial Public Class CAMFIO
                 ' export has no check for the zero date, unlike the text export.
                 sStartDate = oAlarm.StartDate.Year & "-" & oAlarm.StartDate.Month & "-" & oAlarm.StartDate.Day
                 sDateLastUpdate = oAlarm.DateLastUpdate.Year & "-" & oAlarm.DateLastUpdate.Month & "-" & oAlarm.DateLastUpdate.Day
-                WriteLine(iCsvFile, GetCategoryNameByID(oAlarm.CategoryID), oAlarm.Text, sStartDate, oAlarm.Reminder, sDateLastUpdate)
+                WriteLine(iCsvFile, GetCategoryNameByID(oAlarm.CategoryID), oAlarm.Text, sStartDate, CStr(oAlarm.Reminder), sDateLastUpdate)
                 lExportCounter += 1
             Next oAlarm
             FileClose(iCsvFile)

@@ -12,23 +12,11 @@ Partial Public Class CAMFIO
         IMP_EXP_FORMAT_ACCESS
         IMP_EXP_FORMAT_CSV
     End Enum
-    Public Enum IMPORTEXPORT_OUTLOOK_MODE
-        IMP_EXP_OUTLOOK_APPEND
-        IMP_EXP_OUTLOOK_OVERWRITE
-    End Enum
     Public Enum IMPORTEXPORT_OUTLOOK_FOLDERS
         IMP_EXP_OUTLOOK_CONTACTS
         IMP_EXP_OUTLOOK_EVENTS
         IMP_EXP_OUTLOOK_TASKS
         IMP_EXP_OUTLOOK_NOTES
-    End Enum
-    Public Enum EXPORT_FILE_FORMAT
-        EXP_FORMAT_ACCESS
-        EXP_FORMAT_CSV
-        EXP_FORMAT_OUTLOOK
-        EXP_FORMAT_TEXT
-        EXP_FORMAT_HTML
-        EXP_FORMAT_XML
     End Enum
 
     ''' <summary>
@@ -116,7 +104,7 @@ Partial Public Class CAMFIO
 
         Try
             Select Case BRITEREXFolder.ItemsType
-                Case CFolder.FolderType.AMFFT_CONTACTS
+                Case CFolder.FolderType.FT_CONTACTS
                     ' A failed load only sets m_ErrFlag; the export below still runs with whatever
                     ' the collection holds, and its own result becomes the return value.
                     If Not oContacts.LoadContacts4Folder(BRITEREXFolder.ID) Then
@@ -143,7 +131,7 @@ Partial Public Class CAMFIO
 
                     End Select
 
-                Case CFolder.FolderType.AMFFT_EVENTS
+                Case CFolder.FolderType.FT_EVENTS
                     ' When Options is 1, the load uses empty criteria instead of this folder's ID,
                     ' so the export covers all events rather than only those filed in the folder.
                     If BRITEREXFolder.Options = 1 Then
@@ -174,7 +162,7 @@ Partial Public Class CAMFIO
 
                     End Select
 
-                Case CFolder.FolderType.AMFFT_TASKS
+                Case CFolder.FolderType.FT_TASKS
                     ' When Options is 1, the folder ID is not used and all tasks are loaded with
                     ' empty criteria; otherwise only this folder's tasks are loaded.
                     If BRITEREXFolder.Options = 1 Then
@@ -205,7 +193,7 @@ Partial Public Class CAMFIO
 
                     End Select
 
-                Case CFolder.FolderType.AMFFT_NOTES
+                Case CFolder.FolderType.FT_NOTES
                     ' Notes and alarms ignore Options and always load only this folder's items.
                     If Not oNotes.LoadNotes4Folder1(BRITEREXFolder.ID) Then m_ErrFlag = True
                     Select Case FileFormat
@@ -229,7 +217,7 @@ Partial Public Class CAMFIO
 
                     End Select
 
-                Case CFolder.FolderType.AMFFT_ALARMS
+                Case CFolder.FolderType.FT_ALARMS
                     If Not oAlarms.LoadAlarms4Folder(BRITEREXFolder.ID) Then m_ErrFlag = True
                     Select Case FileFormat
                         Case EXPORT_FILE_FORMAT.EXP_FORMAT_ACCESS

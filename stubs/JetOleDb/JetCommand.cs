@@ -114,6 +114,8 @@ namespace JetOleDb
                 catch (FormatException) { return DateTime.Parse(reader.GetString(ordinal)); }
                 var text = value as string;
                 if (text != null && reader.GetDataTypeName(ordinal) == "" && JetSql.IsDate(text)) return DateTime.Parse(text);
+                // Whole numbers come back as Int32, Jet's Long Integer (AutoNumber keys too).
+                if (value is long && (long)value >= int.MinValue && (long)value <= int.MaxValue) return (int)(long)value;
                 return value;
             }
         }

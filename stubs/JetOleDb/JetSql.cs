@@ -21,7 +21,7 @@ namespace JetOleDb
         internal static bool IsDate(string text) { return DateText.IsMatch(text); }
 
         // Rewrites what SQLite lacks: SELECT TOP n (LIMIT n), @@IDENTITY (last_insert_rowid()),
-        // '+' beside a string literal ('||'), and in CREATE TABLE int IDENTITY(1,1) (an
+        // '&' and '+' beside a string literal ('||'), and in CREATE TABLE int IDENTITY(1,1) (an
         // autoincrement key). Text compares ignore case: a string literal or text parameter
         // right of a comparison, and text columns that CREATE TABLE makes, get COLLATE NOCASE.
         internal static string Translate(string sql, JetParameterCollection parameters, SqliteParameterCollection bound)
@@ -44,7 +44,7 @@ namespace JetOleDb
                 }
                 else if (token.StartsWith("'"))
                     output.Add(compared ? token + " COLLATE NOCASE" : token);
-                else if (token == "+" && (before.StartsWith("'") || after.StartsWith("'")))
+                else if (token == "&" || token == "+" && (before.StartsWith("'") || after.StartsWith("'")))
                     output.Add("||");
                 else if (Is(token, "TOP") && (Is(before, "SELECT") || Is(before, "DISTINCT")) && i + 1 < tokens.Count)
                     top = tokens[++i];

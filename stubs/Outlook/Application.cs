@@ -74,5 +74,6 @@ namespace Outlook
         readonly List<MAPIFolder> list = new List<MAPIFolder>();
         public int Count { get { return list.Count; } }
         public MAPIFolder Item(object Index) { return list[Convert.ToInt32(Index) - 1]; }
+        public MAPIFolder Add(string Name) { var folder = new MAPIFolder(); list.Add(folder); return folder; }
     }
 }

@@ -18,6 +18,14 @@ namespace Outlook
             var items = NameSpace.Default(Folder).Items.List;
             if (!items.Contains(this)) items.Add(this);
         }
+
+        // Moves a saved item out of its kind's default folder into another folder.
+        public object Move(MAPIFolder DestFldr)
+        {
+            NameSpace.Default(Folder).Items.List.Remove(this);
+            DestFldr.Items.List.Add(this);
+            return this;
+        }
     }
 
     public class ContactItem : OutlookItem
