@@ -23,14 +23,14 @@ Partial Public Class CAMFIO
 		' If we call the AMFADO dll from here we loose the effect
 		' of its AdoMode property (it remaining SERVER all the time).
 		Dim cmd As CAMFADO.Command
-		cmd = New CAMFADO.Command(m_Session.AdoMode)
+		cmd = New CAMFADO.Command(CAMFADO.ADOMODE.OleDb)
 		Dim strMsg As String = ""
 		Dim nTotal As Integer = 0
 		Dim nFailed As Integer = 0
 		Dim rs As Object
 		Try
 			Dim cn As CAMFADO.Connection
-			cn = New CAMFADO.Connection(m_Session.AdoMode)
+			cn = New CAMFADO.Connection(CAMFADO.ADOMODE.OleDb, False)
 			Dim strConnection As String = ""
 			' The Jet 4.0 OLE DB provider opens the .mdb file. The file name is inserted into the
 			' string as given.

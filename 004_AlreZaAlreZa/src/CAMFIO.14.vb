@@ -133,14 +133,14 @@ Partial Public Class CAMFIO
         Dim rst As Object
 
         ' Created outside Try, so a failure here is not wrapped and shows no message box.
-        cmd = New CAMFADO.Command(m_Session.AdoMode)
+        cmd = New CAMFADO.Command(CAMFADO.ADOMODE.OleDb)
 
         Message = ""
 
         iCounter = 0
         Errors = 0
         Try
-            cn = New CAMFADO.Connection(m_Session.AdoMode)
+            cn = New CAMFADO.Connection(CAMFADO.ADOMODE.OleDb, False)
             strConnection = ""
             ' The Jet 4.0 OLE DB provider is only available to 32-bit processes.
             strConnection = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & DBName & ""

@@ -27,14 +27,14 @@ Partial Public Class CAMFIO
 		Dim Out As String
 		Dim Items_Saved As Integer
 
-		Commander = New CAMFADO.Command(m_Session.AdoMode)
+		Commander = New CAMFADO.Command(CAMFADO.ADOMODE.OleDb)
 
 		Out = ""
 		Items_Saved = 0
 		BaseItems = 0
 
 		Try
-			Cnn = New CAMFADO.Connection(m_Session.AdoMode)
+			Cnn = New CAMFADO.Connection(CAMFADO.ADOMODE.OleDb, False)
 
 			strCnn = ""
 			' FileName goes straight into the Jet 4.0 connection string as the data source.

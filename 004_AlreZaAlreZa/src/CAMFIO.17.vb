@@ -240,7 +240,7 @@ Partial Public Class CAMFIO
 
         Dim strFileName As String = FileName
 
-        Dim objrstADO As IxlaVik.BRITEREXComponents.CAMFADO.Command = New IxlaVik.BRITEREXComponents.CAMFADO.Command(m_Session.AdoMode)
+        Dim objrstADO As IxlaVik.BRITEREXComponents.CAMFADO.Command = New IxlaVik.BRITEREXComponents.CAMFADO.Command(IxlaVik.BRITEREXComponents.CAMFADO.ADOMODE.OleDb)
         Dim objrst As Object
         Dim strError As String = ""
         Dim intRow As Integer = 0
@@ -253,7 +253,7 @@ Partial Public Class CAMFIO
 
         Try
 
-            objADOdb = New IxlaVik.BRITEREXComponents.CAMFADO.Connection(m_Session.AdoMode)
+            objADOdb = New IxlaVik.BRITEREXComponents.CAMFADO.Connection(IxlaVik.BRITEREXComponents.CAMFADO.ADOMODE.OleDb, False)
             strProvider = ""
             strProvider = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & strFileName & ""
 

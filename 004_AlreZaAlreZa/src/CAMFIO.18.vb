@@ -348,12 +348,12 @@ Partial Public Class CAMFIO
 
         m_lMDBPath = FileName
 
-        oBRITEREXAdo = New CAMFADO.Command(m_Session.AdoMode)
+        oBRITEREXAdo = New CAMFADO.Command(CAMFADO.ADOMODE.OleDb)
         sMessage = ""
         lRecords = 0
         lErrors = 0
         Try
-            udtConnection = New CAMFADO.Connection(m_Session.AdoMode)
+            udtConnection = New CAMFADO.Connection(CAMFADO.ADOMODE.OleDb, False)
             m_sConnection = ""
             m_sConnection = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & m_lMDBPath & ""
 

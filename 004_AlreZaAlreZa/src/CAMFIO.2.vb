@@ -42,7 +42,7 @@ Partial Public Class CAMFIO
         SQLStatement += ",[CNT_ColorCodingID] number NOT NULL)"
         xSourceFile = FileSource
         xFile = FileName
-        oCommand = New IxlaVik.BRITEREXComponents.CAMFADO.Command(m_Session.AdoMode)
+        oCommand = New IxlaVik.BRITEREXComponents.CAMFADO.Command(IxlaVik.BRITEREXComponents.CAMFADO.ADOMODE.OleDb)
         xstr = ""
         iContact = 0
         iProgress = 0
@@ -58,7 +58,7 @@ Partial Public Class CAMFIO
             End If
             ' Overwrite is True, so whatever FileName held before is replaced by the template.
             File.Copy(xSourceFile, xFile, True)
-            oConnection = New IxlaVik.BRITEREXComponents.CAMFADO.Connection(m_Session.AdoMode)
+            oConnection = New IxlaVik.BRITEREXComponents.CAMFADO.Connection(IxlaVik.BRITEREXComponents.CAMFADO.ADOMODE.OleDb, False)
             ConnectionString = ""
             ' The path is wrapped in double quotes so that paths containing spaces or semicolons
             ' still parse as one Data Source value.

@@ -47,7 +47,7 @@ Partial Public Class CAMFIO
 
         sDestination = FileName
 
-		Dim oCmd As IxlaVik.BRITEREXComponents.CAMFADO.Command = New IxlaVik.BRITEREXComponents.CAMFADO.Command(Me.m_Session.AdoMode)
+		Dim oCmd As IxlaVik.BRITEREXComponents.CAMFADO.Command = New IxlaVik.BRITEREXComponents.CAMFADO.Command(IxlaVik.BRITEREXComponents.CAMFADO.ADOMODE.OleDb)
 		Dim iAddedItems As String = ""
 		Dim cEvent As IxlaVik.BRITEREXComponents.CEvent
 		Dim iCountItems As Int32 = 0
@@ -71,7 +71,7 @@ Partial Public Class CAMFIO
 			System.IO.File.Copy(sSource, sDestination, True)
 
 			' Create tables
-			Dim oConn As IxlaVik.BRITEREXComponents.CAMFADO.Connection = New IxlaVik.BRITEREXComponents.CAMFADO.Connection(Me.m_Session.AdoMode)
+			Dim oConn As IxlaVik.BRITEREXComponents.CAMFADO.Connection = New IxlaVik.BRITEREXComponents.CAMFADO.Connection(IxlaVik.BRITEREXComponents.CAMFADO.ADOMODE.OleDb, False)
 			Dim sConn As String = ""
 			' The path is wrapped in double quotes so that spaces or semicolons in it stay part of
 			' one Data Source value.

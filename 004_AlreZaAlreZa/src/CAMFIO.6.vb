@@ -272,7 +272,7 @@ Partial Public Class CAMFIO
 
         ' This is built outside the Try, so a failure here is neither wrapped nor followed by the
         ' message box.
-        Dim moCmd As IxlaVik.BRITEREXComponents.CAMFADO.Command = New CAMFADO.Command(m_Session.AdoMode)
+        Dim moCmd As IxlaVik.BRITEREXComponents.CAMFADO.Command = New CAMFADO.Command(CAMFADO.ADOMODE.OleDb)
         Dim oTask As IxlaVik.BRITEREXComponents.CTask
         Dim moCn As IxlaVik.BRITEREXComponents.CAMFADO.Connection
         Dim ExportedItemsSuccess As String = ""
@@ -291,7 +291,7 @@ Partial Public Class CAMFIO
             swFile.Close()
             ' Overwrites the destination, so anything it held before is lost.
             Call IO.File.Copy(cSource, cDestination, True)
-            moCn = New CAMFADO.Connection(m_Session.AdoMode)
+            moCn = New CAMFADO.Connection(CAMFADO.ADOMODE.OleDb, False)
             Dim cConnect As String = ""
             ' The path is quoted so that a path with spaces still parses.
             cConnect = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & Chr(34) & cDestination & Chr(34)

@@ -136,7 +136,7 @@ Partial Public Class CAMFIO
         Dim oCon As IxlaVik.BRITEREXComponents.CAMFADO.Connection
         Dim oFile As StreamWriter
         ' Created before the Try so the Finally block can always clear it.
-        oCmd = New IxlaVik.BRITEREXComponents.CAMFADO.Command(m_Session.AdoMode)
+        oCmd = New IxlaVik.BRITEREXComponents.CAMFADO.Command(IxlaVik.BRITEREXComponents.CAMFADO.ADOMODE.OleDb)
         msg = ""
         lCounter = 0
         lCounterError = 0
@@ -152,7 +152,7 @@ Partial Public Class CAMFIO
             'Overwrite it by copying the template file
             System.IO.File.Copy(NewFile, FullFileName, True)
 
-            oCon = New IxlaVik.BRITEREXComponents.CAMFADO.Connection(m_Session.AdoMode)
+            oCon = New IxlaVik.BRITEREXComponents.CAMFADO.Connection(IxlaVik.BRITEREXComponents.CAMFADO.ADOMODE.OleDb, False)
             ConStr = ""
 
             ' The Jet 4.0 OLE DB provider is 32-bit only, so this export needs a 32-bit process.

@@ -90,7 +90,7 @@ Partial Public Class CAMFIO
         Dim sDestinationFileName As String = FileName
         ' The command is built before the Try. If m_Session is Nothing, the error is thrown
         ' without the wrapped message or the message box.
-        Dim oADOCommand As Command = New Command(Me.m_Session.AdoMode)
+        Dim oADOCommand As Command = New Command(CAMFADO.ADOMODE.OleDb)
         Dim sStatus As String = ""
         Dim oConn As IxlaVik.BRITEREXComponents.CAMFADO.Connection
         Dim sConnStringMDB As String
@@ -113,7 +113,7 @@ Partial Public Class CAMFIO
             File.Copy(sSourceFileName, sDestinationFileName, True)
 
             'build connection
-            oConn = New IxlaVik.BRITEREXComponents.CAMFADO.Connection(Me.m_Session.AdoMode)
+            oConn = New IxlaVik.BRITEREXComponents.CAMFADO.Connection(IxlaVik.BRITEREXComponents.CAMFADO.ADOMODE.OleDb, False)
             sConnStringMDB = ""
             ' The path is wrapped in double quotes (Chr(34)) so that a path with spaces or
             ' semicolons stays one Data Source value.
