@@ -4,7 +4,7 @@
 // DatebookDB.txt (UTF-8). Each record is a block of Name=value lines, one block from the next
 // parted by a blank line; the names are the record class's members (in MemoDB.txt: Text), a
 // name given again adds a line to the value, dates read as yyyy-MM-dd HH:mm, and a name left
-// out leaves the member null (or 0).
+// out leaves the member empty: "" for text, as on a handheld (null for a date, or 0).
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -66,6 +66,9 @@ namespace PDStandardLib
 			foreach (Dictionary<string, string> block in ReadBlocks(dbName))
 			{
 				T rec = new T();
+				foreach (FieldInfo field in typeof(T).GetFields())
+					if (field.FieldType == typeof(string))
+						field.SetValue(rec, "");
 				foreach (KeyValuePair<string, string> pair in block)
 				{
 					FieldInfo field = typeof(T).GetField(pair.Key);

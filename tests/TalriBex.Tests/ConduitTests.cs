@@ -81,14 +81,15 @@ namespace TalriBex.Tests
 		public void HotSyncCopiesTheHandheldAndASecondRunUpdatesTheSameRows()
 		{
 			Write("AddressDB", "LastName=Smith", "FirstName=Anna", "City=Boston", "Phone1=555-0101", "PhoneLabel1=eHomePhone", "Phone2=anna@example.com", "PhoneLabel2=eEmail", "",
-				"LastName=Jones", "FirstName=Bob", "Company=Acme", "Phone1=555-0202", "PhoneLabel1=eWorkPhone");
+				"LastName=Jones", "FirstName=Bob", "Company=Acme", "Phone1=555-0202", "PhoneLabel1=eWorkPhone", "",
+				"Company=Globex", "Phone1=555-0303", "PhoneLabel1=eWorkPhone");
 			Write("MemoDB", "Text=Shopping", "Text=milk", "", "Text=Call the garage about the car");
 			Write("ToDoDB", "Description=Pay rent", "DueDate=2024-05-01 00:00", "", "Description=Water the plants");
 			Write("DatebookDB", "Description=Dentist", "StartTime=2024-05-02 09:00", "EndTime=2024-05-02 10:00", "",
 				"Description=Team meeting", "StartTime=2024-05-03 14:00", "EndTime=2024-05-03 15:00");
 			Run();
 			string[] notes = { "Call the garage abou|Call the garage about the car", "Shopping|Shopping\r\nmilk" };
-			Assert.Equal(new[] { "Jones|Bob||||555-0202|Acme", "Smith|Anna|Boston|555-0101|anna@example.com||" },
+			Assert.Equal(new[] { "|||||555-0303|Globex", "Jones|Bob||||555-0202|Acme", "Smith|Anna|Boston|555-0101|anna@example.com||" },
 				Rows("Contacts", 1, "CNT_LastName", "CNT_FirstName", "CNT_City", "CNT_Phone", "CNT_Email", "CNT_WorkPhone", "CNT_Company"));
 			Assert.Equal(notes, Rows("Notes", 3, "NOT_Title", "NOT_Text"));
 			Assert.Equal(new[] { "Pay rent|2024-05-01 00:00|0", "Water the plants|1899-12-30 00:00|0" }, Rows("Tasks", 2, "TSK_Name", "TSK_DueDate", "TSK_Completed"));
@@ -96,12 +97,13 @@ namespace TalriBex.Tests
 				Rows("Events", 4, "EVE_Text", "EVE_StartDate", "EVE_EndDate"));
 
 			// The same records changed on the handheld: the rows are updated, and the stored memos skipped.
-			Write("AddressDB", "LastName=SMITH", "FirstName=anna", "City=Denver", "", "LastName=Jones", "FirstName=Bob", "Company=Acme");
+			Write("AddressDB", "LastName=SMITH", "FirstName=anna", "City=Denver", "", "LastName=Jones", "FirstName=Bob", "Company=Acme", "",
+				"Company=Globex", "Phone1=555-0303", "PhoneLabel1=eWorkPhone");
 			Write("ToDoDB", "Description=Pay rent", "DueDate=2024-05-01 18:00", "IsCompleted=1", "", "Description=Water the plants");
 			Write("DatebookDB", "Description=Dentist", "StartTime=2024-05-02 09:00", "EndTime=2024-05-02 10:30", "",
 				"Description=Team meeting", "StartTime=2024-05-03 14:00", "EndTime=2024-05-03 15:00");
 			Run();
-			Assert.Equal(new[] { "Jones|Bob|||||Acme", "SMITH|anna|Denver||||" },
+			Assert.Equal(new[] { "|||||555-0303|Globex", "Jones|Bob|||||Acme", "SMITH|anna|Denver||||" },
 				Rows("Contacts", 1, "CNT_LastName", "CNT_FirstName", "CNT_City", "CNT_Phone", "CNT_Email", "CNT_WorkPhone", "CNT_Company"));
 			Assert.Equal(notes, Rows("Notes", 3, "NOT_Title", "NOT_Text"));
 			Assert.Equal(new[] { "Pay rent|2024-05-01 18:00|100", "Water the plants|1899-12-30 00:00|0" }, Rows("Tasks", 2, "TSK_Name", "TSK_DueDate", "TSK_Completed"));
