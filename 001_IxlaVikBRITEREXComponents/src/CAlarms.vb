@@ -332,6 +332,7 @@ Partial Public Class CAlarms
             cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oAlarm.ID
             cmd.ExecuteNonQuery()
             tr.Commit()
+            Delete = True
         Catch ex As Exception
             Try
                 tr.Rollback()

@@ -444,6 +444,7 @@ Public Class CSession
                 While (ord.Read())
                     oTask.GetValuesFromRS(ord)
                     oTask.FolderID = get_new_folder_ID(oTask.FolderID)
+                    If oTask.RecurrenceID > 0 Then oTask.RecurrenceID = recs_map.GetByIndex(recs_map.IndexOfKey(ord("TSK_RecurrenceID")))
 
                     oTasks.Add(oTask)
                     tasks_map.Add(ord("TSK_ID"), oTask.ID)
@@ -475,6 +476,7 @@ Public Class CSession
                         oEvent.Recurrence = oRecurrence
                     Else
                         oEvent.RecurrenceID = 0
+                        oEvent.Recurrence = New CRecurrence
                     End If
 
                     ' For types B and A the link is a contact ID, and for T it is a task ID; other

@@ -37,7 +37,7 @@ Public Class AlarmsTests
         Assert.Equal({"Get up", "a@b.c", "a.txt"}, {l.Text, l.Notification.Email, l.Attachement.FileName})
         Assert.Equal(CRecurrence.RecurrenceType.REC_YEARLY, l.Recurrence.RType)
 
-        alarms.Delete(l, id)
+        Assert.True(alarms.Delete(l, id))
         Assert.Null(alarms.Load(id))
         Assert.Equal(0L, Items.Scalar(s, "SELECT (SELECT COUNT(*) FROM Recurrences) + (SELECT COUNT(*) FROM Notifications) + (SELECT COUNT(*) FROM Attachements)"))
     End Sub

@@ -21,8 +21,10 @@ Public Class ConvertDatabaseTests
         Dim work = folders.Add(New CFolder With {.Name = "Work", .ParentID = 1, .ItemsType = CFolder.FolderType.FT_CONTACTS})
         folders.Add(New CFolder With {.Name = "Clients", .ParentID = work, .ItemsType = CFolder.FolderType.FT_CONTACTS})
         Call New CCategories(old).Add(New CCategory With {.Name = "Family"})
-        Call New CContacts(old).Add(New CContact With {.FolderID = work, .FirstName = "Ann", .LastName = "Lee"})
-        Call New CTasks(old).Add(New CTask With {.FolderID = 2, .Name = "Pay bills"})
+        ' The birthday's yearly recurrence comes first in both files, so the old recurrence IDs are not the new ones.
+        Call New CContacts(old).Add(New CContact With {.FolderID = work, .FirstName = "Ann", .LastName = "Lee", .BirthDate = #4/2/1980#})
+        Call New CTasks(old).Add(New CTask With {.FolderID = 2, .Name = "Pay bills", .Recurrence = New CRecurrence With {.RType = CRecurrence.RecurrenceType.REC_WEEKLY, .Options1 = 1, .EndDate = Date.FromOADate(0)}})
+        Call New CEvents(old).Add(New CEvent With {.FolderID = 4, .EventText = "Standup", .StartDate = #3/4/2024 9:00:00 AM#, .EndDate = #3/4/2024 9:15:00 AM#, .Recurrence = New CRecurrence With {.RType = CRecurrence.RecurrenceType.REC_DAILY, .Options1 = 1, .EndDate = Date.FromOADate(0)}})
         Call New CEvents(old).Add(New CEvent With {.FolderID = 4, .EventText = "Meeting", .StartDate = #3/5/2024 10:00:00 AM#, .EndDate = #3/5/2024 11:00:00 AM#})
         Call New CNotes(old).Add(New CNote With {.FolderID = 3, .Title = "Idea", .Text = "Write it down"})
         Call New CAlarms(old).Add(New CAlarm With {.FolderID = 5, .Text = "Wake up", .StartDate = #3/5/2024 7:00:00 AM#})
@@ -37,7 +39,9 @@ Public Class ConvertDatabaseTests
         Dim backup = Databases.OpenSession(Path.Combine(Path.GetDirectoryName(file), Path.GetFileNameWithoutExtension(file) & "_old.mdb"))
         For Each check In {"Folders WHERE FLD_Name='Clients' AND FLD_ParentID IN (SELECT FLD_ID FROM Folders WHERE FLD_Name='Work' AND FLD_ParentID=1)",
                            "Categories WHERE CAT_Name='Family'", "Contacts WHERE CNT_LastName='Lee' AND CNT_FolderID IN (SELECT FLD_ID FROM Folders WHERE FLD_Name='Work')",
-                           "Tasks WHERE TSK_Name='Pay bills' AND TSK_FolderID=2", "Events WHERE EVE_Text='Meeting' AND EVE_FolderID=4",
+                           "Tasks WHERE TSK_Name='Pay bills' AND TSK_FolderID=2 AND TSK_RecurrenceID IN (SELECT REC_ID FROM Recurrences WHERE REC_Type=2)",
+                           "Events WHERE EVE_Text='Meeting' AND EVE_FolderID=4 AND EVE_RecurrenceID=0",
+                           "Events WHERE EVE_Text='Standup' AND EVE_RecurrenceID IN (SELECT REC_ID FROM Recurrences WHERE REC_Type=1)",
                            "Notes WHERE NOT_Title='Idea' AND NOT_FolderID=3", "Alarms WHERE ALA_Text='Wake up' AND ALA_FolderID=5", "Users WHERE USR_Name='Bob'"}
             Assert.True(1 = Count(converted, "SELECT COUNT(*) FROM " & check), check)
             Assert.True(1 = Count(backup, "SELECT COUNT(*) FROM " & check), check)
