@@ -68,15 +68,17 @@ Partial Public Class CAMFIO
 
                             Do While ((intIndex2 > 0) And (intIndex2 <= strRecords.Length))
 
-                                ' Count the quotes that end just before the comma. An even count
-                                ' means the last quote is escaped (doubled), so this "," is field
-                                ' text, not a separator. Example: in "a""","b" the match at 5 has
+                                ' Count the quotes that end just before the comma, back to the
+                                ' field's opening quote at intIndex0, which is not counted, so an
+                                ' empty field "" closes at once. An even count means the last quote
+                                ' is escaped (doubled), so this "," is field text, not a separator.
+                                ' Example: in "a""","b" the match at 5 has
                                 ' quotes at 5, 4 and 3, so i = 3 (odd) and the field is split
                                 ' there.
                                 i = 1
                                 j = intIndex2 - 1
                                 StrChar = Mid(strRecords, CInt(j), 1)
-                                Do While (j > 0 And StrChar = """")
+                                Do While (j > intIndex0 And StrChar = """")
                                     i = i + 1
                                     j = j - 1
                                     StrChar = Mid(strRecords, CInt(j), 1)

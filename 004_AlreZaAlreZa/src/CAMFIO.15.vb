@@ -73,12 +73,13 @@ Partial Public Class CAMFIO
 
                                 Dim CurPos As Long = 1
                                 ' CurPos counts the quote of the match plus any run of quotes just
-                                ' before it. An even total means that quote is an escaped ""
-                                ' inside the text, so the search goes on past it.
+                                ' before it, back to the field's opening quote at nStartFrom2,
+                                ' which is not counted. An even total means that quote is an
+                                ' escaped "" inside the text, so the search goes on past it.
                                 Dim StartPos As Long = FoundAt - 1
                                 Dim TestChar As String = Mid(newEventRow, CInt(StartPos), 1)
 
-                                Do While (StartPos > 0) And (TestChar = """")
+                                Do While (StartPos > nStartFrom2) And (TestChar = """")
                                     'count quotes before searching char
                                     CurPos += 1
                                     StartPos -= 1

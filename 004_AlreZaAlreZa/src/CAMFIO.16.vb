@@ -166,11 +166,12 @@ Partial Public Class CAMFIO
 
 								i = lNext - 1
 								s2 = Mid(sTemp, i, 1)
-								' Counts the run of quotes ending at the delimiter's own quote. An
+								' Counts the run of quotes ending at the delimiter's own quote,
+								' back to the field's opening quote at lStart, not counted. An
 								' odd run closes the field. An even run means the quote is
 								' escaped, so the match lies inside the field. In "x""","y" the
 								' run is 3, giving x"" and y.
-								Do While (i > 0) And (s2 = Chr(34))
+								Do While (i > lStart) And (s2 = Chr(34))
 									iComma += 1
 									i -= 1
 									s2 = Mid(sTemp, i, 1)

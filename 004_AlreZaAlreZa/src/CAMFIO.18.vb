@@ -70,13 +70,14 @@ Partial Public Class CAMFIO
                             Do While m_lMatchPosition > 0 And m_lMatchPosition <= sFieldData.Length
                                 m_lSearchEnd = 1
                                 ' Counts the run of quote characters ending at the match,
-                                ' starting at 1 for the quote that opens the "," delimiter. An
+                                ' starting at 1 for the quote that opens the "," delimiter and
+                                ' stopping at the field's opening quote, not counted. An
                                 ' odd run means the comma is a real field boundary. An even
                                 ' run means this quote closes a doubled "" escape, so the
                                 ' search moves past it. In "a""","b" the match is at 5, and
                                 ' the quotes at 4 and 3 make the run 3, so the field ends
                                 ' there.
-                                For i = m_lMatchPosition - 1 To 1 Step -1
+                                For i = m_lMatchPosition - 1 To lStartPosition + 1 Step -1
                                     sLastChar = Mid(sFieldData, i, 1)
                                     If sLastChar = """" Then
                                         m_lSearchEnd = m_lSearchEnd + 1

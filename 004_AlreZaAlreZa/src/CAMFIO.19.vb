@@ -75,11 +75,12 @@ Partial Public Class CAMFIO
                             Dim TempText As String = Mid(Lin, CInt(CheckPos), 1)
 
                             ' Counts the run of quotes that ends at the match, the match's own
-                            ' quote included. An even run means that quote is half of an
+                            ' quote included, back to the field's opening quote at i, which is
+                            ' not counted. An even run means that quote is half of an
                             ' escaped "" pair, so the "," lies inside a field. In "a"",""b"
                             ' the match at 4 has a run of 2 and is skipped. In "a""","b" the
                             ' match at 5 has a run of 3 and splits the fields.
-                            While CheckPos > 0 And TempText = Chr(34)
+                            While CheckPos > i And TempText = Chr(34)
                                 QuoteCounter = QuoteCounter + 1
                                 CheckPos = CheckPos - 1
                                 TempText = Mid(Lin, CInt(CheckPos), 1)
@@ -341,10 +342,11 @@ Partial Public Class CAMFIO
 
                     Dim sContactName As Object
 
-                    ' Splitting on single spaces needs at least four parts, or indexing raises
-                    ' an error. "Last, First M. Sfx" gives Last, First, M and Sfx once the
-                    ' comma and dot are dropped. Empty parts leave the property unset.
+                    ' Split on single spaces and padded to four parts. "Last, First M. Sfx"
+                    ' gives Last, First, M and Sfx once the comma and dot are dropped. Empty
+                    ' or missing parts leave the property unset.
                     sContactName = Split(ContactName, " ", , CompareMethod.Text)
+                    ReDim Preserve sContactName(3)
 
                     sContactName(0) = Replace(sContactName(0), ",", "", , , CompareMethod.Text)
                     If sContactName(0) <> "" Then

@@ -44,16 +44,25 @@ Public Class CAMFIOTests
     <Theory, MemberData(NameOf(RoundTrips))>
     Public Sub ExportedFileImportsBackIntoAnotherFolder(ByVal kind As CFolder.FolderType, ByVal format As IMPORT_FILE_FORMAT)
         Dim source = NewFolder(kind)
-        Dim samples = Describe(kind, AddSamples(kind, source.ID))
+        Dim added = AddSamples(kind, source.ID)
+        Dim csv = format = IMPORT_FILE_FORMAT.IMP_CSV
+        If csv Then added.Add(AddSparse(kind, source.ID))
+        Dim samples = Describe(kind, added)
         Dim before = Items(kind).Select(Function(item) item.ID).ToList()
         Dim file = Path.Combine(m_Dir, "export." & {"txt", "csv", "mdb"}(format))
         Dim exportFormat = {EXPORT_FILE_FORMAT.EXP_FORMAT_TEXT, EXPORT_FILE_FORMAT.EXP_FORMAT_CSV, EXPORT_FILE_FORMAT.EXP_FORMAT_ACCESS}(format)
 
         Using boxes As New MessageBoxes()
             Assert.True(m_IO.ExportFolder2File(source, file, exportFormat, IMPORTEXPORT_OUTLOOK_MODE.IEOM_ADDALL))
+            ' The sparse event's contact, "Doe, Jane", is missing where the file is imported: the import makes it.
+            If csv And kind = CFolder.FolderType.FT_EVENTS Then Call New CContacts(m_Session).Delete(CType(added(2), CEvent).ContactID)
             Assert.True(m_IO.ImportFile2Folder(NewFolder(kind), file, format))
-            Assert.Equal({"Successfully exported 2 items.", "Successfully imported 2 items. Errors on importing 0 items."}, boxes.Texts)
+            Assert.Equal({"Successfully exported " & added.Count & " items.", "Successfully imported " & added.Count & " items. Errors on importing 0 items."}, boxes.Texts)
         End Using
+        If csv And kind = CFolder.FolderType.FT_EVENTS Then
+            CType(added(2), CEvent).ContactID = Items(CFolder.FolderType.FT_CONTACTS).Cast(Of CContact).Single(Function(c) c.LastName = "Doe" And c.FirstName = "Jane").ID
+            samples = Describe(kind, added)
+        End If
         Assert.Equal(samples, Describe(kind, Items(kind).Where(Function(item) Not before.Contains(item.ID))))
     End Sub
 
@@ -250,5 +259,31 @@ Public Class CAMFIOTests
             End Select
         Next
         Return added
+    End Function
+
+    ' An item of the kind in the folder with empty fields (the first one too, but an event's text)
+    ' and doubled quotes in a text that the CSV import reads them back in.
+    Friend Function AddSparse(ByVal kind As CFolder.FolderType, ByVal folderID As Integer) As CAMFItem
+        Dim contact As New CContact With {.FolderID = folderID, .CategoryID = 0, .LastName = "Doe", .FirstName = "Jane", .Address = "12 ""Elm"" St"}
+        Dim item As CAMFItem
+        Select Case kind
+            Case CFolder.FolderType.FT_CONTACTS
+                Call New CContacts(m_Session).Add(contact)
+                Return contact
+            Case CFolder.FolderType.FT_EVENTS
+                Call New CContacts(m_Session).Add(contact)
+                item = New CEvent With {.FolderID = folderID, .EventText = "Say ""hi""", .Location = "", .ContactID = contact.ID, .StartDate = Today, .EndDate = Today, .EType = "E"}
+                Call New CEvents(m_Session).Add(item)
+            Case CFolder.FolderType.FT_TASKS
+                item = New CTask With {.FolderID = folderID, .Name = "Say ""hi""", .StatusID = 1, .StartDate = Today, .DueDate = Today, .DateCompleted = Today}
+                Call New CTasks(m_Session).Add(item)
+            Case CFolder.FolderType.FT_NOTES
+                item = New CNote With {.FolderID = folderID, .Title = "Say ""hi"""}
+                Call New CNotes(m_Session).Add(item)
+            Case Else
+                item = New CAlarm With {.FolderID = folderID, .CategoryID = 0, .Text = "Ring ""twice""", .StartDate = Today, .ReminderDate = Today}
+                Call New CAlarms(m_Session).Add(item)
+        End Select
+        Return item
     End Function
 End Class
