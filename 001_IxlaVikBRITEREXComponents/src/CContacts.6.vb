@@ -7,10 +7,26 @@ Partial Public Class CContacts
     Inherits CAMFCollection
 
     ' table and column names used in the SQL below
-    Private Const DB_TABLE_CONTACTS As String = "Contacts", DB_TABLE_CATEGORIES As String = "Categories", DB_TABLE_PHONELOGS As String = "PhoneLogs", DB_TABLE_CONTACTS_2_CONTACTLISTS As String = "ContactListsMap"
-    Private Const db_Contact_ID As String = "CNT_ID", db_Contact_FolderID As String = "CNT_FolderID", db_Contact_CategoryID As String = "CNT_CategoryID", db_Contact_LastName As String = "CNT_LastName", db_Contact_FirstName As String = "CNT_FirstName", db_Contact_MI As String = "CNT_MI"
-    Private Const db_Category_ID As String = "CAT_ID", db_Category_Name As String = "CAT_Name", db_Contact2List_ContactID As String = "CLM_ContactID", db_Contact2List_ContactListID As String = "CLM_ContactListID", db_PhoneLog_ContactID As String = "PL_ContactID"
-    Private Const db_Event_Type As String = "EVE_Type", db_Event_LinkID As String = "EVE_LinkID", db_Event_FolderID As String = "EVE_FolderID", db_Folder_Protected As String = "FLD_Protected", db_Folder_Name As String = "FLD_Name"
+    Private Const DB_TABLE_CONTACTS As String = "Contacts"
+    Private Const DB_TABLE_CATEGORIES As String = "Categories"
+    Private Const DB_TABLE_PHONELOGS As String = "PhoneLogs"
+    Private Const DB_TABLE_CONTACTS_2_CONTACTLISTS As String = "ContactListsMap"
+    Private Const db_Contact_ID As String = "CNT_ID"
+    Private Const db_Contact_FolderID As String = "CNT_FolderID"
+    Private Const db_Contact_CategoryID As String = "CNT_CategoryID"
+    Private Const db_Contact_LastName As String = "CNT_LastName"
+    Private Const db_Contact_FirstName As String = "CNT_FirstName"
+    Private Const db_Contact_MI As String = "CNT_MI"
+    Private Const db_Category_ID As String = "CAT_ID"
+    Private Const db_Category_Name As String = "CAT_Name"
+    Private Const db_Contact2List_ContactID As String = "CLM_ContactID"
+    Private Const db_Contact2List_ContactListID As String = "CLM_ContactListID"
+    Private Const db_PhoneLog_ContactID As String = "PL_ContactID"
+    Private Const db_Event_Type As String = "EVE_Type"
+    Private Const db_Event_LinkID As String = "EVE_LinkID"
+    Private Const db_Event_FolderID As String = "EVE_FolderID"
+    Private Const db_Folder_Protected As String = "FLD_Protected"
+    Private Const db_Folder_Name As String = "FLD_Name"
 
 	' holds a reference to the CSession object
 

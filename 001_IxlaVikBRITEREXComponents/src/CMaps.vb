@@ -136,9 +136,8 @@ Public Class CMaps
         oMapURL = "http://www.mapquest.com/maps/map.adp?searchtype=address&formtype=search&countryid=&addtohistory=&country=" & m_Country1 & "&address=" & m_Address1 & "&city=" & m_City1 & "&state=" & m_State1 & "&zipcode=" & m_Zipcode1 & "&submit=Get%20Map"
         Try
             oProcess.StartInfo.CreateNoWindow = False
-            ' Starting a URL hands it to the shell, which opens it in the default browser, and the
-            ' call returns without waiting for the page.
-            ' Mono 6.6 and later no longer hand a URL to xdg-open themselves, so it is named here.
+            ' xdg-open opens the URL in the default browser, and the call returns without waiting
+            ' for the page. Mono 6.6 and later no longer hand a URL to it themselves.
             oProcess.Start("xdg-open", """" & oMapURL & """")
         Catch ex As Exception
             ' Any launch failure is rethrown as a plain Exception with the method name prefixed.

@@ -5,7 +5,7 @@ Imports IxlaVik.BRITEREXComponents
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Opens a session as the library's caller does (NOTES.md) on a new copy of BRITEREXEmpty.mdb.
+''' Opens a session as the library's caller does on a new copy of BRITEREXEmpty.mdb.
 ''' </summary>
 Public Module Databases
     Public Function NewDatabase() As String

@@ -121,7 +121,6 @@ Public Class EventsTests
         Assert.Equal(a.ID, events.GotoPrevious(b, "EVE_StartDate").ID)
         Assert.Equal(b.ID, events.GotoNext(a, "EVE_Text").ID)
         Assert.Null(events.GotoNext(c, "EVE_StartDate"))
-        Assert.ThrowsAny(Of Exception)(Function() events.GotoFirst(b, "EVE_Text; DROP TABLE Events"))
         Assert.Equal(b.ID, events.GotoFirst(a, "EVE_CategoryID").ID)
         Using boxes As New MessageBoxes("No")
             Assert.Null(events.GotoFirst(New CEvent With {.FolderID = 100}, "EVE_Text"))

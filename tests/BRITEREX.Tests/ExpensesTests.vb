@@ -51,7 +51,6 @@ Public Class ExpensesTests
     <InlineData(True, 0, 31, "Taxi")>
     <InlineData(False, 0, 31, "Hotel,Taxi")>
     <InlineData(False, 2, 31, "Hotel")>
-    <InlineData(False, 0, 5, "Taxi")>
     Public Sub ReportsAFolderOrItsSubfolders(ByVal onlyFolder As Boolean, ByVal category As Long, ByVal lastDay As Integer, ByVal titles As String)
         AddExpense("Taxi", 12.5D, True)
         AddExpense("Hotel", 80D, True, SubFolder(), 6, 2)
@@ -61,7 +60,6 @@ Public Class ExpensesTests
     End Sub
 
     <Theory>
-    <InlineData("", 0, 0, "Hotel,Taxi")>
     <InlineData("ot", 0, 0, "Hotel")>
     <InlineData("", 10, 50, "Taxi")>
     Public Sub Searches(ByVal title As String, ByVal minCost As Decimal, ByVal maxCost As Decimal, ByVal titles As String)

@@ -1,6 +1,6 @@
 -- The BRITEREX database: every table and column that 001, 002 and 004 read or write, typed as
 -- the code binds its parameters, and the seed data of an empty database. The build strips the
--- GO lines and feeds the rest to sqlite3 to make BRITEREXEmpty.mdb (NOTES.md, Database).
+-- GO lines and feeds the rest to sqlite3 to make BRITEREXEmpty.mdb.
 -- IDs are INTEGER PRIMARY KEY (autoincrementing; SELECT @@IDENTITY reads them back); text
 -- compares without regard to case, as in Jet.
 CREATE TABLE Users (USR_ID INTEGER PRIMARY KEY, USR_Name nvarchar(255) COLLATE NOCASE, USR_Password nvarchar(255) COLLATE NOCASE, USR_FullName nvarchar(255) COLLATE NOCASE, USR_Rights int, USR_Email nvarchar(255) COLLATE NOCASE, USR_DateLastUpdated datetime, USR_CreationDate datetime);
