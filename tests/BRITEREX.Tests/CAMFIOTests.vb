@@ -47,7 +47,6 @@ Public Class CAMFIOTests
         Dim added = AddSamples(kind, source.ID)
         Dim csv = format = IMPORT_FILE_FORMAT.IMP_CSV
         If csv Then added.Add(AddSparse(kind, source.ID))
-        Dim samples = Describe(kind, added)
         Dim before = Items(kind).Select(Function(item) item.ID).ToList()
         Dim file = Path.Combine(m_Dir, "export." & {"txt", "csv", "mdb"}(format))
         Dim exportFormat = {EXPORT_FILE_FORMAT.EXP_FORMAT_TEXT, EXPORT_FILE_FORMAT.EXP_FORMAT_CSV, EXPORT_FILE_FORMAT.EXP_FORMAT_ACCESS}(format)
@@ -59,11 +58,8 @@ Public Class CAMFIOTests
             Assert.True(m_IO.ImportFile2Folder(NewFolder(kind), file, format))
             Assert.Equal({"Successfully exported " & added.Count & " items.", "Successfully imported " & added.Count & " items. Errors on importing 0 items."}, boxes.Texts)
         End Using
-        If csv And kind = CFolder.FolderType.FT_EVENTS Then
-            CType(added(2), CEvent).ContactID = Items(CFolder.FolderType.FT_CONTACTS).Cast(Of CContact).Single(Function(c) c.LastName = "Doe" And c.FirstName = "Jane").ID
-            samples = Describe(kind, added)
-        End If
-        Assert.Equal(samples, Describe(kind, Items(kind).Where(Function(item) Not before.Contains(item.ID))))
+        If csv And kind = CFolder.FolderType.FT_EVENTS Then CType(added(2), CEvent).ContactID = Items(CFolder.FolderType.FT_CONTACTS).Cast(Of CContact).Single(Function(c) c.LastName = "Doe" And c.FirstName = "Jane").ID
+        Assert.Equal(Describe(kind, added), Describe(kind, Items(kind).Where(Function(item) Not before.Contains(item.ID))))
     End Sub
 
     Public Shared Iterator Function Documents() As IEnumerable(Of Object())
