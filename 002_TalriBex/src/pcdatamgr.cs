@@ -17,9 +17,9 @@ namespace TalriBex
 				string strConnection = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + Application.StartupPath + "/briterex.mdb;User ID=Admin;Jet OLEDB:Database Password=<DB_PASSWORD>";
 				// The server setting overrides the local file, and a saved LastDatabase overrides
 				// both; the last non-empty value decides the connection.
-				if((string)(regKey.GetValue("SqlServer")) != "")
+				if((string)(regKey.GetValue("SqlServer", "")) != "")
 					strConnection = "Provider=sqloledb;Data Source=" + regKey.GetValue("SqlServer") + ";Initial Catalog=BRITEREX;User Id=" + regKey.GetValue("SqlUserName") + ";Password=" + regKey.GetValue("SqlPassword");
-				if((string)(regKey.GetValue("LastDatabase")) != "")
+				if((string)(regKey.GetValue("LastDatabase", "")) != "")
 					strConnection = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + (string)(regKey.GetValue("LastDatabase")) + ";User ID=Admin;Jet OLEDB:Database Password=<DB_PASSWORD>";
 
 				conn = new OleDbConnection(strConnection);
@@ -140,7 +140,7 @@ namespace TalriBex
 				string firstName = getNotNullValue(row["CNT_FirstName"], typeof(string)) as string;
 				// Contacts match on last and first name ignoring case; the first match wins, and
 				// an existing row is overwritten field by field rather than merged.
-				if(lastName.ToUpper().Equals(hhAddrRec.LastName.ToUpper()) && firstName.ToUpper().Equals(hhAddrRec.FirstName.ToUpper()))
+				if(lastName.ToUpper().Equals((hhAddrRec.LastName ?? "").ToUpper()) && firstName.ToUpper().Equals((hhAddrRec.FirstName ?? "").ToUpper()))
 				{
 					isNew = false;
 					return row;
@@ -261,7 +261,7 @@ namespace TalriBex
 			for(int i = 0; i < dataSet.Tables[tabName].Rows.Count; i++)
 			{
 				DataRow row = dataSet.Tables[tabName].Rows[i];
-				string name = hhTodoRec.Description;
+				string name = getNotNullValue(hhTodoRec.Description, typeof(string)) as string;
 				string text = getNotNullValue(row["TSK_Description"], typeof(string)) as string;
 				DateTime dueDate = (DateTime)getNotNullValue(row["TSK_DueDate"], typeof(DateTime));
 				// Only the first 20 characters of each description are compared, matching the
@@ -299,8 +299,8 @@ namespace TalriBex
 			row["TSK_DateCompleted"] = fakeMinDate;
 			row["TSK_DateLastUpdate"] = fakeMinDate;
 			row["TSK_ColorCodingID"] = 0;
-			if(hhTodoRec.Description.Length <= 20)
-				row["TSK_Name"] = hhTodoRec.Description;
+			if(hhTodoRec.Description == null || hhTodoRec.Description.Length <= 20)
+				row["TSK_Name"] = getNotNullValue(hhTodoRec.Description, typeof(string));
 			else
 				row["TSK_Name"] = hhTodoRec.Description.Substring(0, 20);
 
@@ -313,7 +313,7 @@ namespace TalriBex
 			for(int i = 0; i < dataSet.Tables[tabName].Rows.Count; i++)
 			{
 				DataRow row = dataSet.Tables[tabName].Rows[i];
-				string desc = hhDateBookRec.Description;
+				string desc = getNotNullValue(hhDateBookRec.Description, typeof(string)) as string;
 				string text = getNotNullValue(row["EVE_Text"], typeof(string)) as string;
 				cropStr(ref desc, 0, 20);
 				cropStr(ref text, 0, 20);

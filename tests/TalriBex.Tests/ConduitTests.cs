@@ -4,6 +4,7 @@ using System.Data.OleDb;
 using System.Diagnostics;
 using System.IO;
 using Microsoft.Win32;
+using PDStandardLib;
 using Xunit;
 
 namespace TalriBex.Tests
@@ -109,6 +110,54 @@ namespace TalriBex.Tests
 			Assert.Equal(new[] { "Pay rent|2024-05-01 18:00|100", "Water the plants|1899-12-30 00:00|0" }, Rows("Tasks", 2, "TSK_Name", "TSK_DueDate", "TSK_Completed"));
 			Assert.Equal(new[] { "Dentist|2024-05-02 09:00|2024-05-02 10:30", "Team meeting|2024-05-03 14:00|2024-05-03 15:00" },
 				Rows("Events", 4, "EVE_Text", "EVE_StartDate", "EVE_EndDate"));
+		}
+
+		[Fact]
+		public void WithoutADatabaseSettingTheConduitUsesBriterexMdbBesideIt()
+		{
+			string local = Path.Combine(BinDir, "briterex.mdb");
+			File.Copy(db, local, true);
+			using (RegistryKey key = Registry.CurrentUser.CreateSubKey(@"Software\BRITEREX\Settings\Options\Others"))
+			{
+				key.DeleteValue("SqlServer");
+				key.DeleteValue("LastDatabase");
+			}
+			Write("AddressDB");
+			Write("MemoDB", "Text=Shopping");
+			Write("ToDoDB");
+			Write("DatebookDB");
+			try
+			{
+				Run();
+				File.Copy(local, db, true);
+			}
+			finally
+			{
+				File.Delete(local);
+			}
+			Assert.Equal(new[] { "Shopping|Shopping" }, Rows("Notes", 3, "NOT_Title", "NOT_Text"));
+		}
+
+		/// <summary>A handheld record may leave its names or description unset (null).</summary>
+		[Fact]
+		public void RecordsWithoutNamesOrDescriptionSyncBesideOthers()
+		{
+			PCDataMgr mgr = new PCDataMgr();
+			mgr.mapTable("Contacts");
+			mgr.addNewAddrRecFromHH(new PDAddressDbHHRecord { LastName = "Smith", FirstName = "Anna" });
+			mgr.addNewAddrRecFromHH(new PDAddressDbHHRecord { Company = "Globex" });
+			mgr.updateTable();
+			mgr.mapTable("Tasks");
+			mgr.addNewTodoRecFromHH(new PDTodoDbHHRecord { Description = "Pay rent" });
+			mgr.addNewTodoRecFromHH(new PDTodoDbHHRecord());
+			mgr.updateTable();
+			mgr.mapTable("Events");
+			mgr.addNewDateBookRecFromHH(new PDDateBookDbHHRecord { Description = "Dentist" });
+			mgr.addNewDateBookRecFromHH(new PDDateBookDbHHRecord());
+			mgr.updateTable();
+			Assert.Equal(new[] { "||Globex", "Smith|Anna|" }, Rows("Contacts", 1, "CNT_LastName", "CNT_FirstName", "CNT_Company"));
+			Assert.Equal(new[] { "", "Pay rent" }, Rows("Tasks", 2, "TSK_Name"));
+			Assert.Equal(new[] { "", "Dentist" }, Rows("Events", 4, "EVE_Text"));
 		}
 	}
 }
