@@ -17,8 +17,8 @@ Public Class Form1
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
-        Call Shell("regsvr32 -s ComDirect.dll")
-        Call Shell("regsvr32 -s ComStandard.dll")
+        Call Shell("regsvr32 -s ComDirect.dll", AppWinStyle.MinimizedFocus, True)
+        Call Shell("regsvr32 -s ComStandard.dll", AppWinStyle.MinimizedFocus, True)
 
         Call RegisterConduit("AMFS")
 

@@ -23,4 +23,18 @@ Public Class SetupCondTests
             End Using
         End Using
     End Sub
+
+    <Fact>
+    Public Sub WaitsForRegsvr32BeforeRegistering()
+        Dim tools = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Dim log = Path.Combine(tools, "regsvr32.log")
+        Directory.CreateDirectory(tools)
+        File.WriteAllText(Path.Combine(tools, "regsvr32"), "#!/bin/sh" & vbLf & "sleep 1; echo ""$*"" >> " & log & vbLf)
+        Process.Start("chmod", "+x " & Path.Combine(tools, "regsvr32")).WaitForExit()
+
+        Programs.Run("SetupCond.exe", tools)
+
+        Assert.Equal({"-s ComDirect.dll", "-s ComStandard.dll"}, File.ReadAllLines(log))
+        Directory.Delete(tools, True)
+    End Sub
 End Class
