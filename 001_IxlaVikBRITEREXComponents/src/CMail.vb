@@ -182,9 +182,7 @@ Public Class CMail
             Return m_SendingDate
         End Get
         Set(ByVal Value As System.DateTime)
-            ' Only the date part is compared. A new value on the same day with a different time is
-            ' not stored at all and leaves the flag unchanged.
-            If Value.ToShortDateString <> m_SendingDate.ToShortDateString Then
+            If Value <> m_SendingDate Then
                 m_SendingDate = Value
                 m_Modified = True
             End If
@@ -256,7 +254,6 @@ Public Class CMail
             Return m_ReceiveDate
         End Get
         Set(ByVal Value As System.DateTime)
-            ' Unlike SendingDate, the full date and time are compared here.
             If Value <> m_ReceiveDate Then
                 m_ReceiveDate = Value
                 m_Modified = True

@@ -123,7 +123,7 @@ Public Class CMailAttachment
                 m_MSG_ID = CLng(NVL(.Item("MSG_ID"), 0))
                 m_FileName = NVL(.Item("MATC_FileName"), "")
                 m_Content_Type = NVL(.Item("MATC_Content_Type"), "")
-                m_Content = NVL(.Item("MATC_Content"), "")
+                m_Content = NVL(.Item("MATC_Content"), New Byte() {})
             End With
             m_New = False
             ' Fields were written directly, bypassing the setters, so loading itself never counts

@@ -161,11 +161,13 @@ Public Class CMailAttachments
   End Function
 
   ''' <summary>
-  ''' Removes attachments of message ID other than those matched by strAtt, which is bound as one
-  ''' varchar value inside IN.
+  ''' Removes attachments of message ID other than those listed in strAtt, attachment IDs separated
+  ''' by commas such as "5,7", each bound as its own number inside IN.
   ''' </summary>
   Public Function DeleteOldAttachments(ByVal ID As Long, ByVal strAtt As String) As Boolean
     Dim oCmd As New CAMFADO.Command(m_Session.AdoMode)
+    Dim strIDs() As String = Split(strAtt, ",")
+    Dim i As Integer
 
     Try
       ' A read-only user gets a message box and False; nothing is deleted.
@@ -178,9 +180,11 @@ Public Class CMailAttachments
       oCmd.Connection = m_Session.Connect2Database
 
       'Mail attachment is identified
-      oCmd.CommandText = "DELETE FROM MailAttachments WHERE MSG_ID = ? AND NOT MATC_ID IN (?)"
+      oCmd.CommandText = "DELETE FROM MailAttachments WHERE MSG_ID = ? AND NOT MATC_ID IN (?" & Replace(Space(UBound(strIDs)), " ", ",?") & ")"
       oCmd.Parameters.Add("MSG_ID", oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = ID
-      oCmd.Parameters.Add("MATC_ID", oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = strAtt
+      For i = 0 To UBound(strIDs)
+        oCmd.Parameters.Add("MATC_ID" & i, oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = Val(strIDs(i))
+      Next
       oCmd.ExecuteNonQuery()
 
       DeleteOldAttachments = True

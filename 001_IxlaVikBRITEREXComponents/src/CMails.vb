@@ -125,7 +125,7 @@ Public Class CMails
 
         Dim iCommand As CAMFADO.Command
         Dim nID As Long
-        Dim B As System.Text.ASCIIEncoding = New ASCIIEncoding()
+        Dim B As System.Text.UTF8Encoding = New UTF8Encoding()
 
         iCommand = New CAMFADO.Command(m_Session.AdoMode)
 
@@ -178,9 +178,8 @@ Public Class CMails
             ' place in both lists.
             iCommand.Parameters.Add("FolderID", iCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oMSG.FolderID
             iCommand.Parameters.Add("Subject", iCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.Subject
-            ' ASCIIEncoding turns every character above code 127 into "?", so the stored message
-            ' bytes hold ASCII text only. PlainText is built from the original string, not from
-            ' these bytes.
+            ' The message is stored as UTF-8 bytes, as GetValuesFromRS reads it back. PlainText is
+            ' built from the original string, not from these bytes.
             iCommand.Parameters.Add("Message", iCommand.GetAdoType(AMFADOType.briterexLongVarBinary)).Value = B.GetBytes(oMSG.Message)
             ' PlainText is the message with every tag removed, e.g. "<p>Hi <b>there</b></p>"
             ' becomes "Hi there". A lone "<" with no closing ">" is kept.
@@ -242,7 +241,7 @@ Public Class CMails
 
         Dim oCommand As CAMFADO.Command
         Dim TransactionObject As Object
-        Dim B As System.Text.ASCIIEncoding = New ASCIIEncoding()
+        Dim B As System.Text.UTF8Encoding = New UTF8Encoding()
 
         oCommand = New CAMFADO.Command(m_Session.AdoMode)
 
@@ -261,7 +260,7 @@ Public Class CMails
             oCommand.Connection = m_Session.Connect2Database()
 
             ' The single UPDATE runs in a transaction that is committed only after ExecuteNonQuery
-            ' succeeds. When the statement throws, Commit is never reached.
+            ' succeeds. When the statement throws, the Catch rolls it back.
             TransactionObject = oCommand.Connection.BeginTransaction
             oCommand.Transaction = TransactionObject
 
@@ -329,9 +328,14 @@ Public Class CMails
 
         Catch ex As Exception
 
-            Throw New Exception("CMails Update: " & ex.Message)
+            Try
+                TransactionObject.Rollback()
+            Finally
+                Throw New Exception("CMails Update: " & ex.Message)
+            End Try
 
         Finally
+            If Not oCommand.Connection Is Nothing Then oCommand.Connection.Close()
         End Try
     End Function
 
@@ -377,8 +381,14 @@ Public Class CMails
             TransactionObject.Commit()
 
         Catch ex As Exception
-            Throw New Exception("CMails Update: " & ex.Message)
+            Try
+                TransactionObject.Rollback()
+            Finally
+                Throw New Exception("CMails Update: " & ex.Message)
+            End Try
 
+        Finally
+            If Not oCommand.Connection Is Nothing Then oCommand.Connection.Close()
         End Try
 
     End Function
@@ -434,9 +444,14 @@ Public Class CMails
         Catch ex As Exception
 
             Delete = False
-            Throw New Exception("CMails Delete: " & ex.Message)
+            Try
+                TransactionObject.Rollback()
+            Finally
+                Throw New Exception("CMails Delete: " & ex.Message)
+            End Try
 
         Finally
+            If Not oCommand.Connection Is Nothing Then oCommand.Connection.Close()
             oCommand = Nothing
 
         End Try
@@ -492,9 +507,14 @@ Public Class CMails
         Catch ex As Exception
 
             MarkAsDelete = False
-            Throw New Exception("CMails MarkAsDelete: " & ex.Message)
+            Try
+                TransactionObject.Rollback()
+            Finally
+                Throw New Exception("CMails MarkAsDelete: " & ex.Message)
+            End Try
 
         Finally
+            If Not oCommand.Connection Is Nothing Then oCommand.Connection.Close()
             oCommand = Nothing
 
         End Try

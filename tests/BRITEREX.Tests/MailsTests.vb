@@ -46,6 +46,18 @@ Public Class MailsTests
     End Sub
 
     <Fact>
+    Public Sub KeepsAccentedTextAndANewSendingTimeOnTheSameDay()
+        Dim mail As New CMail With {.FolderID = INBOX, .Subject = "Café", .Message = "<p>Café</p>", .SendingDate = #3/5/2024 8:00:00 AM#}
+        Mails.Add(mail)
+        Assert.Equal("<p>Café</p>", Mails.Load(mail.ID).Message)
+        mail.Message = "<p>Grüße</p>"
+        mail.SendingDate = #3/5/2024 9:15:00 AM#
+        Mails.Update(mail)
+        Dim loaded = Mails.Load(mail.ID)
+        Assert.Equal({"<p>Grüße</p>", CStr(#3/5/2024 9:15:00 AM#)}, {loaded.Message, CStr(loaded.SendingDate)})
+    End Sub
+
+    <Fact>
     Public Sub ChangesOneColumn()
         Dim mail = AddMail("Hello")
         Mails.UpdateOther(mail.ID, "flagged")
@@ -95,17 +107,20 @@ Public Class MailsTests
         Assert.Equal(2, Attachments.Count)
         Assert.True(Attachments.Delete(a.ID))
         Assert.Equal("b.txt", FileNames(mail))
+        Items.Scalar(Session, "UPDATE MailAttachments SET MATC_Content=NULL WHERE MATC_ID=" & b.ID)
+        Assert.Empty(Attachments.Load(b.ID).Content)
     End Sub
 
     <Fact>
     Public Sub DeletesTheAttachmentsOfAMail()
         Dim mail = AddMail("Hello")
         Dim keep = Attach(mail, "a.txt")
-        Attach(mail, "b.txt")
+        Dim keep2 = Attach(mail, "b.txt")
+        Attach(mail, "d.txt")
         Dim other = AddMail("Other")
         Attach(other, "c.txt")
-        Assert.True(Attachments.DeleteOldAttachments(mail.ID, CStr(keep.ID)))
-        Assert.Equal("a.txt", FileNames(mail))
+        Assert.True(Attachments.DeleteOldAttachments(mail.ID, keep.ID & "," & keep2.ID))
+        Assert.Equal("a.txt,b.txt", FileNames(mail))
         Assert.True(Attachments.DeleteAllForMail(mail.ID))
         Assert.Equal("", FileNames(mail))
         Assert.True(Attachments.DeleteByMSGID(other.ID))
