@@ -218,8 +218,8 @@ Public Class CAMFADO
                     m_Command.CommandText = Replace(m_Command.CommandText, "DateDiff('q'", "DateDiff(q")
                     m_Command.CommandText = Replace(m_Command.CommandText, "DateDiff('s'", "DateDiff(s")
                     m_Command.CommandText = Replace(m_Command.CommandText, "DateDiff('w'", "DateDiff(w")
-                    ' The count is 1, so only the first Now() in the text becomes GetDate().
-                    m_Command.CommandText = Replace(m_Command.CommandText, "Now()", "GetDate()", 1, 1)
+                    ' Every Now() in the text becomes GetDate().
+                    m_Command.CommandText = Replace(m_Command.CommandText, "Now()", "GetDate()")
                 End If
             Catch e As Exception
                 Throw New Exception("CAMFADO Command PrepareSQLQuery" & e.Message)
@@ -342,7 +342,7 @@ Public Class CAMFADO
                             used_commands(ConnectionID) = True
                             m_Connection = COMMANDS(ConnectionID)
                         Catch ex As Exception
-                            m_Connection = New System.Data.SqlClient.SqlConnection
+                            m_Connection = New System.Data.OleDb.OleDbConnection
                         End Try
                     End If
                 Else

@@ -388,6 +388,7 @@ Public Class CSession
                 End While
                 ord.Close()
             Catch ex As Exception
+                ord.Close()
                 lngResult = 1
             End Try
 
@@ -412,6 +413,7 @@ Public Class CSession
                 End While
                 ord.Close()
             Catch ex As Exception
+                ord.Close()
                 lngResult = 1
             End Try
 
@@ -431,6 +433,7 @@ Public Class CSession
                 End While
                 ord.Close()
             Catch ex As Exception
+                ord.Close()
                 lngResult = 1
             End Try
 
@@ -453,6 +456,8 @@ Public Class CSession
                 End While
                 ord.Close()
             Catch ex As Exception
+                ord.Close()
+                lngResult = 1
             End Try
 
             'events
@@ -542,6 +547,7 @@ Public Class CSession
                 End While
                 ord.Close()
             Catch ex As Exception
+                ord.Close()
                 lngResult = 1
             End Try
 
@@ -562,6 +568,8 @@ Public Class CSession
                 End While
                 ord.Close()
             Catch ex As Exception
+                ord.Close()
+                lngResult = 1
             End Try
 
             'alarms
@@ -611,6 +619,8 @@ Public Class CSession
                 End While
                 ord.Close()
             Catch ex As Exception
+                ord.Close()
+                lngResult = 1
             End Try
 
             'users
@@ -628,9 +638,17 @@ Public Class CSession
                 End While
                 ord.Close()
             Catch ex As Exception
-
+                ord.Close()
+                lngResult = 1
             End Try
 
+
+            ' A table that stopped at a failing row leaves the new file without the rest of its
+            ' rows, which stay in the backup.
+            If lngResult <> 0 Then
+                MsgBox("Some data could not be converted! The old database is kept as " + databackup, MsgBoxStyle.OkOnly Or MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
+                Exit Sub
+            End If
 
         Catch e As Exception
             ' Failures outside the per-table blocks end up here, including the backup, opening the
@@ -640,8 +658,7 @@ Public Class CSession
             Exit Sub
         End Try
 
-        ' This message appears even when some table blocks failed, because their errors are not
-        ' reported.
+        ' This message appears only when every table block succeeded.
         MsgBox("Please, restart the application in order to complete the conversion!", MsgBoxStyle.OkOnly Or MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
 
     End Sub

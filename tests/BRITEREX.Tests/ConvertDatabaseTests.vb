@@ -49,6 +49,19 @@ Public Class ConvertDatabaseTests
     End Sub
 
     <Fact>
+    Public Sub ReportsARowThatCannotBeConvertedAndCopiesTheOtherTables()
+        Dim file = Databases.NewDatabase()
+        Dim old = Databases.OpenSession(file)
+        Call New CContacts(old).Add(New CContact With {.FolderID = 999, .LastName = "Lee"})
+        Call New CNotes(old).Add(New CNote With {.FolderID = 3, .Title = "Idea"})
+        Using boxes As New MessageBoxes()
+            Call New CSession().convertDatabase(file, "")
+            Assert.StartsWith("Some data could not be converted!", Assert.Single(boxes.Texts))
+        End Using
+        Assert.Equal(1, Count(Databases.OpenSession(file), "SELECT COUNT(*) FROM Notes WHERE NOT_Title='Idea'"))
+    End Sub
+
+    <Fact>
     Public Sub ReportsAFileThatCannotBeOpened()
         Using boxes As New MessageBoxes()
             Call New CSession().convertDatabase(Path.Combine(Path.GetTempPath(), "BRITEREXMissing.mdb"), "")

@@ -121,6 +121,15 @@ Public Class SqlServerTests
     End Sub
 
     <Fact>
+    Public Sub EveryNowBecomesGetDate()
+        Dim command As New CAMFADO.Command(CAMFADO.ADOMODE.SqlDb)
+        command.Connection = s.Connect2Database()
+        command.CommandText = "SELECT COUNT(*) FROM Users WHERE Now() >= Now()"
+        command.ExecuteScalar()
+        Assert.Equal("SELECT COUNT(*) FROM Users WHERE GetDate() >= GetDate()", command.CommandText)
+    End Sub
+
+    <Fact>
     Public Sub FolderExportedToAccessImportsBack()
         Dim io As New CAMFIO(s)
         Dim folders As New CFolders(s)
