@@ -797,6 +797,7 @@ Public Class CSession
         'Used in NewEvent and NewNote creations
         'to check if object with the same Subject
         'have been already created before.
+        'strSearch is that query; it names its columns ID and FolderID.
         Dim rs As Object
         Dim strConnection As String
         Dim objConnection As Object
@@ -805,12 +806,9 @@ Public Class CSession
         Try
             Dim objCmd As New CAMFADO.Command(m_AdoMode)
             strConnection = mvarstrConnectString
-            With objConnection
-                .ConnectionString = strConnection
-                .Open()
-            End With
+            objConnection = Me.Connect2Database()
             objCmd.Connection = objConnection
-            objCmd.CommandText = strSQL
+            objCmd.CommandText = strSearch
             rs = objCmd.ExecuteReader()
 
             If rs.Read Then

@@ -38,6 +38,15 @@ Public Class SessionTests
     End Sub
 
     <Fact>
+    Public Sub FindsNoteIDAndFolderBySubject()
+        Dim note As New CNote With {.FolderID = 3, .Title = "Idea"}
+        Call New CNotes(s).Add(note)
+        Dim id, folderID As Integer
+        Assert.True(s.GetObjectID("SELECT NOT_ID AS ID, NOT_FolderID AS FolderID FROM Notes WHERE NOT_Title = 'Idea'", id, folderID))
+        Assert.Equal({CInt(note.ID), 3}, {id, folderID})
+    End Sub
+
+    <Fact>
     Public Sub FillsTreeWithChildrenOfParent()
         Dim root As New TreeNode("root")
         s.fill_treeview(1, root, {{"10", "", "1", "2", "A"}, {"11", "", "2", "1", "B"}, {"12", "", "1", "1", "C"}}, 3)
