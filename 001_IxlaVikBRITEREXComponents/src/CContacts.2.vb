@@ -14,8 +14,8 @@ Partial Public Class CContacts
     ''' <param name="oContact">a contact object</param>
     ''' <returns>the ID of the new contact</returns>
     Public Function Add(ByVal oContact As CContact) As Long
-        ' Returns the new contact's ID, or 0 when the user only has viewer rights and nothing is
-        ' inserted.
+        ' Returns the new contact's ID, or 0 when the user only has viewer rights or the protected
+        ' event folder that a date needs is missing, and nothing is inserted.
         Dim rst As CAMFADO.Command
         Dim str As String
         Dim ID As Long
@@ -144,9 +144,9 @@ Partial Public Class CContacts
                 Else
                     aev.EventText = oContact.Company & "'s Anniversary"
                 End If
-                ' A missing protected folder (ID 0 or less) rolls back the transaction.
+                ' A missing protected folder (ID 0 or less) rolls back the transaction and returns 0.
                 aev.FolderID = oFolders.GetFolderIDByCriteria("FLD_Protected=1 and FLD_Name='Anniversaries'")
-                If aev.FolderID <= 0 Then trans.Rollback()
+                If aev.FolderID <= 0 Then trans.Rollback() : Return 0
                 aev.Reminder = 0
                 ' Formatting to a short date and converting back drops the time of day, using the
                 ' current culture's date format.
@@ -184,7 +184,7 @@ Partial Public Class CContacts
                     aev.EventText = oContact.Company & "'s Birthday"
                 End If
                 aev.FolderID = oFolders.GetFolderIDByCriteria("FLD_Protected=1 and FLD_Name='Birthdays'")
-                If aev.FolderID <= 0 Then trans.Rollback()
+                If aev.FolderID <= 0 Then trans.Rollback() : Return 0
                 aev.Reminder = 0
                 aev.StartDate = CDate(Format(oContact.BirthDate, "Short Date"))
                 aev.EndDate = aev.StartDate

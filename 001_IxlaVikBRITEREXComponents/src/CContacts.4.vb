@@ -4,8 +4,8 @@ Partial Public Class CContacts
 
 	''' <summary>
 	''' Inserts the contact and its birthday and anniversary events in one transaction, then sets
-	''' oContact.ID to the new key. Returns True after commit, or False when the user is read-only;
-	''' any failure is rethrown.
+	''' oContact.ID to the new key. Returns True after commit, or False when the user is read-only or
+	''' the protected event folder that a date needs is missing; any other failure is rethrown.
 	''' </summary>
 	Public Function AddContacts(ByVal oContact As CContact) As Boolean
 		Dim oTrans As Object = Nothing
@@ -205,6 +205,7 @@ Partial Public Class CContacts
 				oEvent.FolderID = oFolders.GetFolderIDByCriteria("FLD_Protected=1 and FLD_Name='Anniversaries'")
 				If oEvent.FolderID <= 0 Then
 					oTrans.Rollback()
+					Return False
 				End If
 				oEvent.Reminder = 0
 				' Formatting as Short Date and converting back drops any time of day, so the event
@@ -236,6 +237,7 @@ Partial Public Class CContacts
 				oEvent.FolderID = oFolders.GetFolderIDByCriteria("FLD_Protected=1 and FLD_Name='Birthdays'")
 				If oEvent.FolderID <= 0 Then
 					oTrans.Rollback()
+					Return False
 				End If
 				oEvent.Reminder = 0
 				oEvent.StartDate = CDate(Format(oContact.BirthDate, "Short Date"))

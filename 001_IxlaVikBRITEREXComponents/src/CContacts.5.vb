@@ -8,7 +8,8 @@ Partial Public Class CContacts
 
     ''' <summary>
     ''' Saves every column of the contact row matching CNT_ID, then keeps the contact's yearly
-    ''' anniversary and birthday events in step, all on one connection and transaction. Any
+    ''' anniversary and birthday events in step, all on one connection and transaction. A missing
+    ''' protected Anniversaries or Birthdays folder rolls it all back and returns False. Any
     ''' exception is rethrown as a plain Exception whose message starts with "CContact Update: ".
     ''' </summary>
     Public Function Update(ByVal oContact As CContact) As Boolean
@@ -179,6 +180,7 @@ Partial Public Class CContacts
                         oEvent.FolderID = oFolders.GetFolderIDByCriteria("FLD_Protected=1 and FLD_Name='Anniversaries'")
                         If oEvent.FolderID <= 0 Then
                             oTransaction.Rollback()
+                            Return False
                         End If
                         oEvent.Reminder = 0
                         ' Formatting to a short date and converting back drops the time of day.
@@ -220,6 +222,7 @@ Partial Public Class CContacts
                 End If
             Else
                 oTransaction.Rollback()
+                Return False
             End If
             ' The birthday block follows the same rules as the anniversary block, using type "B"
             ' and the protected Birthdays folder.
@@ -240,6 +243,7 @@ Partial Public Class CContacts
                         oEvent.FolderID = oFolders.GetFolderIDByCriteria("FLD_Protected=1 and FLD_Name='Birthdays'")
                         If oEvent.FolderID <= 0 Then
                             oTransaction.Rollback()
+                            Return False
                         End If
                         oEvent.Reminder = 0
                         oEvent.StartDate = Format(oContact.BirthDate, "Short Date") 'set date only
@@ -271,6 +275,7 @@ Partial Public Class CContacts
                 End If
             Else
                 oTransaction.Rollback()
+                Return False
             End If
             ' The in-memory contact is stamped and its flags reset only after the commit succeeds.
             ' A failure leaves the object's change state as it was.

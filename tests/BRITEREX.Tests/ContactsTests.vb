@@ -62,6 +62,18 @@ Public Class ContactsTests
         Assert.Equal("Kim", contacts.Load(other.ID).LastName)
     End Sub
 
+    <Theory>
+    <InlineData("Anniversaries")>
+    <InlineData("Birthdays")>
+    Public Sub WritesNothingWithoutTheProtectedEventFolder(ByVal folder As String)
+        Dim c = Add("Lee")
+        Items.Scalar(s, "UPDATE Folders SET FLD_Protected=0 WHERE FLD_Name='" & folder & "'")
+        c.LastName = "Lim"
+        Assert.False(contacts.Update(c))
+        Assert.False(contacts.AddContacts(New CContact With {.FolderID = 1, .LastName = "Kim", .BirthDate = #3/3/1990#, .Anniversary = #6/15/2010#}))
+        Assert.Equal("Lee 1 0", contacts.Load(c.ID).LastName & " " & Items.Scalar(s, "SELECT COUNT(*) FROM Contacts") & " " & Items.Scalar(s, "SELECT COUNT(*) FROM Events"))
+    End Sub
+
     <Fact>
     Public Sub Loads()
         Add("Lee", "Acme")
@@ -116,6 +128,8 @@ Public Class ContactsTests
         Assert.True(contacts.Save2File(c, file))
         Assert.Equal(text.Replace(vbCrLf, Environment.NewLine), IO.File.ReadAllText(file))
         Assert.Equal({"Home", "Work", "Work + Extension", Nothing}, {contacts.getDefaultPhoneNo(0), contacts.getDefaultPhoneNo(2), contacts.getDefaultPhoneNo(3), contacts.getDefaultPhoneNo(4)})
+        c.Company = "<b>Acme</b> & Co"
+        Assert.Contains("Company:   &lt;b&gt;Acme&lt;/b&gt; &amp; Co<br>", contacts.CopyToHTML(c))
     End Sub
 
     <Theory>
