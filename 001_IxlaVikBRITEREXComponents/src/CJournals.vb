@@ -85,11 +85,11 @@ Public Class CJournals
                 .Transaction = objADOTransaction
 
                 Dim udtFolder As New CFolder
-                ' The month folder is looked up by its name alone and the year folder by its year
-                ' text alone. If both are found, the existing month folder is used. Otherwise a
-                ' month folder is created, plus a year folder under the main journal folder when
-                ' none exists.
-                Dim Journal_type_ID As Long = folder.GetFolderIDByCriteria(" FLD_Name ='" + MonthName(oJournal.JournalDate.Month) + "'")
+                ' The month folder is looked up by its name under a folder named for the year, and
+                ' the year folder by its year text alone. If both are found, the existing month
+                ' folder is used. Otherwise a month folder is created, plus a year folder under the
+                ' main journal folder when none exists.
+                Dim Journal_type_ID As Long = folder.GetFolderIDByCriteria(" FLD_Name ='" + MonthName(oJournal.JournalDate.Month) + "' AND FLD_ParentID IN (SELECT FLD_ID FROM Folders WHERE FLD_Name ='" & oJournal.JournalDate.Year.ToString & "')")
                 Dim Journal_Year As Long = folder.GetFolderIDByCriteria(" FLD_Name ='" & oJournal.JournalDate.Year.ToString & "'")
                 If Journal_type_ID = -1 Then
                     If Journal_Year = -1 Then
@@ -200,7 +200,7 @@ Public Class CJournals
                 .Transaction = objADOTransaction
 
                 Dim udtFolder As New CFolder
-                Dim Journal_type_ID As Long = folder.GetFolderIDByCriteria(" FLD_Name ='" + MonthName(oJournal.JournalDate.Month) + "'")
+                Dim Journal_type_ID As Long = folder.GetFolderIDByCriteria(" FLD_Name ='" + MonthName(oJournal.JournalDate.Month) + "' AND FLD_ParentID IN (SELECT FLD_ID FROM Folders WHERE FLD_Name ='" & oJournal.JournalDate.Year.ToString & "')")
                 Dim Journal_Year As Long = folder.GetFolderIDByCriteria(" FLD_Name ='" & oJournal.JournalDate.Year.ToString & "'")
                 If Journal_type_ID = -1 Then
                     If Journal_Year = -1 Then
@@ -708,7 +708,7 @@ Public Class CJournals
     ''' <summary>
     ''' Returns the day after the latest entry in the month the folder stands for. For example, a
     ''' latest entry on the 14th gives the 15th. If that day falls in the next month and already has
-    ''' an entry, the search continues in that month. Returns Now() when the query yields no row.
+    ''' an entry, the search continues in that month. Returns Now() when the month has no entry.
     ''' </summary>
     Public Function LoadJournal4MaxDate(ByVal FolderID As Integer) As Date
         Dim cmdJournal As New CAMFADO.Command(m_Session.AdoMode)
@@ -737,7 +737,7 @@ Public Class CJournals
                     .Parameters.Add("Month", .GetAdoType(AMFADOType.briterexInteger)).Value = Now().Month
                 End If
                 rstJournals = .ExecuteReader
-                If rstJournals.Read Then
+                If rstJournals.Read AndAlso Not rstJournals.IsDBNull(0) Then
                     temp_date = (rstJournals.GetDateTime(0)).AddDays(1)
                     new_date = rstJournals.GetDateTime(0)
                     rstJournals.Close()
@@ -786,7 +786,7 @@ Public Class CJournals
                 .Parameters.Add("Month", .GetAdoType(AMFADOType.briterexInteger)).Value = Month
 
                 rstJournals = .ExecuteReader
-                If rstJournals.Read Then
+                If rstJournals.Read AndAlso Not rstJournals.IsDBNull(0) Then
                     temp_date = (rstJournals.GetDateTime(0)).AddDays(1)
                     new_date = rstJournals.GetDateTime(0)
                     rstJournals.Close()

@@ -46,6 +46,16 @@ Public Class JournalsTests
     End Sub
 
     <Fact>
+    Public Sub AddAndUpdateFileUnderTheMonthFolderOfTheEntrysYear()
+        AddJournal(#1/5/2024#)
+        Dim entry = AddJournal(#2/5/2025#)
+        Dim added = AddJournal(#1/7/2025#)
+        entry.JournalDate = #1/9/2025#
+        Journals.Update(entry)
+        Assert.Equal({"2025", "2025"}, {added, entry}.Select(Function(j) Folders.GetFolderName(Folders.Load(j.FolderID).ParentID)))
+    End Sub
+
+    <Fact>
     Public Sub DeleteDropsTheFoldersOfTheLastEntry()
         Dim first = AddJournal(#3/5/2024#)
         Dim second = AddJournal(#3/9/2024#)
@@ -80,6 +90,14 @@ Public Class JournalsTests
         If nextMonth <> "" Then AddJournal(CDate(nextMonth))
         Assert.Equal(expected, Journals.LoadJournal4MaxDate(journal.FolderID))
         Assert.Equal(expected, Journals.LoadJournal4MaxDate(2024, 3))
+    End Sub
+
+    <Fact>
+    Public Sub AMonthWithoutEntriesGivesNow()
+        ' A year folder stands for its year's current month, here one without entries.
+        Dim journal = AddJournal(New Date(2024, Today.Month Mod 12 + 1, 5))
+        Assert.Equal(Today, Journals.LoadJournal4MaxDate(2024, Today.Month).Date)
+        Assert.Equal(Today, Journals.LoadJournal4MaxDate(Folders.Load(journal.FolderID).ParentID).Date)
     End Sub
 
     <Theory>
