@@ -559,7 +559,7 @@ Public Class CFolders
         End Try
     End Sub
 
-    Public Function LoadChildFolderRecursive(ByVal FolderID As Object) As String
+    Public Function LoadChildFolderRecursive(ByVal FolderID As Object, Optional ByVal Nested As Boolean = False) As String
         Dim oCmd As Command
         Dim oRs As Object
         Dim strSQL As String
@@ -568,6 +568,7 @@ Public Class CFolders
         oCmd = New Command(m_Session.AdoMode)
 
         Try
+            If Not Nested Then SubFoldersString = ""
             SubFoldersString = SubFoldersString & "," & FolderID
 
             If (m_Session.IsUserConnected) Then
@@ -577,10 +578,10 @@ Public Class CFolders
                 strSQL = "SELECT * FROM Folders WHERE FLD_ParentID = ?"
 
 
-                ' SubFoldersString is an instance field and is not reset here, so a later call
-                ' on the same instance appends to the earlier result. Each ID is written with
-                ' a leading comma before its children are visited, depth first. For example,
-                ' folder 5 with children 7 and 9 gives ",5,7,9" on a fresh instance.
+                ' SubFoldersString is an instance field, emptied by the outer call and added to
+                ' by the nested ones. Each ID is written with a leading comma before its
+                ' children are visited, depth first. For example, folder 5 with children 7 and
+                ' 9 gives ",5,7,9".
                 oCmd.CommandText = strSQL
                 oCmd.Parameters.Clear()
                 oCmd.Parameters.Add("ParentId", oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = FolderID
@@ -591,7 +592,7 @@ Public Class CFolders
                         ' Each nested call opens its own Command and connection while this
                         ' reader is still open. The walk assumes FLD_ParentID links form a
                         ' tree; a folder that is its own ancestor would recurse without end.
-                        Me.LoadChildFolderRecursive(oRs.Item("FLD_ID"))
+                        Me.LoadChildFolderRecursive(oRs.Item("FLD_ID"), True)
                     Loop
                 End With
                 oRs.Close()
