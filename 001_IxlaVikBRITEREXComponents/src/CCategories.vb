@@ -220,26 +220,31 @@ Partial Public Class CCategories
 			
 			'reset alarms
 			cmd.CommandText = "UPDATE Alarms SET ALA_CategoryID = -1 WHERE ALA_CategoryID=?"
+			cmd.Parameters.Clear()
 			cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = lngCategoryID
 			Call cmd.ExecuteNonQuery()
 			
 			'reset events
 			cmd.CommandText = "UPDATE Events SET EVE_CategoryID = -1 WHERE EVE_CategoryID=?"
+			cmd.Parameters.Clear()
 			cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = lngCategoryID
 			Call cmd.ExecuteNonQuery()
 			
 			'reset notes
 			cmd.CommandText = "UPDATE Notes SET NOT_CategoryID = -1 WHERE NOT_CategoryID=?"
+			cmd.Parameters.Clear()
 			cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = lngCategoryID
 			Call cmd.ExecuteNonQuery()
 			
 			'reset tasks
 			cmd.CommandText = "UPDATE Tasks SET TSK_CategoryID = -1 WHERE TSK_CategoryID=?"
+			cmd.Parameters.Clear()
 			cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = lngCategoryID
 			Call cmd.ExecuteNonQuery()
 			
 			'reset contacts
 			cmd.CommandText = "UPDATE Contacts SET CNT_CategoryID = -1 WHERE CNT_CategoryID=?"
+			cmd.Parameters.Clear()
 			cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = lngCategoryID
 			Call cmd.ExecuteNonQuery()
 			

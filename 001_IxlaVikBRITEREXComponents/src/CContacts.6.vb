@@ -155,6 +155,7 @@ Partial Public Class CContacts
             LoadContactsWithCriteria = False
             Throw New Exception(CommandTitle & ": " & ex.Message)
         Finally
+            If Not cmCommand.Connection Is Nothing Then cmCommand.Connection.Close()
             cmCommand = Nothing
         End Try
 
@@ -202,6 +203,7 @@ Partial Public Class CContacts
             LoadContactsWithContactList = False
             Throw New Exception(CommandTitle & ": " & ex.Message)
         Finally
+            If Not cmCommand.Connection Is Nothing Then cmCommand.Connection.Close()
             cmCommand = Nothing
         End Try
 		
@@ -261,6 +263,7 @@ Partial Public Class CContacts
             LoadContactTagsWithCriteria = False
             Throw New Exception(CommandTitle & ": " & ex.Message)
         Finally
+            If Not cmCommand.Connection Is Nothing Then cmCommand.Connection.Close()
             cmCommand = Nothing
         End Try
         Exit Function
@@ -331,6 +334,7 @@ Partial Public Class CContacts
             GotoFirst = Nothing
             Throw New Exception(CommandTitle & ": " & ex.Message)
         Finally
+            If Not cmCommand.Connection Is Nothing Then cmCommand.Connection.Close()
             cmCommand = Nothing 'set oRSommand = nothing for earlier GCs
         End Try
 
@@ -398,6 +402,7 @@ Partial Public Class CContacts
             GotoLast = Nothing
             Throw New Exception(CommandTitle & ": " & ex.Message)
         Finally
+            If Not cmCommand.Connection Is Nothing Then cmCommand.Connection.Close()
             cmCommand = Nothing 'set oRSommand = nothing for earlier GCs
 
         End Try
@@ -483,6 +488,7 @@ Partial Public Class CContacts
             GotoNext = Nothing
             Throw New Exception(CommandTitle & ": " & ex.Message)
         Finally
+            If Not cmCommand.Connection Is Nothing Then cmCommand.Connection.Close()
             cmCommand = Nothing 'set oRSommand = nothing for earlier GCs
         End Try
 		
@@ -554,6 +560,7 @@ Partial Public Class CContacts
             GotoPrevious = Nothing
             Throw New Exception(CommandTitle & ": " & ex.Message)
         Finally
+            If Not cmCommand.Connection Is Nothing Then cmCommand.Connection.Close()
             cmCommand = Nothing 'set oRSommand = nothing for earlier GCs
 
         End Try
