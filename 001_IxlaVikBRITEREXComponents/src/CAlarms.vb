@@ -177,6 +177,7 @@ Partial Public Class CAlarms
             cmd.ExecuteScalar()
             cmd.Parameters.Clear()
             cmd.CommandText = "SELECT @@IDENTITY"
+            oAlarm.ID = CType(cmd.ExecuteScalar(), Long)
             tr.Commit() ' Once flags are reset, the alarm cannot be modified until the alarm is reloaded -> commit
             oAlarm.ResetFlags()
             AddAlarms = True

@@ -127,6 +127,7 @@ Public Class CNotes
         .ExecuteNonQuery()
         .Parameters.Clear()
         .CommandText = "SELECT @@IDENTITY"
+        oNote.ID = .ExecuteScalar
         oNote.ResetFlags()
         Return True
       End With

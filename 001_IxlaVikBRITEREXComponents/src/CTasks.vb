@@ -177,8 +177,8 @@ Partial Public Class CTasks
     End Function
 
     ''' <summary>
-    ''' Same insert as Add, but it reports True or False and does not read back the new ID, so
-    ''' oTask.ID is not set. A data viewer gets False.
+    ''' Same insert as Add, but it reports True or False. The new ID is set on oTask. A data
+    ''' viewer gets False.
     ''' </summary>
     Public Function AddTasks(ByRef oTask As CTask) As Boolean
         Dim cmdCommand As CAMFADO.Command
@@ -242,6 +242,7 @@ Partial Public Class CTasks
             cmdCommand.Parameters.Clear()
 
             cmdCommand.CommandText = "SELECT @@IDENTITY"
+            oTask.ID = CLng(cmdCommand.ExecuteScalar())
             If oTask.DueDate <> Now Then
             End If
 

@@ -44,7 +44,9 @@ Public Class AlarmsTests
 
     <Fact>
     Public Sub AddAlarmsAndLoads()
-        Assert.True(alarms.AddAlarms(New CAlarm With {.FolderID = 100, .Text = "B", .ReminderDate = #9/2/2025 8:00:00 AM#}))
+        Dim b As New CAlarm With {.FolderID = 100, .Text = "B", .ReminderDate = #9/2/2025 8:00:00 AM#}
+        Assert.True(alarms.AddAlarms(b))
+        Assert.Equal("B", alarms.Load(b.ID).Text)
         Add("A", #9/1/2025 8:00:00 AM#)
         Add("C", #9/1/2025 9:00:00 PM#, 200)
         Assert.True(alarms.LoadAlarms4Folder(100))

@@ -26,7 +26,9 @@ Public Class NotesTests
 
     <Fact>
     Public Sub AddNotesAndLoads()
-        Assert.True(notes.AddNotes(New CNote With {.FolderID = 100, .Title = "A"}))
+        Dim a As New CNote With {.FolderID = 100, .Title = "A"}
+        Assert.True(notes.AddNotes(a))
+        Assert.Equal("A", notes.Load(a.ID).Title)
         notes.Add(New CNote With {.FolderID = 200, .Title = "B"})
         notes.LoadNotes4Folder(100)
         Assert.Equal("A", Titles())

@@ -41,7 +41,9 @@ Public Class TasksTests
 
     <Fact>
     Public Sub AddTasksAndLoads()
-        Assert.True(tasks.AddTasks(New CTask With {.FolderID = 100, .Name = "B", .StartDate = #9/2/2025#}))
+        Dim b As New CTask With {.FolderID = 100, .Name = "B", .StartDate = #9/2/2025#}
+        Assert.True(tasks.AddTasks(b))
+        Assert.Equal("B", tasks.Load(b.ID).Name)
         Add("A", #9/1/2025#)
         Add("C", #9/3/2025#, 200)
         tasks.LoadTasks4Folder(100)
