@@ -53,11 +53,12 @@ Public Class CEvents
     Public Sub saveEventDate(ByVal oEvent As CEvent, dat As Date)
 
         Dim oCommand As CAMFADO.Command
+        Dim MyTrans As Object
 
         Try
             oCommand = New CAMFADO.Command(m_Session.AdoMode)
             Dim connect = m_Session.Connect2Database
-            Dim MyTrans = connect.BeginTransaction
+            MyTrans = connect.BeginTransaction
             oCommand.InnerCommand = connect.CreateCommand
             oCommand.Connection = connect
             oCommand.Transaction = MyTrans  'Associate transaction with connection
@@ -69,6 +70,8 @@ Public Class CEvents
             oCommand.ExecuteNonQuery()
             MyTrans.Commit()
         Catch ex As Exception
+            MyTrans.Rollback()
+            Throw New Exception("CEvents saveEventDate: " & ex.Message)
         End Try
 
     End Sub
@@ -101,6 +104,7 @@ Public Class CEvents
             MyTrans.Commit()
 
         Catch ex As Exception
+            MyTrans.Rollback()
             Throw New Exception("CEvents ViewEvent: " & ex.Message)
         Finally
             oCommand = Nothing

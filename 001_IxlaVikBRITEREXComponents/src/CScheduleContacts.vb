@@ -222,6 +222,7 @@ Public Class CScheduleContacts
             tran.Commit()
 
         Catch e As Exception
+            tran.Rollback()
             Throw New Exception("CScheduleContacts DeleteScheduleContact: " & e.Message)
         Finally
             Command = Nothing
@@ -255,6 +256,7 @@ Public Class CScheduleContacts
             tran.Commit()
 
         Catch e As Exception
+            tran.Rollback()
             Throw New Exception("CScheduleContacts DeleteScheduleContactFromEventID: " & e.Message)
         Finally
             Command = Nothing

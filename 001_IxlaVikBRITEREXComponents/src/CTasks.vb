@@ -108,6 +108,7 @@ Partial Public Class CTasks
 
             If m_Session.IsDataViewer Then
                 MsgBox("You don't have rights to insert/edit data", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "BRITEREX Daily Planner and PIM")
+                oTransaction.Rollback()
                 Exit Function
             End If
 
@@ -202,6 +203,7 @@ Partial Public Class CTasks
 
             If m_Session.IsDataViewer Then
                 MsgBox("You don't have rights to insert/edit data", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "BRITEREX Daily Planner and PIM")
+                oTransaction.Rollback()
                 Exit Function
             End If
 
@@ -288,6 +290,7 @@ Partial Public Class CTasks
 
             If m_Session.IsDataViewer Then
                 MsgBox("You don't have rights to insert/edit data", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "BRITEREX Daily Planner and PIM")
+                oTransaction.Rollback()
                 Exit Function
             End If
 
@@ -365,6 +368,7 @@ Partial Public Class CTasks
             oTask.ResetFlags()
 
         Catch ex As Exception
+            oTransaction.Rollback()
             Throw New Exception("CTasks Update: " & ex.Message)
         Finally
             cmdCommand = Nothing
@@ -400,6 +404,7 @@ Partial Public Class CTasks
 
             If m_Session.IsDataViewer Then
                 MsgBox("You don't have rights to insert/edit data", CType(MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MsgBoxStyle), "BRITEREX Daily Planner and PIM")
+                oTransaction.Rollback()
                 Exit Sub
             End If
 

@@ -87,6 +87,8 @@ Public Class EventsTests
         Assert.True(events.LoadRecEventsWithCriteria(#9/1/2025#))
         Assert.Equal("R,A", Texts())
         Assert.Equal(#9/1/2025 8:00:00 AM#, CType(events(1), CEvent).StartDate)
+        Items.Scalar(s, "DROP TABLE EventDates")
+        Assert.ThrowsAny(Of Exception)(Sub() events.saveEventDate(r, #9/5/2025 8:00:00 AM#))
     End Sub
 
     <Fact>

@@ -40,6 +40,15 @@ Public Class TasksTests
     End Sub
 
     <Fact>
+    Public Sub FailedUpdateTakesBackTheNotificationItAdded()
+        Dim t = Add("Report", #9/1/2025#)
+        t.Notification.Email = "a@b.c"
+        Items.Scalar(s, "DROP TABLE Tasks")
+        Assert.ThrowsAny(Of Exception)(Function() tasks.Update(t))
+        Assert.Equal(0L, Items.Scalar(s, "SELECT COUNT(*) FROM Notifications"))
+    End Sub
+
+    <Fact>
     Public Sub AddTasksAndLoads()
         Dim b As New CTask With {.FolderID = 100, .Name = "B", .StartDate = #9/2/2025#}
         Assert.True(tasks.AddTasks(b))
