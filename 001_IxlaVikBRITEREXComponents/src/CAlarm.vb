@@ -87,14 +87,17 @@ Public Class CAlarm
 	
 	''' <summary>
 	''' The field is Long but the property is Integer, so only values in Integer range read
-	''' back. Changing the folder never marks the alarm modified.
+	''' back.
 	''' </summary>
 	Public Property FolderID() As Integer
 		Get
 			FolderID = Me.m_FolderID
 		End Get
 		Set(ByVal Value As Integer)
-			Me.m_FolderID = Value
+			If Value <> Me.m_FolderID Then
+				Me.m_FolderID = Value
+				Me.m_Modified = True
+			End If
 		End Set
 	End Property
 	

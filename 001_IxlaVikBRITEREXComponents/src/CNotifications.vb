@@ -79,6 +79,7 @@ Public Class CNotifications
             oCmd.Parameters.Add("SendingDate", oCmd.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = oNTF.SendingDate
             oCmd.Parameters.Add("Status", oCmd.GetAdoType(CAMFADO.AMFADOType.briterexInteger)).Value = oNTF.Status
             oCmd.ExecuteNonQuery()
+            oCmd.Parameters.Clear()
 
             ' SELECT @@IDENTITY reports the last identity made on this connection, so it must
             ' run on the same command and connection as the INSERT just before it.

@@ -142,7 +142,7 @@ Inherits CAMFCollection
 
 
 	''' <summary>
-	''' Clears the list passed in, while each row is added to this collection through Add.
+	''' Replaces the contents of the list passed in with every row of lstTaskStatus.
 	''' </summary>
 	Public Function LoadTaskStatusList(ByRef udtStatusList As CTags) As Boolean
 		With New CAMFADO.Command(m_Session.AdoMode)
@@ -157,7 +157,7 @@ Inherits CAMFCollection
 					Tag = New CTag
 					Tag.ID = CType(RSStatusList.Item("TS_ID"), Long)
 					Tag.Text = CType(RSStatusList.Item("TS_Name"), String)
-					Add(Tag)
+					udtStatusList.Add(Tag)
 				End While
 
 				'cleanup ADO objects

@@ -56,7 +56,10 @@ Public Class CTask
             Return m_FolderID
         End Get
         Set(ByVal Value As Integer)
-            m_FolderID = Value
+            If Value <> m_FolderID Then
+                m_FolderID = Value
+                m_Modified = True
+            End If
         End Set
     End Property
 

@@ -73,6 +73,13 @@ Public Class AlarmsTests
     End Sub
 
     <Fact>
+    Public Sub MovingALoadedAlarmMarksItChanged()
+        Dim a = Add("A", #9/1/2025#)
+        a.FolderID = 200
+        Assert.True(a.IsModified)
+    End Sub
+
+    <Fact>
     Public Sub Navigates()
         Dim b = Add("B", #9/2/2025#)
         Dim a = Add("A", #9/1/2025#)

@@ -78,8 +78,9 @@ Public Class LookupsTests
         Assert.Equal(5, tags.Count)
         Assert.True(tags.LoadPaymentTypeTags())
         Assert.Equal("Business,Personal", Texts(tags))
-        Assert.True(tags.LoadTaskStatusList(tags))
-        Assert.Equal("Not Started,In Progress,Completed,Deferred,Waiting on someone else", Texts(tags))
+        Dim statuses As New CTags(s)
+        Assert.True(tags.LoadTaskStatusList(statuses))
+        Assert.Equal("Not Started,In Progress,Completed,Deferred,Waiting on someone else", Texts(statuses))
         Dim country As New CTag With {.Text = "Japan"}, state As New CTag With {.Text = "Ohio"}
         Assert.Equal(8L, tags.AddCountry(country))
         Assert.Equal(7L, tags.AddState(state))

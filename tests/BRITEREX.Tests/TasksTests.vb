@@ -94,6 +94,13 @@ Public Class TasksTests
     End Sub
 
     <Fact>
+    Public Sub MovingALoadedTaskMarksItChanged()
+        Dim l = tasks.Load(Add("Rent", #1/15/2025#).ID)
+        l.FolderID = 200
+        Assert.True(l.IsModified)
+    End Sub
+
+    <Fact>
     Public Sub Navigates()
         Dim b = Add("B", #9/2/2025#)
         Dim a = Add("A", #9/1/2025#)
