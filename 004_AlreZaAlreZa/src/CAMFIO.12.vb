@@ -48,8 +48,8 @@ Partial Public Class CAMFIO
                 strTemp = ","
                 Do
                     strLine = objIStream.ReadLine
-                    ' An empty line compares equal to Nothing, so a blank line is not stored and
-                    ' also ends the loop below. Any rows after it are never read.
+                    ' An empty line compares equal to Nothing, so a blank line is not stored. Only
+                    ' the end of the file, where ReadLine returns Nothing, ends the loop below.
                     If strLine <> Nothing Then
                         objLineArr.Add(strLine)
                         ' The first line read is taken as the header. With Option Compare Text,
@@ -238,7 +238,7 @@ Partial Public Class CAMFIO
                             NumImportedContact = NumImportedContact + 1
                         End If
                     End If
-                Loop Until strLine = Nothing
+                Loop Until strLine Is Nothing
                 objIStream.Close()
                 Return True
             Else

@@ -32,9 +32,8 @@ Partial Public Class CAMFIO
 
                 Do
                     sCurLine = objReader.ReadLine
-                    ' A String compared with Nothing is compared as "", so an empty line counts as
-                    ' end of data: reading stops at the first blank line and later rows are never
-                    ' imported.
+                    ' A String compared with Nothing is compared as "", so an empty line is passed
+                    ' over. Only the end of the file, where ReadLine returns Nothing, ends the loop.
                     If sCurLine <> Nothing Then
                         oTexts.Add(sCurLine)
                         ' Every line whose text equals the first line is skipped as a header;
@@ -122,7 +121,7 @@ Partial Public Class CAMFIO
                             'this is the header
                         End If
                     End If
-                Loop Until sCurLine = Nothing
+                Loop Until sCurLine Is Nothing
                 objReader.Close()
 
                 Return True

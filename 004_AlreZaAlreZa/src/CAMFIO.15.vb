@@ -45,8 +45,8 @@ Partial Public Class CAMFIO
 
                 Do
                     strRecord = fsSource.ReadLine
-                    ' In VB an empty string equals Nothing, so the first blank line ends the loop
-                    ' and the lines after it are never read.
+                    ' In VB an empty string equals Nothing, so a blank line is passed over. Only
+                    ' the end of the file, where ReadLine returns Nothing, ends the loop.
                     If strRecord <> Nothing Then
                         arRecords.Add(strRecord)
                         'skip the first line
@@ -147,7 +147,7 @@ Partial Public Class CAMFIO
                         End If 'end if sting not first string 
 
                     End If 'end if string not nothing
-                Loop Until strRecord = Nothing
+                Loop Until strRecord Is Nothing
 
                 fsSource.Close()
 
@@ -265,7 +265,7 @@ Partial Public Class CAMFIO
                         End If 'end if sting not first string 
 
                     End If 'end if string not nothing
-                Loop Until strRecord = Nothing
+                Loop Until strRecord Is Nothing
 
                 fsSource.Close()
 

@@ -248,7 +248,7 @@ AvoidCommas1:
 
 					End If
 
-				Loop While line <> Nothing
+				Loop While line IsNot Nothing
 				f.Close()
 				ReturnVal = True
 			End If

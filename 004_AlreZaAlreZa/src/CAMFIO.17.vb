@@ -50,8 +50,9 @@ Partial Public Class CAMFIO
                     'Array(10)=DateLastUpdate
                     If Line = Nothing Then
                         ' Comparing a String to Nothing also matches an empty string, so a blank
-                        ' line ends the import and later rows are not read.
-                        Exit Do
+                        ' line is passed over. Only the end of the file, where ReadLine returns
+                        ' Nothing, ends the import.
+                        If Line Is Nothing Then Exit Do
                     Else
                         oList.Add(Line)
                         ' The first line is always skipped as a header. Under Option Compare Text,
@@ -114,7 +115,7 @@ Partial Public Class CAMFIO
 
                         End If
                     End If
-                Loop Until Line = Nothing
+                Loop Until Line Is Nothing
 
                 oText.Close()
 

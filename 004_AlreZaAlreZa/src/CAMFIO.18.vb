@@ -50,8 +50,8 @@ Partial Public Class CAMFIO
                 Do
                     sLine = rsData.ReadLine
                     ' ReadLine returns Nothing at end of file, and in VB Nothing and an empty
-                    ' string compare equal. The loop therefore also stops at the first blank
-                    ' line, not only at the end of the file.
+                    ' string compare equal, so a blank line is skipped here. The loop stops
+                    ' only at the end of the file.
                     If sLine = vbNullString Then
                         'Skip this?
                     Else
@@ -136,7 +136,7 @@ Partial Public Class CAMFIO
                             lSuccess = lSuccess + 1
                         End If
                     End If
-                Loop Until sLine = vbNullString
+                Loop Until sLine Is Nothing
                 rsData.Close()
                 ImportNotesFromCSV = True
             End If
@@ -212,7 +212,7 @@ Partial Public Class CAMFIO
                             lSuccess = lSuccess + 1
                         End If
                     End If
-                Loop Until sLine = vbNullString
+                Loop Until sLine Is Nothing
                 rsData.Close()
                 ImportNotesFromText = True
             End If

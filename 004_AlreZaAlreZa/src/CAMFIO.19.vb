@@ -46,8 +46,8 @@ Partial Public Class CAMFIO
             Dim Line As String
             Dim FieldSplitOn As String = ","
 
-            ' An empty line equals vbNullString in VB string comparison, so reading stops at
-            ' the first blank line as well as at end of file.
+            ' An empty line equals vbNullString in VB string comparison, so a blank line is
+            ' skipped. Reading stops only at the end of the file, where ReadLine returns Nothing.
             Do
                 'lineinput the next line into data
                 Line = SR.ReadLine
@@ -156,7 +156,7 @@ Partial Public Class CAMFIO
                     End If
                 End If
 
-            Loop Until Line = vbNullString
+            Loop Until Line Is Nothing
 
             SR.Close()
 
@@ -264,7 +264,7 @@ Partial Public Class CAMFIO
                     End If
                 End If
 
-            Loop Until Line = vbNullString
+            Loop Until Line Is Nothing
 
             SR.Close()
 

@@ -53,6 +53,12 @@ Public Class CAMFIOTests
 
         Using boxes As New MessageBoxes()
             Assert.True(m_IO.ExportFolder2File(source, file, exportFormat, IMPORTEXPORT_OUTLOOK_MODE.IEOM_ADDALL))
+            ' A blank line between two rows of a text or CSV file is passed over.
+            If format <> IMPORT_FILE_FORMAT.IMP_MDB Then
+                Dim lines = IO.File.ReadAllLines(file).ToList()
+                lines.Insert(2, "")
+                IO.File.WriteAllLines(file, lines)
+            End If
             ' The sparse event's contact, "Doe, Jane", is missing where the file is imported: the import makes it.
             If csv And kind = CFolder.FolderType.FT_EVENTS Then Call New CContacts(m_Session).Delete(CType(added(2), CEvent).ContactID)
             Assert.True(m_IO.ImportFile2Folder(NewFolder(kind), file, format))
