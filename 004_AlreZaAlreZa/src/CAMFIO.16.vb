@@ -91,8 +91,10 @@ Partial Public Class CAMFIO
 			' Any error is rethrown with the method name prefixed to its message.
 			Throw New Exception("CAMFIO ImportTasksFromMDB: " & ex.Message)
 		Finally
+			If Not rst Is Nothing Then rst.Close()
 			rst = Nothing
 			Commander = Nothing
+			If Not Cnn Is Nothing Then Cnn.InnerConnection.Close()
 
 			Out = "Successfully imported " & Items_Saved & " items. Errors on importing " & BaseItems & " items."
 			MsgBox(Out, MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")

@@ -295,8 +295,10 @@ Partial Public Class CAMFIO
             ImportNotesFromMDB = False
             Throw New Exception("CAMFIO ImportNotesFromMDB: " & Ex.Message)
         Finally
+            If Not objrst Is Nothing Then objrst.Close()
             objrst = Nothing
             objrstADO = Nothing
+            If Not objADOdb Is Nothing Then objADOdb.InnerConnection.Close()
 
             strError = "Successfully imported " & intRow & " items. Errors on importing " & intError & " items."
             MsgBox(strError, MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")

@@ -406,8 +406,10 @@ Partial Public Class CAMFIO
             ImportAlarmsFromMDB = False
             Throw New Exception("CAMFIO ImportAlarmsFromMDB: " & exc.Message)
         Finally
+            If Not udtRS Is Nothing Then udtRS.Close()
             udtRS = Nothing
             oBRITEREXAdo = Nothing
+            If Not udtConnection Is Nothing Then udtConnection.InnerConnection.Close()
             sMessage = "Successfully imported " & lRecords & " items. Errors on importing " & lErrors & " items."
             MsgBox(sMessage, MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
         End Try

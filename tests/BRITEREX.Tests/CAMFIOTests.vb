@@ -68,6 +68,26 @@ Public Class CAMFIOTests
         Assert.Equal(Describe(kind, added), Describe(kind, Items(kind).Where(Function(item) Not before.Contains(item.ID))))
     End Sub
 
+    ' An imported Access file is let go: the file put in its place is what the next import reads.
+    <Theory, InlineData(CFolder.FolderType.FT_TASKS), InlineData(CFolder.FolderType.FT_NOTES), InlineData(CFolder.FolderType.FT_ALARMS)>
+    Public Sub AccessImportReadsTheFileThatReplacedAnImportedOne(ByVal kind As CFolder.FolderType)
+        Dim older = NewFolder(kind)
+        AddSamples(kind, older.ID)
+        Dim newer = NewFolder(kind)
+        AddSamples(kind, newer.ID)
+        AddSparse(kind, newer.ID)
+        Dim file = Path.Combine(m_Dir, "import.mdb")
+        Using boxes As New MessageBoxes()
+            For Each folder In {older, newer}
+                m_IO.ExportFolder2File(folder, Path.Combine(m_Dir, folder.Name & ".mdb"), EXPORT_FILE_FORMAT.EXP_FORMAT_ACCESS, IMPORTEXPORT_OUTLOOK_MODE.IEOM_ADDALL)
+                IO.File.Delete(file)
+                IO.File.Copy(Path.Combine(m_Dir, folder.Name & ".mdb"), file)
+                Assert.True(m_IO.ImportFile2Folder(NewFolder(kind), file, IMPORT_FILE_FORMAT.IMP_MDB))
+            Next
+            Assert.Equal("Successfully imported 3 items. Errors on importing 0 items.", boxes.Texts.Last())
+        End Using
+    End Sub
+
     Public Shared Iterator Function Documents() As IEnumerable(Of Object())
         For Each kind In {CFolder.FolderType.FT_CONTACTS, CFolder.FolderType.FT_EVENTS, CFolder.FolderType.FT_TASKS, CFolder.FolderType.FT_NOTES, CFolder.FolderType.FT_ALARMS}
             Yield New Object() {kind, EXPORT_FILE_FORMAT.EXP_FORMAT_HTML}
