@@ -119,9 +119,12 @@ Partial Public Class CAMFIO
                             BRITEREXContact.Dear = arrRecords(5)
                             '6.BirthDate
                             arrRecords(6) = Replace(arrRecords(6), """", "")
-                            ' The date must be year-month-day joined by hyphens. A missing or bad
+                            ' An empty or all-zero date means no date and is read as 1899-12-30,
+                            ' the OLE Automation zero date, as the export writes it. Any other
+                            ' date must be year-month-day joined by hyphens. A missing or bad
                             ' part throws here, which stops the whole import in the Catch rather
                             ' than skipping this row.
+                            If arrRecords(6) = "" Or arrRecords(6) = "0000-00-00" Then arrRecords(6) = "1899-12-30"
                             Contacts = Split(arrRecords(6), "-")
                             BRITEREXContact.BirthDate = New Date(Contacts(0), Contacts(1), Contacts(2))
                             '7.Personal Address
@@ -198,6 +201,7 @@ Partial Public Class CAMFIO
                             BRITEREXContact.WorkURL = arrRecords(33)
                             '34.LastMeetingDate
                             arrRecords(34) = Replace(arrRecords(34), """", "")
+                            If arrRecords(34) = "" Or arrRecords(34) = "0000-00-00" Then arrRecords(34) = "1899-12-30"
                             Contacts = Split(arrRecords(34), "-")
                             BRITEREXContact.LastmeetingDate = New Date(Contacts(0), Contacts(1), Contacts(2))
                             '35.Referred By
@@ -209,6 +213,7 @@ Partial Public Class CAMFIO
                             BRITEREXContact.Notes = arrRecords(36)
                             '37.Anniversary 
                             arrRecords(37) = Replace(arrRecords(37), """", "")
+                            If arrRecords(37) = "" Or arrRecords(37) = "0000-00-00" Then arrRecords(37) = "1899-12-30"
                             Contacts = Split(arrRecords(37), "-")
                             BRITEREXContact.Anniversary = New Date(Contacts(0), Contacts(1), Contacts(2))
                             '38.User Field 1
@@ -223,6 +228,7 @@ Partial Public Class CAMFIO
                             BRITEREXContact.CustomField2 = arrRecords(39)
                             '40.Date Modified
                             arrRecords(40) = Replace(arrRecords(40), """", "")
+                            If arrRecords(40) = "" Or arrRecords(40) = "0000-00-00" Then arrRecords(40) = "1899-12-30"
                             Contacts = Split(arrRecords(40), "-")
                             'Contacts(0) = Year - Contacts(1) = Month - Contacts(2) = Day
                             BRITEREXContact.DateLastUpdate = New Date(Contacts(0), Contacts(1), Contacts(2))

@@ -112,14 +112,18 @@ Partial Public Class CAMFIO
                             newEvent.Location = newEventRows.Item(1)
                             newEvent.ContactID = Me.GetContactIDByName(newEventRows.Item(2))
                             newEventRows.Item(3) = Replace(newEventRows.Item(3), """", "")
+                            If newEventRows.Item(3) = "" Or newEventRows.Item(3) = "0000-00-00" Then newEventRows.Item(3) = "1899-12-30"
                             Dim arTmp As Object = Microsoft.VisualBasic.Split(newEventRows.Item(3), "-")
-                            ' Dates must be year-month-day separated by "-". They are converted
-                            ' late-bound, so a malformed part throws.
+                            ' Dates must be year-month-day separated by "-", and an empty or
+                            ' all-zero one is read as the OLE Automation zero date 1899-12-30. They
+                            ' are converted late-bound, so a malformed part throws.
                             newEvent.StartDate = New Date(arTmp(0), arTmp(1), arTmp(2))
                             newEventRows.Item(4) = Replace(newEventRows.Item(4), """", "")
+                            If newEventRows.Item(4) = "" Or newEventRows.Item(4) = "0000-00-00" Then newEventRows.Item(4) = "1899-12-30"
                             arTmp = Microsoft.VisualBasic.Split(newEventRows.Item(4), "-")
                             newEvent.EndDate = New Date(arTmp(0), arTmp(1), arTmp(2))
                             newEventRows.Item(5) = Replace(newEventRows.Item(5), """", "")
+                            If newEventRows.Item(5) = "" Or newEventRows.Item(5) = "0000-00-00" Then newEventRows.Item(5) = "1899-12-30"
                             arTmp = Microsoft.VisualBasic.Split(newEventRows.Item(5), "-")
                             newEvent.DateLastUpdate = New Date(arTmp(0), arTmp(1), arTmp(2))
 

@@ -105,8 +105,8 @@ Partial Public Class CAMFIO
 
 	''' <summary>
 	''' Imports a quoted, comma-separated export. The first line is taken as the header. Dates must
-	''' be in year-month-day order separated by "-". A malformed row throws and stops the whole
-	''' import.
+	''' be in year-month-day order separated by "-"; an empty or all-zero one is read as the OLE
+	''' Automation zero date 1899-12-30. A malformed row throws and stops the whole import.
 	''' </summary>
 	Private Function ImportTasksFromCSV(ByRef BRITEREXFolder As CFolder, ByRef FileName As String) As Boolean
 		Dim s As String
@@ -213,10 +213,12 @@ AvoidCommas1:
 							BRITEREXTask.AssignedTo = x.Item(3)
 
 							x.Item(4) = Replace(x.Item(4), Chr(34), "")
+							If x.Item(4) = "" Or x.Item(4) = "0000-00-00" Then x.Item(4) = "1899-12-30"
 							Dim sp = Split(x.Item(4), "-")
 							BRITEREXTask.StartDate = New Date(sp(0), sp(1), sp(2))
 
 							x.Item(5) = Replace(x.Item(5), Chr(34), "")
+							If x.Item(5) = "" Or x.Item(5) = "0000-00-00" Then x.Item(5) = "1899-12-30"
 							Dim sp1 = Split(x.Item(5), "-")
 							BRITEREXTask.DueDate = New Date(sp1(0), sp1(1), sp1(2))
 
@@ -230,10 +232,12 @@ AvoidCommas1:
 							BRITEREXTask.Completed = x.Item(8)
 
 							x.Item(9) = Replace(x.Item(9), Chr(34), "")
+							If x.Item(9) = "" Or x.Item(9) = "0000-00-00" Then x.Item(9) = "1899-12-30"
 							Dim sp2 = Split(x.Item(9), "-")
 							BRITEREXTask.DateCompleted = New Date(sp2(0), sp2(1), sp2(2))
 
 							x.Item(10) = Replace(x.Item(10), Chr(34), "")
+							If x.Item(10) = "" Or x.Item(10) = "0000-00-00" Then x.Item(10) = "1899-12-30"
 							Dim sp3 = Split(x.Item(10), "-")
 							BRITEREXTask.DateLastUpdate = New Date(sp3(0), sp3(1), sp3(2))
 

@@ -123,8 +123,10 @@ Partial Public Class CAMFIO
                             udtNote.Text = arrFields(2)
                             arrFields(3) = Replace(arrFields(3), """", "", , , CompareMethod.Text)
                             ' The fourth field must be year, month and day separated by
-                            ' hyphens. Fewer than three parts, or parts that are not numbers,
+                            ' hyphens, or empty or all-zero for the OLE Automation zero date
+                            ' 1899-12-30. Fewer than three parts, or parts that are not numbers,
                             ' throw and end the whole import through the Catch.
+                            If arrFields(3) = "" Or arrFields(3) = "0000-00-00" Then arrFields(3) = "1899-12-30"
                             arrDateFields = Split(arrFields(3), "-", , CompareMethod.Text)
                             udtNote.DateLastUpdate = New Date(arrDateFields(0), arrDateFields(1), arrDateFields(2))
                             udtNote.FolderID = udtFolders.GetMainFolderID(CFolder.FolderType.FT_NOTES)

@@ -123,13 +123,16 @@ Partial Public Class CAMFIO
 
                         ArrOut1(2) = Replace(ArrOut1(2), Chr(34), "")
                         Dim tempdate As Object
+                        If ArrOut1(2) = "" Or ArrOut1(2) = "0000-00-00" Then ArrOut1(2) = "1899-12-30"
                         tempdate = Split(ArrOut1(2), "-", , CompareMethod.Text)
                         ' Dates are year-month-day, so "2004-03-15" becomes New Date(2004, 3,
-                        ' 15). A part out of range, such as a 00 month, raises an error that
-                        ' ends the whole import.
+                        ' 15), and an empty or all-zero one the OLE Automation zero date. A part
+                        ' out of range, such as a 00 month, raises an error that ends the whole
+                        ' import.
                         objAlarm.StartDate = New Date(tempdate(0), tempdate(1), tempdate(2))
                         objAlarm.Reminder = ArrOut1(3)
                         ArrOut1(4) = Replace(ArrOut1(4), Chr(34), "")
+                        If ArrOut1(4) = "" Or ArrOut1(4) = "0000-00-00" Then ArrOut1(4) = "1899-12-30"
                         tempdate = Split(ArrOut1(4), "-", , CompareMethod.Text)
                         objAlarm.DateLastUpdate = New Date(tempdate(0), tempdate(1), tempdate(2))
                         objAlarm.FolderID = objFolders.GetMainFolderID(6)

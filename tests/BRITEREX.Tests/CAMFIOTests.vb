@@ -68,6 +68,31 @@ Public Class CAMFIOTests
         Assert.Equal(Describe(kind, added), Describe(kind, Items(kind).Where(Function(item) Not before.Contains(item.ID))))
     End Sub
 
+    ' A CSV file's dates left empty, or written all-zero as the text export writes an unset one,
+    ' are read as no date.
+    <Theory>
+    <InlineData(CFolder.FolderType.FT_CONTACTS, "")>
+    <InlineData(CFolder.FolderType.FT_EVENTS, "0000-00-00")>
+    <InlineData(CFolder.FolderType.FT_TASKS, "")>
+    <InlineData(CFolder.FolderType.FT_NOTES, "0000-00-00")>
+    <InlineData(CFolder.FolderType.FT_ALARMS, "0000-00-00")>
+    Public Sub CsvImportReadsAnEmptyOrAllZeroDateAsNoDate(ByVal kind As CFolder.FolderType, ByVal unset As String)
+        Dim source = NewFolder(kind)
+        AddSparse(kind, source.ID)
+        Dim file = Path.Combine(m_Dir, "export.csv")
+        Dim before = Items(kind).Select(Function(item) item.ID).ToList()
+        Using boxes As New MessageBoxes()
+            Assert.True(m_IO.ExportFolder2File(source, file, EXPORT_FILE_FORMAT.EXP_FORMAT_CSV, IMPORTEXPORT_OUTLOOK_MODE.IEOM_ADDALL))
+            IO.File.WriteAllText(file, System.Text.RegularExpressions.Regex.Replace(IO.File.ReadAllText(file), """\d+-\d+-\d+""", """" & unset & """"))
+            Assert.True(m_IO.ImportFile2Folder(NewFolder(kind), file, IMPORT_FILE_FORMAT.IMP_CSV))
+            Assert.Equal("Successfully imported 1 items. Errors on importing 0 items.", boxes.Texts.Last())
+        End Using
+        Dim imported = Items(kind).Single(Function(item) Not before.Contains(item.ID))
+        For Each name In Carried(kind).Where(Function(n) n.Contains("Date") Or n = "Anniversary")
+            Assert.Equal(Date.FromOADate(0), CDate(CallByName(imported, name, CallType.Get)))
+        Next
+    End Sub
+
     ' An imported Access file is let go: the file put in its place is what the next import reads.
     <Theory, InlineData(CFolder.FolderType.FT_TASKS), InlineData(CFolder.FolderType.FT_NOTES), InlineData(CFolder.FolderType.FT_ALARMS)>
     Public Sub AccessImportReadsTheFileThatReplacedAnImportedOne(ByVal kind As CFolder.FolderType)
