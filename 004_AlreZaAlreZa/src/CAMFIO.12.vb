@@ -48,6 +48,11 @@ Partial Public Class CAMFIO
                 strTemp = ","
                 Do
                     strLine = objIStream.ReadLine
+                    ' A quoted field may hold line breaks: while its quotes do not pair up, the
+                    ' record goes on in the next line.
+                    Do While (Len(strLine) - Len(Replace(strLine, """", ""))) Mod 2 = 1 And Not objIStream.EndOfStream
+                        strLine = strLine & vbCrLf & objIStream.ReadLine
+                    Loop
                     ' An empty line compares equal to Nothing, so a blank line is not stored. Only
                     ' the end of the file, where ReadLine returns Nothing, ends the loop below.
                     If strLine <> Nothing Then

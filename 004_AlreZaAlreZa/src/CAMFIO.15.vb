@@ -45,6 +45,11 @@ Partial Public Class CAMFIO
 
                 Do
                     strRecord = fsSource.ReadLine
+                    ' A quoted field may hold line breaks: while its quotes do not pair up, the
+                    ' record goes on in the next line.
+                    Do While (Len(strRecord) - Len(Replace(strRecord, """", ""))) Mod 2 = 1 And Not fsSource.EndOfStream
+                        strRecord = strRecord & vbCrLf & fsSource.ReadLine
+                    Loop
                     ' In VB an empty string equals Nothing, so a blank line is passed over. Only
                     ' the end of the file, where ReadLine returns Nothing, ends the loop.
                     If strRecord <> Nothing Then

@@ -139,6 +139,11 @@ Partial Public Class CAMFIO
 
 				Do
 					line = f.ReadLine()
+					' A quoted field may hold line breaks: while its quotes do not pair up, the
+					' record goes on in the next line.
+					Do While (Len(line) - Len(Replace(line, Chr(34), ""))) Mod 2 = 1 And Not f.EndOfStream
+						line = line & vbCrLf & f.ReadLine
+					Loop
 
 					'Always avoid the split is return something that is zero length
 					If line <> Nothing Then

@@ -49,6 +49,11 @@ Partial Public Class CAMFIO
                 sDelimiter = ","
                 Do
                     sLine = rsData.ReadLine
+                    ' A quoted field may hold line breaks: while its quotes do not pair up, the
+                    ' record goes on in the next line.
+                    Do While (Len(sLine) - Len(Replace(sLine, """", ""))) Mod 2 = 1 And Not rsData.EndOfStream
+                        sLine = sLine & vbCrLf & rsData.ReadLine
+                    Loop
                     ' ReadLine returns Nothing at end of file, and in VB Nothing and an empty
                     ' string compare equal, so a blank line is skipped here. The loop stops
                     ' only at the end of the file.

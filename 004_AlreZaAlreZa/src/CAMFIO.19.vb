@@ -51,6 +51,11 @@ Partial Public Class CAMFIO
             Do
                 'lineinput the next line into data
                 Line = SR.ReadLine
+                ' A quoted field may hold line breaks: while its quotes do not pair up, the
+                ' record goes on in the next line.
+                Do While (Len(Line) - Len(Replace(Line, """", ""))) Mod 2 = 1 And Not SR.EndOfStream
+                    Line = Line & vbCrLf & SR.ReadLine
+                Loop
                 If Line <> vbNullString Then
                     DataArray.Add(Line)
                     'store the alarm data into the alarm object, skipping the header line

@@ -53,10 +53,10 @@ Public Class CAMFIOTests
 
         Using boxes As New MessageBoxes()
             Assert.True(m_IO.ExportFolder2File(source, file, exportFormat, IMPORTEXPORT_OUTLOOK_MODE.IEOM_ADDALL))
-            ' A blank line between two rows of a text or CSV file is passed over.
+            ' A blank line after the header row of a text or CSV file is passed over.
             If format <> IMPORT_FILE_FORMAT.IMP_MDB Then
                 Dim lines = IO.File.ReadAllLines(file).ToList()
-                lines.Insert(2, "")
+                lines.Insert(1, "")
                 IO.File.WriteAllLines(file, lines)
             End If
             ' The sparse event's contact, "Doe, Jane", is missing where the file is imported: the import makes it.
@@ -309,9 +309,9 @@ Public Class CAMFIOTests
     End Function
 
     ' An item of the kind in the folder with empty fields (the first one too, but an event's text)
-    ' and doubled quotes in a text that the CSV import reads them back in.
+    ' and doubled quotes and a line break in a text, that the CSV import reads them back in.
     Friend Function AddSparse(ByVal kind As CFolder.FolderType, ByVal folderID As Integer) As CAMFItem
-        Dim contact As New CContact With {.FolderID = folderID, .CategoryID = 0, .LastName = "Doe", .FirstName = "Jane", .Address = "12 ""Elm"" St"}
+        Dim contact As New CContact With {.FolderID = folderID, .CategoryID = 0, .LastName = "Doe", .FirstName = "Jane", .Address = "12 ""Elm"" St" & vbCrLf & "Flat 3"}
         Dim item As CAMFItem
         Select Case kind
             Case CFolder.FolderType.FT_CONTACTS
@@ -319,16 +319,16 @@ Public Class CAMFIOTests
                 Return contact
             Case CFolder.FolderType.FT_EVENTS
                 Call New CContacts(m_Session).Add(contact)
-                item = New CEvent With {.FolderID = folderID, .EventText = "Say ""hi""", .Location = "", .ContactID = contact.ID, .StartDate = Today, .EndDate = Today, .EType = "E"}
+                item = New CEvent With {.FolderID = folderID, .EventText = "Say ""hi""" & vbCrLf & "twice", .Location = "", .ContactID = contact.ID, .StartDate = Today, .EndDate = Today, .EType = "E"}
                 Call New CEvents(m_Session).Add(item)
             Case CFolder.FolderType.FT_TASKS
-                item = New CTask With {.FolderID = folderID, .Name = "Say ""hi""", .StatusID = 1, .StartDate = Today, .DueDate = Today, .DateCompleted = Today}
+                item = New CTask With {.FolderID = folderID, .Name = "Say ""hi""" & vbCrLf & "twice", .StatusID = 1, .StartDate = Today, .DueDate = Today, .DateCompleted = Today}
                 Call New CTasks(m_Session).Add(item)
             Case CFolder.FolderType.FT_NOTES
-                item = New CNote With {.FolderID = folderID, .Title = "Say ""hi"""}
+                item = New CNote With {.FolderID = folderID, .Title = "Say ""hi""" & vbCrLf & "twice"}
                 Call New CNotes(m_Session).Add(item)
             Case Else
-                item = New CAlarm With {.FolderID = folderID, .CategoryID = 0, .Text = "Ring ""twice""", .StartDate = Today, .ReminderDate = Today}
+                item = New CAlarm With {.FolderID = folderID, .CategoryID = 0, .Text = "Ring ""twice""" & vbCrLf & "at noon", .StartDate = Today, .ReminderDate = Today}
                 Call New CAlarms(m_Session).Add(item)
         End Select
         Return item
