@@ -309,7 +309,7 @@ Public Class CAMFIOTests
     End Function
 
     ' An item of the kind in the folder with empty fields (the first one too, but an event's text)
-    ' and doubled quotes and a line break in a text, that the CSV import reads them back in.
+    ' and doubled quotes and a line break in a text, all of which the CSV import reads back.
     Friend Function AddSparse(ByVal kind As CFolder.FolderType, ByVal folderID As Integer) As CAMFItem
         Dim contact As New CContact With {.FolderID = folderID, .CategoryID = 0, .LastName = "Doe", .FirstName = "Jane", .Address = "12 ""Elm"" St" & vbCrLf & "Flat 3"}
         Dim item As CAMFItem
