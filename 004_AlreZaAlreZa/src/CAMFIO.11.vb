@@ -28,8 +28,8 @@ Partial Public Class CAMFIO
 		Dim nTotal As Integer = 0
 		Dim nFailed As Integer = 0
 		Dim rs As Object
+		Dim cn As CAMFADO.Connection
 		Try
-			Dim cn As CAMFADO.Connection
 			cn = New CAMFADO.Connection(CAMFADO.ADOMODE.OleDb, False)
 			Dim strConnection As String = ""
 			' The Jet 4.0 OLE DB provider opens the .mdb file. The file name is inserted into the
@@ -121,6 +121,8 @@ Partial Public Class CAMFIO
 			' name.
 			Throw New Exception("CAMFIO ImportContactsFromMDB: " & ee.message)
 		Finally
+			If Not rs Is Nothing Then rs.Close()
+			If Not cn Is Nothing Then cn.InnerConnection.Close()
 			rs = Nothing
 			cmd = Nothing
 			' This runs on failure too, so the message shows the counts reached before the error,

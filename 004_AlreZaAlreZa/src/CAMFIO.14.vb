@@ -191,6 +191,8 @@ Partial Public Class CAMFIO
             ImportEventsFromMDB = False
             Throw New Exception("CAMFIO ImportEventsFromMDB: " & ex.Message)
         Finally
+            If Not rs Is Nothing Then rs.Close()
+            If Not cn Is Nothing Then cn.InnerConnection.Close()
             rs = Nothing
             cmd = Nothing
             Message = "Successfully imported " & CStr(iCounter) & " items. " & "Errors on importing " & CStr(Errors) & " items."

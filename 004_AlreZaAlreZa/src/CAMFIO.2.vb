@@ -169,6 +169,7 @@ Partial Public Class CAMFIO
             ' Finally runs on success and on failure alike. The message below is shown even while
             ' an exception is propagating, and then reports only the rows inserted so far.
             oCommand = Nothing
+            If Not oConnection Is Nothing Then oConnection.InnerConnection.Close()
             xstr = "Successfully exported " & iContact & " items."
             MsgBox(xstr, MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
         End Try

@@ -48,6 +48,7 @@ Partial Public Class CAMFIO
         sDestination = FileName
 
 		Dim oCmd As IxlaVik.BRITEREXComponents.CAMFADO.Command = New IxlaVik.BRITEREXComponents.CAMFADO.Command(IxlaVik.BRITEREXComponents.CAMFADO.ADOMODE.OleDb)
+		Dim oConn As IxlaVik.BRITEREXComponents.CAMFADO.Connection
 		Dim iAddedItems As String = ""
 		Dim cEvent As IxlaVik.BRITEREXComponents.CEvent
 		Dim iCountItems As Int32 = 0
@@ -71,7 +72,7 @@ Partial Public Class CAMFIO
 			System.IO.File.Copy(sSource, sDestination, True)
 
 			' Create tables
-			Dim oConn As IxlaVik.BRITEREXComponents.CAMFADO.Connection = New IxlaVik.BRITEREXComponents.CAMFADO.Connection(IxlaVik.BRITEREXComponents.CAMFADO.ADOMODE.OleDb, False)
+			oConn = New IxlaVik.BRITEREXComponents.CAMFADO.Connection(IxlaVik.BRITEREXComponents.CAMFADO.ADOMODE.OleDb, False)
 			Dim sConn As String = ""
 			' The path is wrapped in double quotes so that spaces or semicolons in it stay part of
 			' one Data Source value.
@@ -128,6 +129,7 @@ Partial Public Class CAMFIO
 			Throw New Exception("CAMFIO ExportEvents2MDB: " & ex.Message)
 		Finally
 			oCmd = Nothing
+			If Not oConn Is Nothing Then oConn.InnerConnection.Close()
 			iAddedItems = "Successfully exported " & CStr(iCountItems) & " items."
 			MsgBox(iAddedItems, MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
 		End Try

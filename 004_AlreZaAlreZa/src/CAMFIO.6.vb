@@ -341,6 +341,7 @@ Partial Public Class CAMFIO
             Throw New Exception("CAMFIO ExportTasks2MDB: " & ex.Message)
         Finally
             moCmd = Nothing
+            If Not moCn Is Nothing Then moCn.InnerConnection.Close()
             ' As with the other exports, this shows after a failure too, with the count of rows
             ' inserted before it.
             ExportedItemsSuccess = "Successfully exported " & ExportCount & " items."

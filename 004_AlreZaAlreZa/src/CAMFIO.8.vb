@@ -202,6 +202,7 @@ Partial Public Class CAMFIO
             Throw New System.Exception("CAMFIO ExportNotes2MDB: " & Ex.Message)
         Finally
             oCmd = Nothing
+            If Not oCon Is Nothing Then oCon.InnerConnection.Close()
             msg = "Successfully exported " & lCounter & " items."
             MsgBox(msg, MsgBoxStyle.OkOnly + MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
         End Try

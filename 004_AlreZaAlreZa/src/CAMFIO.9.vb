@@ -171,6 +171,7 @@ Partial Public Class CAMFIO
             Throw New System.Exception("CAMFIO ExportAlarms2MDB: " & ex.Message)
         Finally
             oADOCommand = Nothing
+            If Not oConn Is Nothing Then oConn.InnerConnection.Close()
             sStatus = "Successfully exported " & lExportCounter & " items."
             MsgBox(sStatus, CType(MsgBoxStyle.OKOnly + MsgBoxStyle.Exclamation, MsgBoxStyle), "BRITEREX Daily Planner and PIM")
         End Try

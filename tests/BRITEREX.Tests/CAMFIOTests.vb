@@ -93,24 +93,30 @@ Public Class CAMFIOTests
         Next
     End Sub
 
-    ' An imported Access file is let go: the file put in its place is what the next import reads.
-    <Theory, InlineData(CFolder.FolderType.FT_TASKS), InlineData(CFolder.FolderType.FT_NOTES), InlineData(CFolder.FolderType.FT_ALARMS)>
-    Public Sub AccessImportReadsTheFileThatReplacedAnImportedOne(ByVal kind As CFolder.FolderType)
-        Dim older = NewFolder(kind)
-        AddSamples(kind, older.ID)
-        Dim newer = NewFolder(kind)
-        AddSamples(kind, newer.ID)
-        AddSparse(kind, newer.ID)
-        Dim file = Path.Combine(m_Dir, "import.mdb")
+    ' An Access file exported and imported from, then renamed, keeps its items when its old name
+    ' is exported to again: the export and the import let go of the file.
+    <Theory>
+    <InlineData(CFolder.FolderType.FT_CONTACTS)>
+    <InlineData(CFolder.FolderType.FT_EVENTS)>
+    <InlineData(CFolder.FolderType.FT_TASKS)>
+    <InlineData(CFolder.FolderType.FT_NOTES)>
+    <InlineData(CFolder.FolderType.FT_ALARMS)>
+    Public Sub ExportingAgainToAnAccessFileNameLeavesTheRenamedFile(ByVal kind As CFolder.FolderType)
+        Dim file = Path.Combine(m_Dir, "export.mdb")
+        Dim source = NewFolder(kind)
+        Dim samples = AddSamples(kind, source.ID)
+        Dim before As List(Of Long)
         Using boxes As New MessageBoxes()
-            For Each folder In {older, newer}
-                m_IO.ExportFolder2File(folder, Path.Combine(m_Dir, folder.Name & ".mdb"), EXPORT_FILE_FORMAT.EXP_FORMAT_ACCESS, IMPORTEXPORT_OUTLOOK_MODE.IEOM_ADDALL)
-                IO.File.Delete(file)
-                IO.File.Copy(Path.Combine(m_Dir, folder.Name & ".mdb"), file)
-                Assert.True(m_IO.ImportFile2Folder(NewFolder(kind), file, IMPORT_FILE_FORMAT.IMP_MDB))
-            Next
-            Assert.Equal("Successfully imported 3 items. Errors on importing 0 items.", boxes.Texts.Last())
+            m_IO.ExportFolder2File(source, file, EXPORT_FILE_FORMAT.EXP_FORMAT_ACCESS, IMPORTEXPORT_OUTLOOK_MODE.IEOM_ADDALL)
+            m_IO.ImportFile2Folder(NewFolder(kind), file, IMPORT_FILE_FORMAT.IMP_MDB)
+            IO.File.Move(file, file & ".old")
+            source = NewFolder(kind)
+            AddSparse(kind, source.ID)
+            m_IO.ExportFolder2File(source, file, EXPORT_FILE_FORMAT.EXP_FORMAT_ACCESS, IMPORTEXPORT_OUTLOOK_MODE.IEOM_ADDALL)
+            before = Items(kind).Select(Function(item) item.ID).ToList()
+            Assert.True(m_IO.ImportFile2Folder(NewFolder(kind), file & ".old", IMPORT_FILE_FORMAT.IMP_MDB))
         End Using
+        Assert.Equal(Describe(kind, samples), Describe(kind, Items(kind).Where(Function(item) Not before.Contains(item.ID))))
     End Sub
 
     Public Shared Iterator Function Documents() As IEnumerable(Of Object())
