@@ -196,8 +196,8 @@ Partial Public Class CAMFIO
 	End Function
 
 	''' <summary>
-	''' Writes an HTML table with one header row and one row per event. Text and location are
-	''' written as they are stored.
+	''' Writes an HTML table with one header row and one row per event. Text, location and contact
+	''' name are HTML-encoded.
 	''' </summary>
 	Private Function ExportEvents2HTML(ByRef oEvents As CEvents, ByRef FileName As String) As Boolean
 		Dim oFile As System.IO.StreamWriter
@@ -235,10 +235,10 @@ Partial Public Class CAMFIO
 				With oEvent
 					oFile.WriteLine("<tr>")
 
-					oFile.Write("<td>" & CStr(oEvent.EventText) & "</td>")
-					oFile.Write("<td>" & CStr(oEvent.Location) & "</td>")
+					oFile.Write("<td>" & Net.WebUtility.HtmlEncode(CStr(oEvent.EventText)) & "</td>")
+					oFile.Write("<td>" & Net.WebUtility.HtmlEncode(CStr(oEvent.Location)) & "</td>")
 
-					oFile.Write("<td>" & GetContactNameByID(oEvent.ContactID) & "</td>")
+					oFile.Write("<td>" & Net.WebUtility.HtmlEncode(GetContactNameByID(oEvent.ContactID)) & "</td>")
 					' A date equal to Date.FromOADate(0) counts as unset and gives an empty cell.
 					' Other dates use the General Date format of the current culture.
 					oFile.Write("<td>" & CStr(IIf(oEvent.StartDate <> Date.FromOADate(0), Format(oEvent.StartDate, "General Date"), "")) & "</td>")

@@ -107,17 +107,17 @@ Partial Public Class CAMFIO
          For Each oTask In oTasks
             oStreamWriter.WriteLine("<tr>")
             With oTask
-               oStreamWriter.Write("<td>" & GetCategoryNameByID(.CategoryID) & "</td>")
-               oStreamWriter.Write("<td>" & .Name & "</td>")
-               oStreamWriter.Write("<td>" & .Description & "</td>")
-               oStreamWriter.Write("<td>" & .AssignedTo & "</td>")
+               oStreamWriter.Write("<td>" & Net.WebUtility.HtmlEncode(GetCategoryNameByID(.CategoryID)) & "</td>")
+               oStreamWriter.Write("<td>" & Net.WebUtility.HtmlEncode(.Name) & "</td>")
+               oStreamWriter.Write("<td>" & Net.WebUtility.HtmlEncode(.Description) & "</td>")
+               oStreamWriter.Write("<td>" & Net.WebUtility.HtmlEncode(.AssignedTo) & "</td>")
                ' A date equal to Date.FromOADate(0), 30 December 1899, counts as unset and
                ' leaves the cell empty. Start and due dates show the day only. The completion
                ' and update dates below use General Date, which includes the time.
                oStreamWriter.Write("<td>" & IIf(DateTime.Compare(.StartDate, Date.FromOADate(0)) <> 0, Format(.StartDate, "MM/dd/yyyy"), "") & "</td>")
                oStreamWriter.Write("<td>" & IIf(DateTime.Compare(.DueDate, Date.FromOADate(0)) <> 0, Format(.DueDate, "MM/dd/yyyy"), "") & "</td>")
-               oStreamWriter.Write("<td>" & .Priority & "</td>")
-               oStreamWriter.Write("<td>" & GetTaskStatusDescByID(.StatusID) & "</td>")
+               oStreamWriter.Write("<td>" & Net.WebUtility.HtmlEncode(.Priority) & "</td>")
+               oStreamWriter.Write("<td>" & Net.WebUtility.HtmlEncode(GetTaskStatusDescByID(.StatusID)) & "</td>")
                oStreamWriter.Write("<td>" & .Completed & "</td>")
                oStreamWriter.Write("<td>" & IIf(DateTime.Compare(.DateCompleted, Date.FromOADate(0)) <> 0, Format(.DateCompleted, "General Date"), "") & "</td>")
                oStreamWriter.Write("<td>" & IIf(DateTime.Compare(.DateLastUpdate, Date.FromOADate(0)) <> 0, Format(.DateLastUpdate, "General Date"), "") & "</td>")

@@ -260,7 +260,7 @@ Partial Public Class CAMFIO
     End Function
 
     ''' <summary>
-    ''' Writes one table row per note into an HTML page, with Title and Text inserted as they are.
+    ''' Writes one table row per note into an HTML page, with Title and Text HTML-encoded.
     ''' </summary>
     Private Function ExportNotes2HTML(ByRef oNotes As IxlaVik.BRITEREXComponents.CNotes, ByRef FileName As String) As Boolean
         Dim oWriter As System.IO.StreamWriter = Nothing
@@ -294,9 +294,9 @@ Partial Public Class CAMFIO
             For Each oNote In oNotes
                 oWriter.WriteLine("<tr>")
                 With oNote
-                    oWriter.Write("<td>" & GetCategoryNameByID(.CategoryID) & "</td>")
-                    oWriter.Write("<td>" & .Title & "</td>")
-                    oWriter.Write("<td>" & .Text & "</td>")
+                    oWriter.Write("<td>" & Net.WebUtility.HtmlEncode(GetCategoryNameByID(.CategoryID)) & "</td>")
+                    oWriter.Write("<td>" & Net.WebUtility.HtmlEncode(.Title) & "</td>")
+                    oWriter.Write("<td>" & Net.WebUtility.HtmlEncode(.Text) & "</td>")
                     ' A DateLastUpdate equal to the OLE Automation zero date is treated as unset
                     ' and written as an empty cell. Other dates use the current culture's General
                     ' Date format.

@@ -255,8 +255,8 @@ Partial Public Class CAMFIO
                 swWriter.WriteLine("<tr>")
                 'write a row
                 With oAlarm
-                    swWriter.Write("<td>" & GetCategoryNameByID(.CategoryID) & "</td>")
-                    swWriter.Write("<td>" & .Text & "</td>")
+                    swWriter.Write("<td>" & Net.WebUtility.HtmlEncode(GetCategoryNameByID(.CategoryID)) & "</td>")
+                    swWriter.Write("<td>" & Net.WebUtility.HtmlEncode(.Text) & "</td>")
                     ' IIf evaluates both branches, so Format runs even for the zero date. The
                     ' zero date then shows as an empty cell. "General Date" follows the
                     ' current culture's date and time format.

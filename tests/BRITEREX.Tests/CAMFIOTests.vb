@@ -143,9 +143,13 @@ Public Class CAMFIOTests
         Else
             Assert.Equal(3, Split(text, "<tr>").Length - 1)
         End If
-        ' Each item's second carried property (last name, location, name, title or text) is there.
+        ' Each item's texts are there, encoded: every carried one in the HTML page, the second one
+        ' (last name, location, name, title or text) in the XML file.
         For Each item In samples
-            Assert.Contains(CStr(CallByName(item, Carried(kind)(1), CallType.Get)), text)
+            For Each name In If(format = EXPORT_FILE_FORMAT.EXP_FORMAT_XML, {Carried(kind)(1)}, Carried(kind))
+                Dim value = CallByName(item, name, CallType.Get)
+                If TypeOf value Is String Then Assert.Contains(Net.WebUtility.HtmlEncode(value), text)
+            Next
         Next
     End Sub
 
@@ -283,6 +287,7 @@ Public Class CAMFIOTests
                         CallByName(contact, name, CallType.Let, name & " " & i)
                     Next
                     contact.Company = "Smith, Jones & Co " & i
+                    contact.Address = "Flat #" & i & ", Elm St"
                     Dim contacts As New CContacts(m_Session)
                     contacts.Add(contact)
                     added.Add(contact)
@@ -290,22 +295,22 @@ Public Class CAMFIOTests
                     Dim contact As New CContact With {.FolderID = folderID, .LastName = "Smith" & i, .FirstName = "John", .MI = If(i = 1, "Q", "")}
                     Dim contacts As New CContacts(m_Session)
                     contacts.Add(contact)
-                    Dim [event] As New CEvent With {.FolderID = folderID, .EventText = "Meeting " & i, .Location = "Room, " & i, .ContactID = contact.ID, .StartDate = day, .EndDate = day.AddDays(1), .Reminder = 15, .EType = "E"}
+                    Dim [event] As New CEvent With {.FolderID = folderID, .EventText = "Meeting <b>" & i & "</b>", .Location = "Room, " & i, .ContactID = contact.ID, .StartDate = day, .EndDate = day.AddDays(1), .Reminder = 15, .EType = "E"}
                     Dim events As New CEvents(m_Session)
                     events.Add([event])
                     added.Add([event])
                 Case CFolder.FolderType.FT_TASKS
-                    Dim task As New CTask With {.FolderID = folderID, .CategoryID = category, .Name = "Task " & i, .Description = "Call the bank, then " & i, .AssignedTo = "Anna " & i, .StartDate = day, .DueDate = day.AddDays(2), .Priority = "High", .StatusID = i, .Completed = 40 + i, .DateCompleted = day.AddDays(1)}
+                    Dim task As New CTask With {.FolderID = folderID, .CategoryID = category, .Name = "Task " & i, .Description = "Call the bank, then " & i, .AssignedTo = "Anna & Bob " & i, .StartDate = day, .DueDate = day.AddDays(2), .Priority = "High", .StatusID = i, .Completed = 40 + i, .DateCompleted = day.AddDays(1)}
                     Dim tasks As New CTasks(m_Session)
                     tasks.Add(task)
                     added.Add(task)
                 Case CFolder.FolderType.FT_NOTES
-                    Dim note As New CNote With {.FolderID = folderID, .CategoryID = category, .Title = "Note " & i, .Text = "Buy milk, eggs " & i}
+                    Dim note As New CNote With {.FolderID = folderID, .CategoryID = category, .Title = "Note " & i, .Text = "Buy milk & eggs " & i}
                     Dim notes As New CNotes(m_Session)
                     notes.Add(note)
                     added.Add(note)
                 Case Else
-                    Dim alarm As New CAlarm With {.FolderID = folderID, .CategoryID = category, .Text = "Alarm " & i, .StartDate = day, .ReminderDate = day, .Reminder = 10 + i}
+                    Dim alarm As New CAlarm With {.FolderID = folderID, .CategoryID = category, .Text = "Alarm <" & i & ">", .StartDate = day, .ReminderDate = day, .Reminder = 10 + i}
                     Dim alarms As New CAlarms(m_Session)
                     alarms.Add(alarm)
                     added.Add(alarm)
