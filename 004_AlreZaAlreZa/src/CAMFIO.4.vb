@@ -107,7 +107,9 @@ Private Function ExportContacts2Outlook(ByRef oContacts As CContacts, ByVal Mode
 				' contacts.
 				For intFolder = 1 To oItems.Count
 
-					oOLContactItem = CType(oItems.Item(intFolder), Outlook.ContactItem)
+					' Items that are not ContactItem, such as distribution lists, are skipped.
+					oOLContactItem = TryCast(oItems.Item(intFolder), Outlook.ContactItem)
+					If oOLContactItem Is Nothing Then Continue For
 
 					' A match needs first, middle and last name and company all equal. Option
 					' Compare Text makes these comparisons case-insensitive, so "SMITH"
@@ -160,7 +162,9 @@ Private Function ExportContacts2Outlook(ByRef oContacts As CContacts, ByVal Mode
 
 				For intMsg = 1 To oItems.Count
 
-					oOLContactItem = CType(oItems.Item(intMsg), Outlook.ContactItem)
+					' Items that are not ContactItem, such as distribution lists, are skipped.
+					oOLContactItem = TryCast(oItems.Item(intMsg), Outlook.ContactItem)
+					If oOLContactItem Is Nothing Then Continue For
 					If oOLContactItem.FirstName = oContact.FirstName _
 							   And oOLContactItem.LastName = oContact.LastName _
 						   And oOLContactItem.MiddleName = oContact.MI _

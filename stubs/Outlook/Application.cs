@@ -8,7 +8,7 @@ using System.Runtime.InteropServices;
 namespace Outlook
 {
     public enum OlDefaultFolders { olFolderCalendar = 9, olFolderContacts = 10, olFolderNotes = 12, olFolderTasks = 13 }
-    public enum OlItemType { olAppointmentItem = 1, olContactItem = 2, olTaskItem = 3, olNoteItem = 5 }
+    public enum OlItemType { olAppointmentItem = 1, olContactItem = 2, olTaskItem = 3, olNoteItem = 5, olDistributionListItem = 7 }
     public enum OlImportance { olImportanceLow = 0, olImportanceNormal = 1, olImportanceHigh = 2 }
     public enum OlTaskStatus { olTaskNotStarted = 0, olTaskInProgress = 1, olTaskComplete = 2, olTaskWaiting = 3, olTaskDeferred = 4 }
 
@@ -29,6 +29,7 @@ namespace Outlook
                 case OlItemType.olContactItem: return new ContactItem();
                 case OlItemType.olTaskItem: return new TaskItem();
                 case OlItemType.olNoteItem: return new NoteItem();
+                case OlItemType.olDistributionListItem: return new DistListItem();
             }
             throw new ArgumentException("Unknown item type " + ItemType);
         }

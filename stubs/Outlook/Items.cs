@@ -1,4 +1,4 @@
-// Stands in for Microsoft Outlook's object model: the contact, appointment, task and note items,
+// Stands in for Microsoft Outlook's object model: the contact, distribution list, appointment, task and note items,
 // held in memory for one process. Save() stores a new item in its kind's default folder.
 using System;
 
@@ -26,6 +26,9 @@ namespace Outlook
             DestFldr.Items.List.Add(this);
             return this;
         }
+
+        // Deletes a saved item from its kind's default folder.
+        public void Delete() { NameSpace.Default(Folder).Items.List.Remove(this); }
     }
 
     public class ContactItem : OutlookItem
@@ -65,6 +68,13 @@ namespace Outlook
         public string Body { get; set; } = "";
         public DateTime Birthday { get; set; } = None;
         public DateTime Anniversary { get; set; } = None;
+    }
+
+    // A distribution list, kept in the contacts folder beside the contacts.
+    public class DistListItem : OutlookItem
+    {
+        internal override OlDefaultFolders Folder { get { return OlDefaultFolders.olFolderContacts; } }
+        public string DLName { get; set; } = "";
     }
 
     public class AppointmentItem : OutlookItem

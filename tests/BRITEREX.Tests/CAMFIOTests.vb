@@ -203,6 +203,29 @@ Public Class CAMFIOTests
         Assert.All(Describe(kind, samples, Split(kept)), Sub(sample) Assert.Contains(sample, imported))
     End Sub
 
+    ' The modes that look for a matching Outlook contact pass over a distribution list.
+    <Fact>
+    Public Sub ExportsContactsToOutlookBesideADistributionList()
+        Dim source = NewFolder(CFolder.FolderType.FT_CONTACTS)
+        Call New CContacts(m_Session).Add(New CContact With {.FolderID = source.ID, .LastName = source.Name})
+        Dim app As New Outlook.Application
+        Dim folder = app.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderContacts)
+        Dim list = app.CreateItem(Outlook.OlItemType.olDistributionListItem)
+        list.DLName = "Team"
+        list.Save()
+        Dim count = folder.Items.Count + 1
+        Try
+            Using boxes As New MessageBoxes()
+                Assert.True(m_IO.ExportFolder2File(source, "", EXPORT_FILE_FORMAT.EXP_FORMAT_OUTLOOK, IMPORTEXPORT_OUTLOOK_MODE.IEOM_AMFOVEROUTLOOK))
+                Assert.True(m_IO.ExportFolder2File(source, "", EXPORT_FILE_FORMAT.EXP_FORMAT_OUTLOOK, IMPORTEXPORT_OUTLOOK_MODE.IEOM_OUTLOOKOVERAMF))
+                Assert.Equal(Enumerable.Repeat("Successfully exported 1 items.", 2), boxes.Texts)
+            End Using
+            Assert.Equal(count, folder.Items.Count)
+        Finally
+            list.Delete()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub SavesViewedEventsAndAlarmsUnderTheNegatedHighestID()
         AddSamples(CFolder.FolderType.FT_EVENTS, NewFolder(CFolder.FolderType.FT_EVENTS).ID)
