@@ -79,8 +79,9 @@ Partial Public Class CAMFIO
             SQL.Connection = m_Session.Connect2Database
             SQL.CommandText = "SELECT MAX(EVE_ID) as MAXID FROM Events"
             RCDSet = SQL.ExecuteReader
-            ' If Read returns no row, the function returns 0, the default for Long.
-            If RCDSet.Read Then
+            ' If Read returns no row, or the null that MAX gives for an empty table, the function
+            ' returns 0, the default for Long.
+            If RCDSet.Read AndAlso Not IsDBNull(RCDSet("MAXID")) Then
                 GetMaxEventID = RCDSet("MAXID")
             End If
             RCDSet.Close()
@@ -111,8 +112,8 @@ Partial Public Class CAMFIO
             SQL.Connection = m_Session.Connect2Database
             SQL.CommandText = "SELECT MAX(ALA_ID) as MAXID FROM Alarms"
             RCDSet = SQL.ExecuteReader
-            ' As in GetMaxEventID, the result is 0 when no row is read.
-            If RCDSet.Read Then
+            ' As in GetMaxEventID, the result is 0 when no row or a null is read.
+            If RCDSet.Read AndAlso Not IsDBNull(RCDSet("MAXID")) Then
                 GetMaxAlarmID = RCDSet("MAXID")
             End If
             RCDSet.Close()

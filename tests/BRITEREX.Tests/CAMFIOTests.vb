@@ -228,6 +228,9 @@ Public Class CAMFIOTests
 
     <Fact>
     Public Sub SavesViewedEventsAndAlarmsUnderTheNegatedHighestID()
+        ' A new database has no events and no alarms.
+        Assert.Equal(0L, m_IO.GetMaxEventID())
+        Assert.Equal(0L, m_IO.GetMaxAlarmID())
         AddSamples(CFolder.FolderType.FT_EVENTS, NewFolder(CFolder.FolderType.FT_EVENTS).ID)
         AddSamples(CFolder.FolderType.FT_ALARMS, NewFolder(CFolder.FolderType.FT_ALARMS).ID)
         Dim maxEvent = Items(CFolder.FolderType.FT_EVENTS).Max(Function(item) item.ID)
