@@ -91,9 +91,11 @@ Partial Public Class CAMFIO
 					oContact.CustomField2 = rs("CNT_CustomField2")
 					oContact.DateLastUpdate = rs("CNT_DateLastUpdate")
 					oContact.DefaultPhoneNo = rs("CNT_DefaultPhone")
-					oContact.Photo1 = rs("CNT_Image1")
-					oContact.Photo2 = rs("CNT_Image2")
-					oContact.ContactListID = rs("CNT_ContactListID")
+					' A BRITEREX database leaves these null: a photo removed by an update, and the
+					' contact list, which adding a contact does not write.
+					oContact.Photo1 = IIf(IsDBNull(rs("CNT_Image1")), Nothing, rs("CNT_Image1"))
+					oContact.Photo2 = IIf(IsDBNull(rs("CNT_Image2")), Nothing, rs("CNT_Image2"))
+					oContact.ContactListID = IIf(IsDBNull(rs("CNT_ContactListID")), 0, rs("CNT_ContactListID"))
 					oContact.ColorCodingID = rs("CNT_ColorCodingID")
 
 					Dim contacts As CContacts

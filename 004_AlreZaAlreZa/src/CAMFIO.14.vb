@@ -170,8 +170,9 @@ Partial Public Class CAMFIO
 
                 evebase.LinkID = rs("EVE_LinkID")
                 evebase.ColorCodingID = rs("EVE_ColorCodingID")
-                evebase.ScheduleSendingDate = rs("EVE_ScheduleSendingDate")
-                evebase.ScheduleStatus = rs("EVE_ScheduleStatus")
+                ' A BRITEREX database leaves these null for an event that is not scheduled.
+                evebase.ScheduleSendingDate = IIf(IsDBNull(rs("EVE_ScheduleSendingDate")), "", rs("EVE_ScheduleSendingDate"))
+                evebase.ScheduleStatus = IIf(IsDBNull(rs("EVE_ScheduleStatus")), 0, rs("EVE_ScheduleStatus"))
                 evebases = New CEvents(m_Session)
                 ' Add returning 0 is treated as a failed insert.
                 If evebases.Add(evebase) = 0 Then

@@ -68,6 +68,21 @@ Public Class CAMFIOTests
         Assert.Equal(Describe(kind, added), Describe(kind, Items(kind).Where(Function(item) Not before.Contains(item.ID))))
     End Sub
 
+    ' A copy of a BRITEREX database, whose contacts and events keep some fields null, imports.
+    <Theory>
+    <InlineData(CFolder.FolderType.FT_CONTACTS)>
+    <InlineData(CFolder.FolderType.FT_EVENTS)>
+    Public Sub ImportsFromACopyOfABriterexDatabase(ByVal kind As CFolder.FolderType)
+        Dim samples = AddSamples(kind, NewFolder(kind).ID)
+        Dim file = Path.Combine(m_Dir, "copy.mdb")
+        IO.File.Copy(m_Session.DatabasePath, file)
+        Dim before = Items(kind).Select(Function(item) item.ID).ToList()
+        Using boxes As New MessageBoxes()
+            Assert.True(m_IO.ImportFile2Folder(NewFolder(kind), file, IMPORT_FILE_FORMAT.IMP_MDB))
+        End Using
+        Assert.Equal(Describe(kind, samples), Describe(kind, Items(kind).Where(Function(item) Not before.Contains(item.ID))))
+    End Sub
+
     ' A CSV file's dates left empty, or written all-zero as the text export writes an unset one,
     ' are read as no date.
     <Theory>
