@@ -27,13 +27,12 @@ Module basUtils
             ' starts at 1 because Mid is 1-based.
             For LoopCnt = 1 To Len(s)
                 [Char] = Mid(s, LoopCnt, 1)
-                ' Only these sixteen characters are escaped; all others, including spaces and
-                ' slashes, pass through unchanged.
-                t = InStr("!@#$%^&*()+<>?'=", [Char])
-                If (t > 0) Then
-                    ' Every listed character has a code from 33 to 94, so Hex always gives two
-                    ' digits: '?' (63) becomes %3F.
-                    [Char] = "%" & CStr(Hex(Asc([Char])))
+                ' Only letters, digits and "-_." pass through; every other character, spaces and
+                ' slashes included, is escaped as the bytes of its UTF-8 form: '?' becomes %3F
+                ' and 'é' %C3%A9.
+                t = InStr(1, "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz0123456789-_.", [Char], CompareMethod.Binary)
+                If (t = 0) Then
+                    [Char] = String.Concat(System.Text.Encoding.UTF8.GetBytes([Char]).Select(Function(b) "%" & b.ToString("X2")))
                 End If
                 u = u + [Char]
             Next
