@@ -10,13 +10,13 @@ Partial Public Class CContacts
     Inherits CAMFCollection
 
     ''' <summary>
-    ''' Inserts one EventDates row in its own transaction; any exception is swallowed, so nothing is
-    ''' saved and the caller is not told.
+    ''' Inserts one EventDates row in its own transaction; a failure rolls it back and is rethrown
+    ''' with a "CContacts saveEventDate: " prefix.
     ''' </summary>
     Private Sub saveEventDate(ByVal EventId As Integer, ByVal dat As Date)
+        ' Connection and transaction variables
+        Dim m_Connection, m_Transaction As Object
         Try
-            ' Connection and transaction variables
-            Dim m_Connection, m_Transaction As Object
             ' command objects for updates and inserts
             Dim m_Command As New CAMFADO.Command(Me.m_Session.AdoMode)
 
@@ -35,7 +35,8 @@ Partial Public Class CContacts
             m_Command.ExecuteNonQuery()
             m_Transaction.Commit()
         Catch ex As Exception
-
+            If Not m_Transaction Is Nothing Then m_Transaction.Rollback()
+            Throw New Exception("CContacts saveEventDate: " & ex.Message)
         End Try
         System.GC.WaitForPendingFinalizers()
         System.GC.Collect()

@@ -36,6 +36,8 @@ Public Class ContactsTests
         Assert.Equal(contacts.Add(c), c.ID)
         Assert.Equal({"A 10 Ann B Lee's Anniversary 2010-06-15 50 2059-06-15", "B 9 Ann B Lee's Birthday 1990-03-03 50 2039-03-03"}, Events(c))
         Assert.Equal("Lee", contacts.Load(c.ID).LastName)
+        Items.Scalar(s, "DROP TABLE EventDates")
+        Assert.ThrowsAny(Of Exception)(Function() contacts.Add(New CContact With {.FolderID = 1, .LastName = "Kim", .BirthDate = #3/3/1990#}))
     End Sub
 
     <Fact>
