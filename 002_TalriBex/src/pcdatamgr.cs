@@ -20,7 +20,7 @@ namespace TalriBex
 				if((string)(regKey.GetValue("SqlServer", "")) != "")
 					strConnection = "Provider=sqloledb;Data Source=" + regKey.GetValue("SqlServer") + ";Initial Catalog=BRITEREX;User Id=" + regKey.GetValue("SqlUserName") + ";Password=" + regKey.GetValue("SqlPassword");
 				if((string)(regKey.GetValue("LastDatabase", "")) != "")
-					strConnection = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + (string)(regKey.GetValue("LastDatabase")) + ";User ID=Admin;Jet OLEDB:Database Password=<DB_PASSWORD>";
+					strConnection = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + regKey.GetValue("LastDatabase") + ";User ID=Admin;Jet OLEDB:Database Password=<DB_PASSWORD>";
 
 				conn = new OleDbConnection(strConnection);
 			}
@@ -342,7 +342,7 @@ namespace TalriBex
 			row["EVE_StartDate"] = getNotNullValue(hhDateBookRec.StartTime, typeof(DateTime));
 			row["EVE_EndDate"] = getNotNullValue(hhDateBookRec.EndTime, typeof(DateTime));
 			row["EVE_Reminder"] = 0;
-			row["EVE_DateLastUpdate"] = getNotNullValue(fakeMinDate, typeof(DateTime));
+			row["EVE_DateLastUpdate"] = fakeMinDate;
 			row["EVE_Type"] = "";
 			row["EVE_LinkID"] = -1;
 			row["EVE_ColorCodingID"] = 0;
