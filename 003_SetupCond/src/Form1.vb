@@ -38,12 +38,12 @@ Public Class Form1
         Dim lngCondID As Long
         Dim blnDeleteExist As Boolean
         Dim oExistConduitInfo As PDConduitInfo
-        Dim m_PdHotSyncUtility As PDHotSyncUtility
+        Dim oHotSyncUtility As PDHotSyncUtility
 
         oCondMgr = New PDCondMgr
         oPDCondInfo = New PDConduitInfo
         oExistConduitInfo = New PDConduitInfo
-        m_PdHotSyncUtility = New PDHotSyncUtility
+        oHotSyncUtility = New PDHotSyncUtility
 
         On Error GoTo MyError
 
@@ -82,7 +82,7 @@ Public Class Form1
         ' Set before the restart, so a restart failure still returns True after its message box.
         RegisterConduit = True
 
-        Call m_PdHotSyncUtility.RestartHotSyncMgr(0)
+        Call oHotSyncUtility.RestartHotSyncMgr(0)
 
         Exit Function
 
