@@ -1,103 +1,311 @@
 Option Strict Off
 Option Explicit On
 
-Partial Public Class CColorCoding
-    Inherits CAMFItem
+Partial Public Class CColorCodings
+    Inherits CAMFCollection
 
-    Private m_Modified As Boolean
-    Private m_Color As Long
-    Private m_Name As String
-    Private m_DateLastUpdate As Date
+    Dim m_Session As CSession
 
     Public Sub New()
-        m_Modified = False
-        ' Initialise properties
-        m_Color = 0
-        m_Name = ""
-        m_DateLastUpdate = Now()
-
-    End Sub
-    ' this property is read/write
-    Public Property Color() As Integer
-        Get
-            Color = m_Color
-        End Get
-        Set(ByVal Value As Integer)
-            If Value <> m_Color Then
-                m_Color = Value
-                m_Modified = True
-            End If
-        End Set
-    End Property
-
-    ' this property is read/write
-    Public Property Name() As String
-        Get
-            Name = m_Name
-        End Get
-        Set(ByVal Value As String)
-            If Value <> m_Name Then
-                m_Name = Value
-                m_Modified = True
-            End If
-        End Set
-    End Property
-
-    ' this property is read/write
-    Public Property DateLastUpdate() As Date
-        Get
-            DateLastUpdate = m_DateLastUpdate
-        End Get
-        Set(ByVal Value As Date)
-            If Value <> m_DateLastUpdate Then
-                '   for default value save the date only
-                If Not (Value.ToShortDateString() = Now().ToShortDateString() And ID = 0) Then
-                    m_Modified = True
-                End If
-            End If
-            m_DateLastUpdate = Value
-        End Set
-    End Property
-
-    ' This property is read-only
-    Public ReadOnly Property IsNew() As Boolean
-        Get
-            If ID = 0 Then
-                IsNew = True
-            Else
-                IsNew = False
-            End If
-        End Get
-    End Property
-
-    ' this property is read/write
-    Public Property IsModified() As Boolean
-        Get
-            IsModified = m_Modified
-        End Get
-        Set(ByVal Value As Boolean)
-            m_Modified = Value
-        End Set
-    End Property
-
-    Public Sub ResetFlags()
-        m_Modified = False
+        Throw New Exception("CColorCodings New: Invalid constructor call - use Session object ")
     End Sub
 
-    Public Sub GetValuesFromRS(ByRef oReader As Object)
+    Public Sub New(ByRef oSession As CSession)
         Dim ex As Exception
 
         Try
-            With oReader
-                ID = .Item("COL_ID")
-                m_Name = NVL(.Item("COL_Name"), "")
-                m_Color = NVL(.Item("COL_Color"), 0)
-                m_DateLastUpdate = NVL(.Item("COL_DateLastUpdate"), Now())
-            End With
+            m_Session = oSession
+            ' Check user is already connected
+            If Not m_Session.IsUserConnected Then
+                Throw New Exception("CColorCodings New: User is not connected")
+            End If
         Catch ex
-            Throw New Exception("CColorCoding GetValuesFromRS: " & ex.Message)
+            Throw New Exception("CColorCodings New: " & ex.Message)
         End Try
 
     End Sub
+
+    Public Function Load(ByVal ColorCodingID As Long) As CColorCoding
+        Dim oCommand As CAMFADO.Command
+
+        Dim oReader As Object
+        Dim ex As Exception
+
+        oCommand = New CAMFADO.Command(m_Session.AdoMode)
+        Try
+            oCommand.Connection = m_Session.Connect2Database()
+
+            Load = Nothing
+
+            'Build SQL statement
+            oCommand.CommandText = "SELECT * FROM ColorCodings WHERE COL_ID=?"
+            'Build parameter list
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = ColorCodingID
+
+            oReader = oCommand.ExecuteReader()
+
+            If oReader.Read Then
+                Load = New CColorCoding
+                Load.GetValuesFromRS(oReader)
+            End If
+
+            oReader.Close()
+        Catch ex
+            Load = Nothing
+            Throw New Exception("CColorCodings Load: " & ex.Message)
+        Finally
+            oCommand = Nothing
+            oReader = Nothing
+        End Try
+    End Function
+
+    Public Function Add(ByRef oColorCoding As CColorCoding) As Long
+        Dim oCommand As CAMFADO.Command
+        Dim ex As Exception
+
+        oCommand = New CAMFADO.Command(m_Session.AdoMode)
+        Try
+            'CHECK DATAVIEWER
+            If m_Session.IsDataViewer Then
+                MsgBox("You don't have rights to insert/edit data", MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
+                Exit Function
+            End If
+
+            oCommand.Connection = m_Session.Connect2Database()
+            'Build SQL statement
+            oCommand.CommandText = "INSERT INTO ColorCodings (COL_Name,COL_Color) VALUES (?,?)"
+            'Build parameter list
+            oCommand.Parameters.Add("Name", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oColorCoding.Name
+            oCommand.Parameters.Add("Color", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oColorCoding.Color
+
+            oCommand.ExecuteNonQuery()
+            oCommand.Parameters.Clear()
+
+            ' Get the new ID
+            oCommand.CommandText = "SELECT @@IDENTITY"
+            Add = oCommand.ExecuteScalar
+            oColorCoding.ID = Add
+            oColorCoding.ResetFlags()
+        Catch ex
+            Add = 0
+            Throw New Exception("CColorCodings Add: " & ex.Message)
+        Finally
+            oCommand = Nothing
+        End Try
+    End Function
+
+    Public Function Update(ByRef oColorCoding As CColorCoding) As Long
+        Dim oCommand As CAMFADO.Command
+        Dim ex As Exception
+
+        oCommand = New CAMFADO.Command(m_Session.AdoMode)
+        Try
+            'CHECK DATAVIEWER
+            If m_Session.IsDataViewer Then
+                MsgBox("You don't have rights to insert/edit data", MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
+                Exit Function
+            End If
+
+            oCommand.Connection = m_Session.Connect2Database()
+            'Build SQL statement
+            oCommand.CommandText = "UPDATE ColorCodings SET COL_Name=?,COL_Color=?,COL_DateLastUpdate=? WHERE COL_ID=?"
+            ' Build parameter list
+            oCommand.Parameters.Add("Name", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oColorCoding.Name
+            oCommand.Parameters.Add("Color", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oColorCoding.Color
+            oCommand.Parameters.Add("DateLastUpdate", oCommand.GetAdoType(AMFADOType.briterexDate)).Value = CDate(Now)
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oColorCoding.ID
+
+            oCommand.ExecuteNonQuery()
+
+            oColorCoding.ResetFlags()
+        Catch ex
+            Throw New Exception("CColorCodings Update: " & ex.Message)
+        End Try
+
+    End Function
+
+    Public Function Delete(ByVal lngColorCodingID As Long) As Boolean
+        Dim oCommand As CAMFADO.Command
+        Dim oConn As Object
+        Dim oTrans As Object
+        Dim ex As Exception
+
+        oCommand = New CAMFADO.Command(m_Session.AdoMode)
+        Try
+            'CHECK DATAVIEWER
+            If m_Session.IsDataViewer Then
+                MsgBox("You don't have rights to insert/edit data", MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
+                Exit Function
+            End If
+
+            ' Use a database connection so we can use a transaction
+            oConn = m_Session.Connect2Database()
+            oTrans = oConn.BeginTransaction
+            oCommand.InnerCommand = oConn.CreateCommand()
+
+            ' Assign transaction object for a pending local transaction
+            oCommand.Connection = oConn
+            oCommand.Transaction = oTrans
+
+            ' DELETE COLOR CODING
+            oCommand.CommandText = "DELETE FROM ColorCodings WHERE COL_ID=?"
+            ' Build parameter list
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = lngColorCodingID
+            oCommand.ExecuteNonQuery()
+
+            ' UPDATE ALARMS WITH THE DELETED COLORCODING
+            oCommand.CommandText = "UPDATE Alarms SET ALA_ColorCodingID = -1 WHERE ALA_ColorCodingID=?"
+            '   build parameter list
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = lngColorCodingID
+            oCommand.ExecuteNonQuery()
+
+            ' UPDATE EVENTS WITH THE DELETED COLORCODING
+            oCommand.CommandText = "UPDATE Events SET EVE_ColorCodingID = -1 WHERE EVE_ColorCodingID=?"
+            '   build parameter list
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = lngColorCodingID
+            oCommand.ExecuteNonQuery()
+
+            ' UPDATE NOTES WITH THE DELETED COLORCODING
+            oCommand.CommandText = "UPDATE Notes SET NOT_ColorCodingID = -1 WHERE NOT_ColorCodingID=?"
+            '   build parameter list
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = lngColorCodingID
+            oCommand.ExecuteNonQuery()
+
+            ' UPDATE TASKS WITH THE DELETED COLORCODING
+            oCommand.CommandText = "UPDATE Tasks SET TSK_ColorCodingID = -1 WHERE TSK_ColorCodingID=?"
+            '   build parameter list
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = lngColorCodingID
+            oCommand.ExecuteNonQuery()
+
+            ' UPDATE CONTACTS WITH THE DELETED COLORCODING
+            oCommand.CommandText = "UPDATE Contacts SET CNT_ColorCodingID = -1 WHERE CNT_ColorCodingID=?"
+            '   build parameter list
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = lngColorCodingID
+            oCommand.ExecuteNonQuery()
+
+            ' Note that in this example, committing or rolling back the
+            ' transaction is not equivalent to closing the connection
+            oTrans.Commit()
+
+            Delete = True
+        Catch ex
+            Try
+                oTrans.Rollback()
+            Finally
+                Delete = False
+                Throw New Exception("CColorCodings Delete: " & ex.Message)
+            End Try
+        Finally
+            oCommand = Nothing
+        End Try
+    End Function
+
+    Public Function GetColorCodingID4Name(ByRef strColorCodingName As String) As Integer
+        'Returns a colorcoding id for a given colorcoding name
+        Dim oCommand As CAMFADO.Command
+
+        Dim oReader As Object
+        Dim strSQL As String
+        Dim ex As Exception
+
+        oCommand = New CAMFADO.Command(m_Session.AdoMode)
+        Try
+            oCommand.Connection = m_Session.Connect2Database()
+
+            GetColorCodingID4Name = -1
+
+            ' SQL statement
+            strSQL = "SELECT * FROM ColorCodings WHERE COL_Name=?"
+            oCommand.CommandText = strSQL
+            ' Build parameter list
+            oCommand.Parameters.Add("Name", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = strColorCodingName
+
+            oReader = oCommand.ExecuteReader()
+
+            If oReader.Read Then
+                GetColorCodingID4Name = oReader.Item("COL_ID")
+            End If
+
+            oReader.Close()
+        Catch ex
+            GetColorCodingID4Name = -1
+            Throw New Exception("CColorCodings GetColorCodingID4Name: " & ex.Message)
+        Finally
+            oCommand = Nothing
+        End Try
+    End Function
+
+    Public Function GetColorCodingName(ByVal ColorCodingID) As String
+        Dim oCommand As CAMFADO.Command
+        Dim oReader As Object
+        Dim strSQL As String
+        Dim ex As Exception
+
+        GetColorCodingName = ""
+        oCommand = New CAMFADO.Command(m_Session.AdoMode)
+        Try
+            oCommand.Connection = m_Session.Connect2Database()
+
+            'SQL statement
+            strSQL = "SELECT COL_Name FROM ColorCodings WHERE COL_ID=?"
+            oCommand.CommandText = strSQL
+            'Build parameter list
+            oCommand.Parameters.Add("ColorCodingID", oCommand.GetAdoType(AMFADOType.briterexInteger)).Value = ColorCodingID
+
+            oReader = oCommand.ExecuteReader()
+
+            If oReader.Read Then
+                GetColorCodingName = oReader("COL_Name")
+            End If
+
+            oReader.Close()
+        Catch ex
+            Throw New Exception("CNotes GetColorCodingName: " & ex.Message)
+        Finally
+            oCommand = Nothing
+        End Try
+    End Function
+
+    Public Function LoadColorCodingsWithCriteria(ByRef strCriteria As String) As Boolean
+        Dim oCommand As CAMFADO.Command
+
+        Dim oReader As Object
+        Dim strSQL As String
+        Dim oColorCoding As CColorCoding
+        Dim ex As Exception
+
+        oCommand = New CAMFADO.Command(m_Session.AdoMode)
+        Try
+            oCommand.Connection = m_Session.Connect2Database()
+
+            'SQL statement
+            strSQL = "SELECT * FROM ColorCodings"
+
+            If strCriteria <> "" Then
+                strSQL = strSQL & " WHERE " & strCriteria
+            End If
+
+            oCommand.CommandText = strSQL
+
+            oReader = oCommand.ExecuteReader
+
+            Clear()
+            Do While oReader.Read
+                oColorCoding = New CColorCoding
+                oColorCoding.GetValuesFromRS(oReader)
+
+                AddToCollection(oColorCoding)
+            Loop
+
+            oReader.Close()
+
+            LoadColorCodingsWithCriteria = True
+        Catch ex
+            LoadColorCodingsWithCriteria = False
+            Throw New Exception("CColorCodings LoadColorCodingsWithCriteria: " & ex.Message)
+        Finally
+            oCommand = Nothing
+        End Try
+    End Function
 
 End Class
