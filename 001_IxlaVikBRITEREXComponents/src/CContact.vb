@@ -1045,12 +1045,12 @@ End Sub
 	''' <summary>
 	''' Returns Object. An enum value not covered by the cases returns Nothing.
 	''' </summary>
-	Private Function DefaultPhoneName(ByVal strValue As DEFAULTPHONE)
+	Private Function DefaultPhoneName(ByVal phoneType As DEFAULTPHONE)
 		Dim s
 
 		' The cases do not follow the enum's order, so adding a member means adding a case
 		' here.
-		Select Case strValue
+		Select Case phoneType
 			Case DEFAULTPHONE.DP_HOME
 				s = "Home"
 			Case DEFAULTPHONE.DP_MOBILE

@@ -20,7 +20,7 @@ Partial Public Class CContacts
         'Output:    Result string.
         'Created:   20051215
         '*****************************************************
-        Dim oCategories As CNotes = New CNotes(m_Session)
+        Dim oNotes As CNotes = New CNotes(m_Session)
         Try
             ResultString += "First name:   " + oContact.FirstName + vbCrLf
             ResultString += "Last name:   " + oContact.LastName + vbCrLf
@@ -59,8 +59,8 @@ Partial Public Class CContacts
             ResultString += "Notes:   " + oContact.Notes + vbCrLf
             ResultString += "Custom field 1:   " + oContact.CustomField1 + vbCrLf
             ResultString += "Custom field 2:   " + oContact.CustomField2 + vbCrLf
-            ResultString += "Folder:   " + oCategories.GetFolderName(oContact.FolderID) + vbCrLf
-            ResultString += "Category:   " + oCategories.GetCategoryName(oContact.CategoryID) + vbCrLf
+            ResultString += "Folder:   " + oNotes.GetFolderName(oContact.FolderID) + vbCrLf
+            ResultString += "Category:   " + oNotes.GetCategoryName(oContact.CategoryID) + vbCrLf
             ' An OLE Automation date of zero marks an unset date and is printed as "empty".
             If (oContact.LastmeetingDate <> System.DateTime.FromOADate(0)) Then
                 ResultString += "Last meeting date:   " + oContact.LastmeetingDate.ToShortDateString() + vbCrLf
@@ -102,7 +102,7 @@ Partial Public Class CContacts
         'Output:    Result string.
         'Created:   20051215
         '*****************************************************
-        Dim oCategories As CNotes = New CNotes(m_Session)
+        Dim oNotes As CNotes = New CNotes(m_Session)
         Try
             ResultString += "First name:   " + System.Net.WebUtility.HtmlEncode(oContact.FirstName) + "<br>"
             ResultString += "Last name:   " + System.Net.WebUtility.HtmlEncode(oContact.LastName) + "<br>"
@@ -141,8 +141,8 @@ Partial Public Class CContacts
             ResultString += "Notes:   " + System.Net.WebUtility.HtmlEncode(oContact.Notes) + "<br>"
             ResultString += "Custom field 1:   " + System.Net.WebUtility.HtmlEncode(oContact.CustomField1) + "<br>"
             ResultString += "Custom field 2:   " + System.Net.WebUtility.HtmlEncode(oContact.CustomField2) + "<br>"
-            ResultString += "Folder:   " + System.Net.WebUtility.HtmlEncode(oCategories.GetFolderName(oContact.FolderID)) + "<br>"
-            ResultString += "Category:   " + System.Net.WebUtility.HtmlEncode(oCategories.GetCategoryName(oContact.CategoryID)) + "<br>"
+            ResultString += "Folder:   " + System.Net.WebUtility.HtmlEncode(oNotes.GetFolderName(oContact.FolderID)) + "<br>"
+            ResultString += "Category:   " + System.Net.WebUtility.HtmlEncode(oNotes.GetCategoryName(oContact.CategoryID)) + "<br>"
             If (oContact.LastmeetingDate <> System.DateTime.FromOADate(0)) Then
                 ResultString += "Last meeting date:   " + oContact.LastmeetingDate.ToShortDateString() + "<br>"
             Else

@@ -33,7 +33,7 @@ Partial Public Class CContacts
     Public Sub Delete(ByVal ContactID As Long)
         ' purpose: delete a contact from the contacts list
         'for this, i will use database transactions incase a section fails.
-        Dim oRS As Object
+        Dim oConnection As Object
         Dim oTrans As Object
 
         Dim cmddelete As New CAMFADO.Command(m_Session.AdoMode)
@@ -44,10 +44,10 @@ Partial Public Class CContacts
 
         Const CommandTitle As String = "CContacts Delete"
         Try
-            oRS = m_Session.Connect2Database
-            oTrans = oRS.BeginTransaction
-            cmddelete.InnerCommand = oRS.CreateCommand
-            cmddelete.Connection = oRS
+            oConnection = m_Session.Connect2Database
+            oTrans = oConnection.BeginTransaction
+            cmddelete.InnerCommand = oConnection.CreateCommand
+            cmddelete.Connection = oConnection
             cmddelete.Transaction = oTrans
             ' A data viewer leaves here before anything is deleted. The transaction is never
             ' committed, and Finally still closes the connection.
@@ -96,7 +96,7 @@ Partial Public Class CContacts
             oTrans.Rollback()
             Throw New Exception(CommandTitle & ": " & ex.Message)
         Finally
-            oRS.Close()
+            oConnection.Close()
         End Try
 
     End Sub
@@ -421,7 +421,7 @@ Partial Public Class CContacts
 		Dim udtReturnContact As CContact
 		
 		Dim strSQL As String
-		Dim bIssOrderBy As Boolean
+		Dim bCurrentFound As Boolean
 		
 		'Navigating to next record can be tricky when order by is used
 		'ex. order by category1
@@ -460,13 +460,13 @@ Partial Public Class CContacts
                 .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = udtContact.FolderID
                 oRS = .ExecuteReader
             End With
-            bIssOrderBy = False
+            bCurrentFound = False
             With oRS
                 ' Every row of the folder is read in the same order until the current contact's ID
                 ' is found, and the row after it is returned. If the current contact is last or is
                 ' no longer in the folder, the function returns Nothing.
                 Do While .Read
-                    If bIssOrderBy = True Then
+                    If bCurrentFound = True Then
                         udtReturnContact = New CContact
                         udtReturnContact.GetValuesFromRS(oRS)
                         GotoNext = udtReturnContact
@@ -475,7 +475,7 @@ Partial Public Class CContacts
                     ElseIf .Item("CNT_ID") = udtContact.ID Then
                         'we are already at the record id now we care only for one more iteration
                         'to set the retun contact to this value
-                        bIssOrderBy = True 'there is an order by in progress or not
+                        bCurrentFound = True 'the current contact has been reached
                     End If
                 Loop
 
@@ -506,7 +506,7 @@ Partial Public Class CContacts
 		Dim oRS As Object
 		Dim udtReturnContact As CContact
 		
-		Dim bIssOrderBy As Boolean
+		Dim bCurrentFound As Boolean
 
         Const CommandTitle As String = "CContacts GotoPrevious"
 
@@ -532,13 +532,13 @@ Partial Public Class CContacts
                 oRS = .ExecuteReader
             End With
 
-            bIssOrderBy = False
+            bCurrentFound = False
             With oRS
                 ' The list is read in descending order, so the row after the current contact is
                 ' the previous one in the ascending order used by GotoNext. If the current contact
                 ' is the first record, the function returns Nothing.
                 Do While .Read
-                    If bIssOrderBy = True Then
+                    If bCurrentFound = True Then
                         udtReturnContact = New CContact
                         udtReturnContact.GetValuesFromRS(oRS)
                         GotoPrevious = udtReturnContact
@@ -547,7 +547,7 @@ Partial Public Class CContacts
                     ElseIf .Item("CNT_ID") = udtContact.ID Then
                         'we are already at the record id now we care only for one more iteration
                         'to set the retun contact to this value
-                        bIssOrderBy = True 'there is an order by in progress or not
+                        bCurrentFound = True 'the current contact has been reached
                     End If
                 Loop
 
