@@ -39,7 +39,7 @@ Public Class CContactLinks
             ' Links can be stored under id 0 before the contact has an id, and this assigns them
             ' all at once.
             Sql = "update ContactItemMap set CNT_ID=? where CNT_ID=0"
-            oCommand.Parameters.Add("ID", oCommand.GetAdoType(20)).Value = cntId
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = cntId
 
             oCommand.CommandText = Sql
 
@@ -95,10 +95,10 @@ Public Class CContactLinks
             & " and ItemType=? and ItemId= ? and filename=?"
             ' The placeholders are positional, so parameters must be added in the same order as
             ' the question marks.
-            oCommand.Parameters.Add("ID", oCommand.GetAdoType(20)).Value = ContactId
-            oCommand.Parameters.Add("ItemType", oCommand.GetAdoType(20)).Value = itemType
-            oCommand.Parameters.Add("ItemId", oCommand.GetAdoType(20)).Value = ItemId
-            oCommand.Parameters.Add("filename", oCommand.GetAdoType(200)).Value = filename
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = ContactId
+            oCommand.Parameters.Add("ItemType", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = itemType
+            oCommand.Parameters.Add("ItemId", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = ItemId
+            oCommand.Parameters.Add("filename", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = filename
             oCommand.CommandText = Sql
             oCommand.ExecuteNonQuery()
 
@@ -139,11 +139,11 @@ Public Class CContactLinks
             If itemType = -1 Then
                 Sql = Sql & " and filename= ?"
             End If
-            oCommand.Parameters.Add("ID", oCommand.GetAdoType(20)).Value = ContactId
-            oCommand.Parameters.Add("ItemType", oCommand.GetAdoType(20)).Value = itemType
-            oCommand.Parameters.Add("ItemId", oCommand.GetAdoType(20)).Value = ItemId
+            oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = ContactId
+            oCommand.Parameters.Add("ItemType", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = itemType
+            oCommand.Parameters.Add("ItemId", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = ItemId
             If itemType = -1 Then
-                oCommand.Parameters.Add("filename", oCommand.GetAdoType(200)).Value = filename
+                oCommand.Parameters.Add("filename", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = filename
             End If
             oCommand.CommandText = Sql
             oCommand.ExecuteNonQuery()
@@ -172,8 +172,8 @@ Public Class CContactLinks
             ' load the contact list
 
             Dim Sql As String = "SELECT CNT_ID from ContactItemMap where ItemType=? and ItemId=?"
-            oCommand.Parameters.Add("ItemType", oCommand.GetAdoType(20)).Value = itemType
-            oCommand.Parameters.Add("ItemId", oCommand.GetAdoType(20)).Value = ItemId
+            oCommand.Parameters.Add("ItemType", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = itemType
+            oCommand.Parameters.Add("ItemId", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = ItemId
             oCommand.CommandText = Sql
 
 

@@ -16,15 +16,15 @@ Partial Public Class CContacts
     Public Function Add(ByVal oContact As CContact) As Long
         ' Returns the new contact's ID, or 0 when the user only has viewer rights or the protected
         ' event folder that a date needs is missing, and nothing is inserted.
-        Dim rst As CAMFADO.Command
+        Dim oCommand As CAMFADO.Command
         Dim str As String
         Dim ID As Long
         Dim Con As Object
         Dim Trans As Object
         Dim arrPhoto As Byte()
-        Dim strPhoto As System.IO.MemoryStream
+        Dim oPhotoStream As System.IO.MemoryStream
         Dim arrPhoto2 As Byte()
-        Dim strPhoto2 As System.IO.MemoryStream
+        Dim oPhotoStream2 As System.IO.MemoryStream
         Dim EventDate As Date
         Dim aev As CEvent
         Dim ae As CEvents
@@ -32,7 +32,7 @@ Partial Public Class CContacts
         Dim oNotifications As CNotifications
         Dim oFolders As CFolders
         Dim EventDate1 As Date
-        rst = New CAMFADO.Command(m_Session.AdoMode)
+        oCommand = New CAMFADO.Command(m_Session.AdoMode)
 
         oRecurrences = New CRecurrences(m_Session)
         oNotifications = New CNotifications(m_Session)
@@ -40,9 +40,9 @@ Partial Public Class CContacts
 
             Con = m_Session.Connect2Database
             Trans = Con.BeginTransaction()
-            rst.InnerCommand = Con.CreateCommand()
-            rst.Connection = Con
-            rst.Transaction = Trans
+            oCommand.InnerCommand = Con.CreateCommand()
+            oCommand.Connection = Con
+            oCommand.Transaction = Trans
             ' This check runs after the transaction has begun, so on exit no command has used it
             ' and the function returns 0.
             If m_Session.IsDataViewer Then
@@ -53,80 +53,80 @@ Partial Public Class CContacts
             ' Placeholders are matched by position, so the parameters below must be added in
             ' exactly this column order (46 values).
             str = "INSERT INTO Contacts (CNT_FolderID,CNT_CategoryID,CNT_LastName,CNT_FirstName,CNT_MI,CNT_Suffix,CNT_Dear,CNT_Address,CNT_City,CNT_State,CNT_Country,CNT_PostalCode,CNT_Region,CNT_Phone,CNT_MobilePhone,CNT_Email,CNT_URL,CNT_JobTitle,CNT_BirthDate,CNT_Anniversary,CNT_Company,CNT_WorkAddress,CNT_WorkCity,CNT_WorkState,CNT_WorkCountry,CNT_WorkPostalCode,CNT_WorkRegion,CNT_WorkPhone,CNT_WorkExtension,CNT_WorkFax,CNT_WorkEmail,CNT_WorkURL,CNT_WorkDepartment,CNT_WorkOffice,CNT_Profession,CNT_AssistantName,CNT_LastMeetingDate,CNT_ReferredBy,CNT_Notes,CNT_CustomField1,CNT_CustomField2,CNT_DateLastUpdate,CNT_DefaultPhone,CNT_Image1,CNT_Image2,CNT_ColorCodingID) VALUES (?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?)"
-            rst.CommandText = str
+            oCommand.CommandText = str
 
-            rst.Parameters.Clear()
-            rst.Parameters.Add("FolderID", rst.GetAdoType(20)).Value = oContact.FolderID
-            rst.Parameters.Add("CategoryID", rst.GetAdoType(20)).Value = oContact.CategoryID
-            rst.Parameters.Add("LastName", rst.GetAdoType(200)).Value = oContact.LastName
-            rst.Parameters.Add("FirstName", rst.GetAdoType(200)).Value = oContact.FirstName
-            rst.Parameters.Add("MI", rst.GetAdoType(200)).Value = oContact.MI
-            rst.Parameters.Add("Suffix", rst.GetAdoType(200)).Value = oContact.Suffix
-            rst.Parameters.Add("Dear", rst.GetAdoType(200)).Value = oContact.Dear
-            rst.Parameters.Add("Address", rst.GetAdoType(200)).Value = oContact.Address
-            rst.Parameters.Add("City", rst.GetAdoType(200)).Value = oContact.City
-            rst.Parameters.Add("State", rst.GetAdoType(200)).Value = oContact.State
-            rst.Parameters.Add("Country", rst.GetAdoType(200)).Value = oContact.Country
-            rst.Parameters.Add("PostalCode", rst.GetAdoType(200)).Value = oContact.PostalCode
-            rst.Parameters.Add("Region", rst.GetAdoType(200)).Value = oContact.Region
-            rst.Parameters.Add("Phone", rst.GetAdoType(200)).Value = oContact.Phone
-            rst.Parameters.Add("MobilePhone", rst.GetAdoType(200)).Value = oContact.MobilePhone
-            rst.Parameters.Add("Email", rst.GetAdoType(200)).Value = oContact.Email
-            rst.Parameters.Add("URL", rst.GetAdoType(200)).Value = oContact.URL
-            rst.Parameters.Add("JobTitle", rst.GetAdoType(200)).Value = oContact.JobTitle
-            rst.Parameters.Add("BirthDate", rst.GetAdoType(7)).Value = oContact.BirthDate
-            rst.Parameters.Add("Anniversary", rst.GetAdoType(7)).Value = oContact.Anniversary
-            rst.Parameters.Add("Company", rst.GetAdoType(200)).Value = oContact.Company
-            rst.Parameters.Add("WorkAddress", rst.GetAdoType(200)).Value = oContact.WorkAddress
-            rst.Parameters.Add("WorkCity", rst.GetAdoType(200)).Value = oContact.WorkCity
-            rst.Parameters.Add("WorkState", rst.GetAdoType(200)).Value = oContact.WorkState
-            rst.Parameters.Add("WorkCountry", rst.GetAdoType(200)).Value = oContact.WorkCountry
-            rst.Parameters.Add("WorkPostalCode", rst.GetAdoType(200)).Value = oContact.WorkPostalCode
-            rst.Parameters.Add("WorkRegion", rst.GetAdoType(200)).Value = oContact.WorkRegion
-            rst.Parameters.Add("WorkPhone", rst.GetAdoType(200)).Value = oContact.WorkPhone
-            rst.Parameters.Add("WorkExtension", rst.GetAdoType(200)).Value = oContact.WorkExtension
-            rst.Parameters.Add("WorkFax", rst.GetAdoType(200)).Value = oContact.WorkFax
-            rst.Parameters.Add("WorkEmail", rst.GetAdoType(200)).Value = oContact.WorkEmail
-            rst.Parameters.Add("WorkURL", rst.GetAdoType(200)).Value = oContact.WorkURL
-            rst.Parameters.Add("WorkDepartment", rst.GetAdoType(200)).Value = oContact.WorkDepartment
-            rst.Parameters.Add("WorkOffice", rst.GetAdoType(200)).Value = oContact.WorkOffice
-            rst.Parameters.Add("Profession", rst.GetAdoType(200)).Value = oContact.Profession
-            rst.Parameters.Add("AssistantName", rst.GetAdoType(200)).Value = oContact.AssistantName
-            rst.Parameters.Add("LastMeetingDate", rst.GetAdoType(7)).Value = oContact.LastmeetingDate
-            rst.Parameters.Add("ReferredBy", rst.GetAdoType(200)).Value = oContact.ReferredBy
-            rst.Parameters.Add("Notes", rst.GetAdoType(201)).Value = oContact.Notes
-            rst.Parameters.Add("CustomField1", rst.GetAdoType(201)).Value = oContact.CustomField1
-            rst.Parameters.Add("CustomField2", rst.GetAdoType(201)).Value = oContact.CustomField2
-            rst.Parameters.Add("DateLastUpdate", rst.GetAdoType(7)).Value = Now
-            rst.Parameters.Add("DefaultPhone", rst.GetAdoType(20)).Value = oContact.DefaultPhoneNo
+            oCommand.Parameters.Clear()
+            oCommand.Parameters.Add("FolderID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oContact.FolderID
+            oCommand.Parameters.Add("CategoryID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oContact.CategoryID
+            oCommand.Parameters.Add("LastName", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.LastName
+            oCommand.Parameters.Add("FirstName", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.FirstName
+            oCommand.Parameters.Add("MI", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.MI
+            oCommand.Parameters.Add("Suffix", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.Suffix
+            oCommand.Parameters.Add("Dear", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.Dear
+            oCommand.Parameters.Add("Address", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.Address
+            oCommand.Parameters.Add("City", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.City
+            oCommand.Parameters.Add("State", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.State
+            oCommand.Parameters.Add("Country", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.Country
+            oCommand.Parameters.Add("PostalCode", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.PostalCode
+            oCommand.Parameters.Add("Region", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.Region
+            oCommand.Parameters.Add("Phone", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.Phone
+            oCommand.Parameters.Add("MobilePhone", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.MobilePhone
+            oCommand.Parameters.Add("Email", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.Email
+            oCommand.Parameters.Add("URL", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.URL
+            oCommand.Parameters.Add("JobTitle", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.JobTitle
+            oCommand.Parameters.Add("BirthDate", oCommand.GetAdoType(AMFADOType.briterexDate)).Value = oContact.BirthDate
+            oCommand.Parameters.Add("Anniversary", oCommand.GetAdoType(AMFADOType.briterexDate)).Value = oContact.Anniversary
+            oCommand.Parameters.Add("Company", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.Company
+            oCommand.Parameters.Add("WorkAddress", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.WorkAddress
+            oCommand.Parameters.Add("WorkCity", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.WorkCity
+            oCommand.Parameters.Add("WorkState", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.WorkState
+            oCommand.Parameters.Add("WorkCountry", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.WorkCountry
+            oCommand.Parameters.Add("WorkPostalCode", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.WorkPostalCode
+            oCommand.Parameters.Add("WorkRegion", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.WorkRegion
+            oCommand.Parameters.Add("WorkPhone", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.WorkPhone
+            oCommand.Parameters.Add("WorkExtension", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.WorkExtension
+            oCommand.Parameters.Add("WorkFax", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.WorkFax
+            oCommand.Parameters.Add("WorkEmail", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.WorkEmail
+            oCommand.Parameters.Add("WorkURL", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.WorkURL
+            oCommand.Parameters.Add("WorkDepartment", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.WorkDepartment
+            oCommand.Parameters.Add("WorkOffice", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.WorkOffice
+            oCommand.Parameters.Add("Profession", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.Profession
+            oCommand.Parameters.Add("AssistantName", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.AssistantName
+            oCommand.Parameters.Add("LastMeetingDate", oCommand.GetAdoType(AMFADOType.briterexDate)).Value = oContact.LastmeetingDate
+            oCommand.Parameters.Add("ReferredBy", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oContact.ReferredBy
+            oCommand.Parameters.Add("Notes", oCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oContact.Notes
+            oCommand.Parameters.Add("CustomField1", oCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oContact.CustomField1
+            oCommand.Parameters.Add("CustomField2", oCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oContact.CustomField2
+            oCommand.Parameters.Add("DateLastUpdate", oCommand.GetAdoType(AMFADOType.briterexDate)).Value = Now
+            oCommand.Parameters.Add("DefaultPhone", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oContact.DefaultPhoneNo
 
             ' With no photo, an empty stream has length 0, so ReDim gets upper bound -1 and the
             ' column receives a zero-length byte array.
             If oContact.Photo1 Is Nothing Then
-                strPhoto = New System.IO.MemoryStream()
-                ReDim arrPhoto(CInt(strPhoto.Length - 1))
-                strPhoto.Read(arrPhoto, 0, arrPhoto.Length)
-                rst.Parameters.Add("Photo1", rst.GetAdoType(205)).Value = arrPhoto
+                oPhotoStream = New System.IO.MemoryStream()
+                ReDim arrPhoto(CInt(oPhotoStream.Length - 1))
+                oPhotoStream.Read(arrPhoto, 0, arrPhoto.Length)
+                oCommand.Parameters.Add("Photo1", oCommand.GetAdoType(AMFADOType.briterexLongVarBinary)).Value = arrPhoto
             Else
-                rst.Parameters.Add("Photo1", rst.GetAdoType(205)).Value = oContact.Photo1
+                oCommand.Parameters.Add("Photo1", oCommand.GetAdoType(AMFADOType.briterexLongVarBinary)).Value = oContact.Photo1
             End If
 
             If oContact.Photo2 Is Nothing Then
-                strPhoto2 = New System.IO.MemoryStream()
-                ReDim arrPhoto2(CInt(strPhoto2.Length - 1))
-                strPhoto2.Read(arrPhoto2, 0, arrPhoto2.Length)
-                rst.Parameters.Add("Photo2", rst.GetAdoType(205)).Value = arrPhoto2
+                oPhotoStream2 = New System.IO.MemoryStream()
+                ReDim arrPhoto2(CInt(oPhotoStream2.Length - 1))
+                oPhotoStream2.Read(arrPhoto2, 0, arrPhoto2.Length)
+                oCommand.Parameters.Add("Photo2", oCommand.GetAdoType(AMFADOType.briterexLongVarBinary)).Value = arrPhoto2
             Else
-                rst.Parameters.Add("Photo2", rst.GetAdoType(205)).Value = oContact.Photo2
+                oCommand.Parameters.Add("Photo2", oCommand.GetAdoType(AMFADOType.briterexLongVarBinary)).Value = oContact.Photo2
             End If
 
-            rst.Parameters.Add("ColorCoding", rst.GetAdoType(20)).Value = oContact.ColorCodingID
-            rst.ExecuteNonQuery()
-            rst.Parameters.Clear()
+            oCommand.Parameters.Add("ColorCoding", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oContact.ColorCodingID
+            oCommand.ExecuteNonQuery()
+            oCommand.Parameters.Clear()
             ' This must run on the same connection before the event inserts below, because
             ' @@IDENTITY returns the last identity generated there.
-            rst.CommandText = "SELECT @@IDENTITY"
-            ID = rst.ExecuteScalar()
+            oCommand.CommandText = "SELECT @@IDENTITY"
+            ID = oCommand.ExecuteScalar()
             ' The contact ID must be set here because both events link to it through LinkID.
             oContact.ID = ID
 
@@ -214,7 +214,7 @@ Partial Public Class CContacts
             ' "CContact Add:" prefix.
             trans.Rollback() : Throw New Exception("CContact Add: " & ex.Message)
         Finally
-            rst = Nothing
+            oCommand = Nothing
         End Try
         Return ID
     End Function

@@ -35,18 +35,18 @@ Partial Public Class CContacts
     End Sub
 
     Public Function Load(ByVal ContactID As Long) As CContact
-        Dim recSet As CAMFADO.Command = New CAMFADO.Command(m_Session.AdoMode)
+        Dim oCommand As CAMFADO.Command = New CAMFADO.Command(m_Session.AdoMode)
         Dim rs As Object
         Dim mSQL As String
         Dim oCont As CContact
 
-        With recSet
+        With oCommand
             Try
 
                 .Connection = m_Session.Connect2Database()
 
                 mSQL = "SELECT * FROM Contacts WHERE CNT_ID= ?"
-                .Parameters.Add("ID", .GetAdoType(20)).Value = ContactID
+                .Parameters.Add("ID", .GetAdoType(AMFADOType.briterexBigInt)).Value = ContactID
                 .CommandText = mSQL
 
                 rs = .ExecuteReader
@@ -62,7 +62,7 @@ Partial Public Class CContacts
                 oCont = Nothing
                 Throw New System.Exception("CContacts Load: " & ex.Message)
             Finally
-                recSet = Nothing
+                oCommand = Nothing
             End Try
         End With
 
