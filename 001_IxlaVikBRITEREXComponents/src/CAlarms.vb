@@ -56,7 +56,7 @@ Partial Public Class CAlarms
         Dim lngAlarmID As Long
         Try
             If m_Session.IsDataViewer Then
-                MsgBox("You don't have rights to insert/edit data", 48, "BRITEREX Daily Planner and PIM")
+                MsgBox("You don't have rights to insert/edit data", MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
                 Exit Function
             End If
             mycn = m_Session.Connect2Database()
@@ -130,7 +130,7 @@ Partial Public Class CAlarms
 
         Try
             If m_Session.IsDataViewer Then
-                MsgBox("You don't have rights to insert/edit data", 48, "BRITEREX Daily Planner and PIM")
+                MsgBox("You don't have rights to insert/edit data", MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
                 Exit Function
             End If
             mycn = m_Session.Connect2Database()
@@ -201,7 +201,7 @@ Partial Public Class CAlarms
         Dim oAttachements As CAttachements = New CAttachements(m_Session)
         Try
             If m_Session.IsDataViewer Then
-                MsgBox("You don't have rights to insert/edit data", 48, "BRITEREX Daily Planner and PIM")
+                MsgBox("You don't have rights to insert/edit data", MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
                 Exit Function
             End If
             mycn = m_Session.Connect2Database()
@@ -303,7 +303,7 @@ Partial Public Class CAlarms
 
         Try
             If m_Session.IsDataViewer Then
-                MsgBox("You don't have rights to insert/edit data", 48, "BRITEREX Daily Planner and PIM")
+                MsgBox("You don't have rights to insert/edit data", MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
                 Exit Function
             End If
             mycn = m_Session.Connect2Database()
@@ -740,7 +740,7 @@ Partial Public Class CAlarms
             cmd.Connection = m_Session.Connect2Database()
             If oAlarm.IsModified Or oAlarm.IsNew Then
                 lngAnswer = MsgBox("All changes will be lost. Do you want to continue?", 36, "BRITEREX Daily Planner and PIM")
-                If lngAnswer = 7 Then
+                If lngAnswer = MsgBoxResult.No Then
                     GotoFirst = Nothing
                     Exit Function
                 End If
@@ -778,7 +778,7 @@ Partial Public Class CAlarms
             cmd.Connection = m_Session.Connect2Database()
             If oAlarm.IsModified Or oAlarm.IsNew Then
                 lngAnswer = MsgBox("All changes will be lost. Do you want to continue?", 36, "BRITEREX Daily Planner and PIM")
-                If lngAnswer = 7 Then
+                If lngAnswer = MsgBoxResult.No Then
                     GotoLast = Nothing
                     Exit Function
                 End If
@@ -817,7 +817,7 @@ Partial Public Class CAlarms
             cmd.Connection = m_Session.Connect2Database()
             If oAlarm.IsModified Or oAlarm.IsNew Then
                 lngAnswer = MsgBox("All changes will be lost. Do you want to continue?", 36, "BRITEREX Daily Planner and PIM")
-                If lngAnswer = 7 Then
+                If lngAnswer = MsgBoxResult.No Then
                     GotoNext = Nothing
                     Exit Function
                 End If
@@ -857,7 +857,7 @@ Partial Public Class CAlarms
             cmd.Connection = m_Session.Connect2Database()
             If oAlarm.IsModified Or oAlarm.IsNew Then
                 lngAnswer = MsgBox("All changes will be lost. Do you want to continue?", 36, "BRITEREX Daily Planner and PIM")
-                If lngAnswer = 7 Then
+                If lngAnswer = MsgBoxResult.No Then
                     GotoPrevious = Nothing
                     Exit Function
                 End If
