@@ -170,7 +170,7 @@ Partial Public Class CCategories
 			"WHERE CAT_ID=?"
 			cmd.Parameters.Add("Name", cmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oCategory.Name()
 			cmd.Parameters.Add("Color", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oCategory.Color()
-			cmd.Parameters.Add("DateLastUpdate", cmd.GetAdoType(AMFADOType.briterexDate)).Value = Convert.ToDateTime(Now())
+			cmd.Parameters.Add("DateLastUpdate", cmd.GetAdoType(AMFADOType.briterexDate)).Value = Now()
 			cmd.Parameters.Add("ID", cmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oCategory.ID
 			Call cmd.ExecuteNonQuery()
 			

@@ -112,7 +112,7 @@ Partial Public Class CColorCodings
             ' Build parameter list
             oCommand.Parameters.Add("Name", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oColorCoding.Name
             oCommand.Parameters.Add("Color", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oColorCoding.Color
-            oCommand.Parameters.Add("DateLastUpdate", oCommand.GetAdoType(AMFADOType.briterexDate)).Value = CDate(Now)
+            oCommand.Parameters.Add("DateLastUpdate", oCommand.GetAdoType(AMFADOType.briterexDate)).Value = Now
             oCommand.Parameters.Add("ID", oCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oColorCoding.ID
 
             oCommand.ExecuteNonQuery()
