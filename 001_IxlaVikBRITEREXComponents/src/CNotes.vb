@@ -44,7 +44,7 @@ Public Class CNotes
       With cmTmp
         .Connection = m_Session.Connect2Database
         .CommandText = "SELECT * FROM Notes WHERE NOT_ID=?"
-        .Parameters.Add("ID", .GetAdoType(20)).Value = NoteID
+        .Parameters.Add("ID", .GetAdoType(AMFADOType.briterexBigInt)).Value = NoteID
         rsTmp = .ExecuteReader
 
         ' Returns Nothing when no note has this ID; a missing note is not an error.
@@ -78,11 +78,11 @@ Public Class CNotes
       With cmTmp
         .Connection = m_Session.Connect2Database
         .CommandText = "INSERT INTO Notes (NOT_FolderID,NOT_CategoryID,NOT_Text,NOT_Title,NOT_ColorCodingID) VALUES (?,?,?,?,?)"
-        .Parameters.Add("FolderID", .GetAdoType(3)).Value = oNote.FolderID
-        .Parameters.Add("CategoryID", .GetAdoType(3)).Value = oNote.CategoryID
-        .Parameters.Add("Text", .GetAdoType(201)).Value = oNote.Text
-        .Parameters.Add("Title", .GetAdoType(201)).Value = oNote.Title
-        .Parameters.Add("ColorCoding", .GetAdoType(20)).Value = oNote.ColorCodingID
+        .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = oNote.FolderID
+        .Parameters.Add("CategoryID", .GetAdoType(AMFADOType.briterexInteger)).Value = oNote.CategoryID
+        .Parameters.Add("Text", .GetAdoType(AMFADOType.briterexLongVarChar)).Value = oNote.Text
+        .Parameters.Add("Title", .GetAdoType(AMFADOType.briterexLongVarChar)).Value = oNote.Title
+        .Parameters.Add("ColorCoding", .GetAdoType(AMFADOType.briterexBigInt)).Value = oNote.ColorCodingID
 
         ' The new ID is read on the same command and connection right after the insert. The
         ' parameters are cleared because the identity query takes none.
@@ -118,11 +118,11 @@ Public Class CNotes
       With cmTmp
         .Connection = m_Session.Connect2Database
         .CommandText = "INSERT INTO Notes (NOT_FolderID,NOT_CategoryID,NOT_Text,NOT_Title,NOT_ColorCodingID) VALUES (?,?,?,?,?)"
-        .Parameters.Add("FolderID", .GetAdoType(3)).Value = oNote.FolderID
-        .Parameters.Add("CategoryID", .GetAdoType(3)).Value = oNote.CategoryID
-        .Parameters.Add("Text", .GetAdoType(201)).Value = oNote.Text
-        .Parameters.Add("Title", .GetAdoType(201)).Value = oNote.Title
-        .Parameters.Add("ColorCoding", .GetAdoType(20)).Value = oNote.ColorCodingID
+        .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = oNote.FolderID
+        .Parameters.Add("CategoryID", .GetAdoType(AMFADOType.briterexInteger)).Value = oNote.CategoryID
+        .Parameters.Add("Text", .GetAdoType(AMFADOType.briterexLongVarChar)).Value = oNote.Text
+        .Parameters.Add("Title", .GetAdoType(AMFADOType.briterexLongVarChar)).Value = oNote.Title
+        .Parameters.Add("ColorCoding", .GetAdoType(AMFADOType.briterexBigInt)).Value = oNote.ColorCodingID
 
         .ExecuteNonQuery()
         .Parameters.Clear()
@@ -158,15 +158,15 @@ Public Class CNotes
         .CommandText = "UPDATE Notes SET NOT_FolderID=?,NOT_CategoryID=?,NOT_Text=?,NOT_Title=?,NOT_DateLastUpdate=?,NOT_ColorCodingID=? WHERE NOT_ID=?"
         ' Parameters are added in the order of the ? placeholders in the SQL. Keep the two lists
         ' in step when adding or removing columns.
-        .Parameters.Add("FolderID", .GetAdoType(3)).Value = oNote.FolderID
-        .Parameters.Add("CategoryID", .GetAdoType(3)).Value = oNote.CategoryID
-        .Parameters.Add("Text", .GetAdoType(201)).Value = oNote.Text
-        .Parameters.Add("Title", .GetAdoType(201)).Value = oNote.Title
+        .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = oNote.FolderID
+        .Parameters.Add("CategoryID", .GetAdoType(AMFADOType.briterexInteger)).Value = oNote.CategoryID
+        .Parameters.Add("Text", .GetAdoType(AMFADOType.briterexLongVarChar)).Value = oNote.Text
+        .Parameters.Add("Title", .GetAdoType(AMFADOType.briterexLongVarChar)).Value = oNote.Title
         ' The last-update time is taken from this machine's clock at save time, not from the
         ' database server.
-        .Parameters.Add("DateLastUpdate", .GetAdoType(7)).Value = Now
-        .Parameters.Add("ColorCoding", .GetAdoType(20)).Value = oNote.ColorCodingID
-        .Parameters.Add("ID", .GetAdoType(20)).Value = oNote.ID
+        .Parameters.Add("DateLastUpdate", .GetAdoType(AMFADOType.briterexDate)).Value = Now
+        .Parameters.Add("ColorCoding", .GetAdoType(AMFADOType.briterexBigInt)).Value = oNote.ColorCodingID
+        .Parameters.Add("ID", .GetAdoType(AMFADOType.briterexBigInt)).Value = oNote.ID
         .ExecuteNonQuery()
         oNote.ResetFlags()
       End With
@@ -192,7 +192,7 @@ Public Class CNotes
       With cmTmp
         .Connection = m_Session.Connect2Database
         .CommandText = "DELETE FROM Notes WHERE NOT_ID=?"
-        .Parameters.Add("ID", .GetAdoType(20)).Value = lngNoteID
+        .Parameters.Add("ID", .GetAdoType(AMFADOType.briterexBigInt)).Value = lngNoteID
         .ExecuteNonQuery()
       End With
     Catch exc As Exception
@@ -450,7 +450,7 @@ Public Class CNotes
 
         .CommandText = strCmd
 
-        .Parameters.Add("FolderID", .GetAdoType(3)).Value = udtNote.FolderID
+        .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = udtNote.FolderID
         rsTmp = .ExecuteReader
 
         ' No matching row means the folder has no notes, and the function returns Nothing.
@@ -508,7 +508,7 @@ Public Class CNotes
         End If
 
         .CommandText = strCmd
-        .Parameters.Add("FolderID", .GetAdoType(3)).Value = udtNote.FolderID
+        .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = udtNote.FolderID
         rsTmp = .ExecuteReader
 
         If rsTmp.Read Then
@@ -567,7 +567,7 @@ Public Class CNotes
 
         .CommandText = strCmd
 
-        .Parameters.Add("FolderID", .GetAdoType(3)).Value = udtNote.FolderID
+        .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = udtNote.FolderID
         rsTmp = .ExecuteReader
 
         blnFound = False
@@ -636,7 +636,7 @@ Public Class CNotes
 
         .CommandText = strCmd
 
-        .Parameters.Add("FolderID", .GetAdoType(3)).Value = udtNote.FolderID
+        .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = udtNote.FolderID
         rsTmp = .ExecuteReader
 
         blnFound = False
@@ -699,7 +699,7 @@ Public Class CNotes
         .Connection = m_Session.Connect2Database
         strCmd = "SELECT CAT_Name FROM Categories WHERE CAT_ID=?"
         .CommandText = strCmd
-        .Parameters.Add("CategoryID", .GetAdoType(3)).Value = CategoryID
+        .Parameters.Add("CategoryID", .GetAdoType(AMFADOType.briterexInteger)).Value = CategoryID
 
         rsTmp = .ExecuteReader
 
@@ -732,7 +732,7 @@ Public Class CNotes
         .Connection = m_Session.Connect2Database
         strCmd = "SELECT FLD_Name FROM Folders WHERE FLD_ID=?"
         .CommandText = strCmd
-        .Parameters.Add("FolderID", .GetAdoType(3)).Value = FolderID
+        .Parameters.Add("FolderID", .GetAdoType(AMFADOType.briterexInteger)).Value = FolderID
 
         rsTmp = .ExecuteReader
 
