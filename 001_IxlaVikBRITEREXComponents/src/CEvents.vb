@@ -521,7 +521,6 @@ Public Class CEvents
         Dim oCommand As New CAMFADO.Command(m_Session.AdoMode)
         Dim rsTemp As Object
         Dim udtEvent As CEvent
-        Dim isDone As Object
 
         Try
             ' Open connection to default database
@@ -535,15 +534,13 @@ Public Class CEvents
             ' *** Clear collection
             Me.Clear()
             ' *** Loop, add Event to collection
-            isDone = rsTemp
             ' Clear ran only after ExecuteReader succeeded, so a failing query leaves the previous
             ' contents in place.
-            Do While isDone.Read
+            Do While rsTemp.Read
                 udtEvent = New CEvent
                 udtEvent.GetValuesFromRS(rsTemp)
                 Me.AddToCollection(udtEvent)
             Loop
-            isDone = Nothing
 
             LoadEventsWithCriteria = True
 
@@ -571,7 +568,6 @@ Public Class CEvents
         Dim oCommand As New CAMFADO.Command(m_Session.AdoMode)
         Dim rsTemp As Object
         Dim udtEvent As CEvent
-        Dim isDone As Object
 
         Try
             ' Open connection to default database
@@ -586,13 +582,11 @@ Public Class CEvents
             ' *** Clear collection
             Me.Clear()
             ' *** Loop, add Event to collection
-            isDone = rsTemp
-            Do While isDone.Read
+            Do While rsTemp.Read
                 udtEvent = New CEvent
                 udtEvent.GetValuesFromRS(rsTemp)
                 Me.AddToCollection(udtEvent)
             Loop
-            isDone = Nothing
 
             LoadEventsWithCriteria = True
 
@@ -620,7 +614,6 @@ Public Class CEvents
         Dim oCommand As New CAMFADO.Command(m_Session.AdoMode)
         Dim rsTemp As Object
         Dim udtEvent As CEvent
-        Dim isDone As Object
 
         Try
             ' Open connection to default database
@@ -637,13 +630,11 @@ Public Class CEvents
             ' *** Clear collection
             Me.Clear()
             ' *** Loop, add Event to collection
-            isDone = rsTemp
-            Do While isDone.Read
+            Do While rsTemp.Read
                 udtEvent = New CEvent
                 udtEvent.GetValuesFromRS(rsTemp)
                 Me.AddToCollection(udtEvent)
             Loop
-            isDone = Nothing
 
             LoadLinkedEvent = True
 
@@ -959,7 +950,6 @@ Public Class CEvents
         Dim rsTemp As Object
         Dim SqlString As String
         Dim udtEvent As CEvent
-        Dim isDone As Object
 
         Try
             '*** Open connection to default database
@@ -978,13 +968,11 @@ Public Class CEvents
             '*** Clear collection
             Me.Clear()
             '*** Loop, add Event to collection
-            isDone = rsTemp
-            Do While isDone.Read()
+            Do While rsTemp.Read()
                 udtEvent = New CEvent
                 udtEvent.GetValuesFromRS(rsTemp)
                 Me.AddToCollection(udtEvent)
             Loop
-            isDone = Nothing
 
             rsTemp.Close()
             LoadEventsWithCriteria = True
@@ -1350,7 +1338,6 @@ Public Class CEvents
         Dim rsTemp As Object
         Dim SqlString As String
         Dim udtEvent As CEvent
-        Dim isDone As Object
 
         Try
             ' Open connection to default database
@@ -1382,13 +1369,11 @@ Public Class CEvents
             ' *** Clear collection
             Me.Clear()
             ' *** Loop, add Event to collection
-            isDone = rsTemp
-            Do While isDone.Read
+            Do While rsTemp.Read
                 udtEvent = New CEvent
                 udtEvent.GetValuesFromRS(rsTemp)
                 Me.AddToCollection(udtEvent)
             Loop
-            isDone = Nothing
 
             rsTemp.Close()
 
@@ -1413,7 +1398,6 @@ Public Class CEvents
         Dim rsTemp As Object
         Dim SqlString As String
         Dim udtEvent As CEvent
-        Dim isDone As Object
 
         Try
             ' Open connection to default database
@@ -1433,13 +1417,11 @@ Public Class CEvents
             ' *** Clear collection
             Me.Clear()
             ' *** Loop, add Event to collection
-            isDone = rsTemp
-            Do While isDone.Read
+            Do While rsTemp.Read
                 udtEvent = New CEvent
                 udtEvent.GetValuesFromRS(rsTemp)
                 Me.AddToCollection(udtEvent)
             Loop
-            isDone = Nothing
 
             rsTemp.Close()
 
@@ -1464,7 +1446,6 @@ Public Class CEvents
         Dim rsTemp As Object
         Dim SqlString As String
         Dim udtEvent As CEvent
-        Dim isDone As Object
 
         Try
             ' Open connection to default database
@@ -1484,8 +1465,7 @@ Public Class CEvents
             ' *** Clear collection
             Me.Clear()
             ' *** Loop, add Event to collection
-            isDone = rsTemp
-            Do While isDone.Read
+            Do While rsTemp.Read
                 udtEvent = New CEvent
                 udtEvent.GetValuesFromRS(rsTemp)
                 ' For recurring events, events whose start and end fall on different days, and
@@ -1497,7 +1477,6 @@ Public Class CEvents
                 End If
                 Me.AddToCollectionParam(udtEvent, udtEvent.StartDate)
             Loop
-            isDone = Nothing
             rsTemp.Close()
 
             ' Second pass appends to the first and does not clear again. It adds only events with
@@ -1510,13 +1489,11 @@ Public Class CEvents
             'Execute query, load results
             rsTemp = oCommand.ExecuteReader
             ' *** Loop, add Event to collection
-            isDone = rsTemp
-            Do While isDone.Read
+            Do While rsTemp.Read
                 udtEvent = New CEvent
                 udtEvent.GetValuesFromRS(rsTemp)
                 Me.AddToCollectionParam(udtEvent, udtEvent.StartDate)
             Loop
-            isDone = Nothing
 
             rsTemp.Close()
 
@@ -1543,7 +1520,6 @@ Public Class CEvents
         Dim rsTemp As Object
         Dim SqlString As String
         Dim udtEvent As CEvent
-        Dim isDone As Object
 
         Try
             ' Open connection to default database
@@ -1561,13 +1537,11 @@ Public Class CEvents
             ' *** Clear collection
             Me.Clear()
             ' *** Loop, add Event to collection
-            isDone = rsTemp
-            Do While isDone.Read
+            Do While rsTemp.Read
                 udtEvent = New CEvent
                 udtEvent.GetValuesFromRS(rsTemp)
                 Me.AddToCollection(udtEvent)
             Loop
-            isDone = Nothing
 
             rsTemp.Close()
 
@@ -1697,7 +1671,6 @@ Public Class CEvents
         Dim oCommand As New CAMFADO.Command(m_Session.AdoMode)
         Dim rsTemp As Object
         Dim SqlString As String
-        Dim isDone As Object
 
         Try
 
@@ -1716,15 +1689,13 @@ Public Class CEvents
             ' *** Clear collection
             Me.Clear()
             ' *** Loop, add Event to collection
-            isDone = rsTemp
             ' Every match is added to the collection, but only the last one read is returned. The
             ' result is Nothing when none match.
-            Do While isDone.Read
+            Do While rsTemp.Read
                 LoadEventsBySendingDate = New CEvent
                 LoadEventsBySendingDate.GetValuesFromRS(rsTemp)
                 Me.AddToCollection(LoadEventsBySendingDate)
             Loop
-            isDone = Nothing
 
             rsTemp.Close()
 
