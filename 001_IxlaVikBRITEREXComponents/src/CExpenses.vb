@@ -44,69 +44,69 @@ Public Class CExpenses
     ''' in front.
     ''' </summary>
     Public Function Load(ByVal ExpenseID As Long) As CExpense
-        Dim m_rs As Object
-        Dim m_oCmd As CAMFADO.Command
-        m_oCmd = New CAMFADO.Command(m_Session.AdoMode)
+        Dim oRs As Object
+        Dim oCmd As CAMFADO.Command
+        oCmd = New CAMFADO.Command(m_Session.AdoMode)
         Try
             Load = Nothing
             ' Connect to the database.
-            m_oCmd.Connection = m_Session.Connect2Database()
-            m_oCmd.CommandText = "SELECT * FROM Expenses WHERE EXP_ID=?"
-            m_oCmd.Parameters.Add("ID", m_oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = ExpenseID
-            m_rs = m_oCmd.ExecuteReader()
-            If m_rs.Read Then
+            oCmd.Connection = m_Session.Connect2Database()
+            oCmd.CommandText = "SELECT * FROM Expenses WHERE EXP_ID=?"
+            oCmd.Parameters.Add("ID", oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = ExpenseID
+            oRs = oCmd.ExecuteReader()
+            If oRs.Read Then
                 Load = New CExpense
-                Call Load.GetValuesFromRS(m_rs)
+                Call Load.GetValuesFromRS(oRs)
             End If
-            m_rs.Close()
+            oRs.Close()
         Catch ex As Exception
             Load = Nothing
             Throw New Exception("CExpenses Load: " & ex.Message)
         Finally
-            m_rs = Nothing
-            m_oCmd = Nothing
+            oRs = Nothing
+            oCmd = Nothing
         End Try
 
     End Function
     Public Function Add(ByRef oExpense As CExpense) As Long
-        Dim m_oCmd As CAMFADO.Command
+        Dim oCmd As CAMFADO.Command
         ' The return value will be the existing or the new key for this record.
-        m_oCmd = New CAMFADO.Command(m_Session.AdoMode)
+        oCmd = New CAMFADO.Command(m_Session.AdoMode)
         Try
             ' A data viewer gets a message instead of an error. Nothing is written, the returned
             ' key is 0, and the expense keeps its flags.
             If m_Session.IsDataViewer Then
                 MsgBox("You don't have rights to insert/edit data", MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
             Else
-                m_oCmd.Connection = m_Session.Connect2Database()
-                m_oCmd.CommandText = "INSERT INTO Expenses " _
+                oCmd.Connection = m_Session.Connect2Database()
+                oCmd.CommandText = "INSERT INTO Expenses " _
                     & "(EXP_FolderID,EXP_CategoryID,EXP_Date,EXP_Time,EXP_Duration,EXP_Cost,EXP_PaymentMethod,EXP_Vendor," _
                        & "EXP_Title,EXP_Description,EXP_Notes,EXP_Type,EXP_Reimbursed,EXP_Curr) " _
                     & "VALUES (?,?,?,?,?,?,?,?,?,?,?,?,?,?)"
 
                 ' The placeholders are positional, so the parameters must be added in the same
                 ' order as the column list above.
-                m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oExpense.FolderID
-                m_oCmd.Parameters.Add("CategoryID", m_oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oExpense.CategoryID
-                m_oCmd.Parameters.Add("Date", m_oCmd.GetAdoType(AMFADOType.briterexDBDate)).Value = oExpense.ExpDate
-                m_oCmd.Parameters.Add("Time", m_oCmd.GetAdoType(AMFADOType.briterexDate)).Value = oExpense.ExpTime
-                m_oCmd.Parameters.Add("Duration", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Duration
-                m_oCmd.Parameters.Add("Cost", m_oCmd.GetAdoType(AMFADOType.briterexNumeric)).Value = oExpense.Cost
-                m_oCmd.Parameters.Add("PaymentMethod", m_oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oExpense.PaymentMethod
-                m_oCmd.Parameters.Add("Vendor", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Vendor
-                m_oCmd.Parameters.Add("Title", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Title
-                m_oCmd.Parameters.Add("Description", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Description
-                m_oCmd.Parameters.Add("Notes", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Notes
-                m_oCmd.Parameters.Add("Type", m_oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oExpense.EType
-                m_oCmd.Parameters.Add("Reimbursed", m_oCmd.GetAdoType(AMFADOType.briterexBoolean)).Value = oExpense.Reimbursed
-                m_oCmd.Parameters.Add("Curr", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Curr
-                m_oCmd.ExecuteNonQuery()
-                m_oCmd.Parameters.Clear()
+                oCmd.Parameters.Add("FolderID", oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oExpense.FolderID
+                oCmd.Parameters.Add("CategoryID", oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oExpense.CategoryID
+                oCmd.Parameters.Add("Date", oCmd.GetAdoType(AMFADOType.briterexDBDate)).Value = oExpense.ExpDate
+                oCmd.Parameters.Add("Time", oCmd.GetAdoType(AMFADOType.briterexDate)).Value = oExpense.ExpTime
+                oCmd.Parameters.Add("Duration", oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Duration
+                oCmd.Parameters.Add("Cost", oCmd.GetAdoType(AMFADOType.briterexNumeric)).Value = oExpense.Cost
+                oCmd.Parameters.Add("PaymentMethod", oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oExpense.PaymentMethod
+                oCmd.Parameters.Add("Vendor", oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Vendor
+                oCmd.Parameters.Add("Title", oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Title
+                oCmd.Parameters.Add("Description", oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Description
+                oCmd.Parameters.Add("Notes", oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Notes
+                oCmd.Parameters.Add("Type", oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oExpense.EType
+                oCmd.Parameters.Add("Reimbursed", oCmd.GetAdoType(AMFADOType.briterexBoolean)).Value = oExpense.Reimbursed
+                oCmd.Parameters.Add("Curr", oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Curr
+                oCmd.ExecuteNonQuery()
+                oCmd.Parameters.Clear()
                 ' The new key is read on the same command and connection right after the insert.
                 ' The parameters are cleared first so that none of the insert values are sent with
                 ' this query.
-                m_oCmd.CommandText = "SELECT @@IDENTITY"
-                Add = CType(m_oCmd.ExecuteScalar, Long)
+                oCmd.CommandText = "SELECT @@IDENTITY"
+                Add = CType(oCmd.ExecuteScalar, Long)
                 oExpense.ID = Add
                 oExpense.ResetFlags()
             End If
@@ -116,46 +116,46 @@ Public Class CExpenses
             Add = 0
             Throw New Exception("CExpense Add: " & ex.Message)
         Finally
-            m_oCmd = Nothing
+            oCmd = Nothing
         End Try
     End Function
     Public Function Update(ByRef oExpense As CExpense) As Long
-        Dim m_oCmd As CAMFADO.Command
-        m_oCmd = New CAMFADO.Command(m_Session.AdoMode)
+        Dim oCmd As CAMFADO.Command
+        oCmd = New CAMFADO.Command(m_Session.AdoMode)
         Try
             If m_Session.IsDataViewer Then
                 MsgBox("You don't have rights to insert/edit data", MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
             Else
 
-                m_oCmd.Connection = m_Session.Connect2Database()
-                m_oCmd.CommandText = "UPDATE Expenses " _
+                oCmd.Connection = m_Session.Connect2Database()
+                oCmd.CommandText = "UPDATE Expenses " _
                     & "SET EXP_FolderID=?,EXP_CategoryID=?,EXP_Date=?,EXP_Time=?,EXP_Duration=?,EXP_Cost=?,EXP_PaymentMethod=?," _
                     & "EXP_Vendor=?,EXP_Title=?,EXP_Description=?,EXP_Notes=?,EXP_Type=?,EXP_Reimbursed=?,EXP_Curr=? WHERE EXP_ID=?"
 
-                m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = oExpense.FolderID
-                m_oCmd.Parameters.Add("CategoryID", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = oExpense.CategoryID
-                m_oCmd.Parameters.Add("Date", m_oCmd.GetAdoType(AMFADOType.briterexDBDate)).Value = oExpense.ExpDate
-                m_oCmd.Parameters.Add("Time", m_oCmd.GetAdoType(AMFADOType.briterexDate)).Value = oExpense.ExpTime
-                m_oCmd.Parameters.Add("Duration", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Duration
-                m_oCmd.Parameters.Add("Cost", m_oCmd.GetAdoType(AMFADOType.briterexNumeric)).Value = oExpense.Cost
-                m_oCmd.Parameters.Add("PaymentMethod", m_oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oExpense.PaymentMethod
-                m_oCmd.Parameters.Add("Vendor", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Vendor
-                m_oCmd.Parameters.Add("Title", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Title
-                m_oCmd.Parameters.Add("Description", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Description
-                m_oCmd.Parameters.Add("Notes", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Notes
-                m_oCmd.Parameters.Add("Type", m_oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oExpense.EType
-                m_oCmd.Parameters.Add("Reimbursed", m_oCmd.GetAdoType(AMFADOType.briterexBoolean)).Value = oExpense.Reimbursed
-                m_oCmd.Parameters.Add("Curr", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Curr
+                oCmd.Parameters.Add("FolderID", oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = oExpense.FolderID
+                oCmd.Parameters.Add("CategoryID", oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = oExpense.CategoryID
+                oCmd.Parameters.Add("Date", oCmd.GetAdoType(AMFADOType.briterexDBDate)).Value = oExpense.ExpDate
+                oCmd.Parameters.Add("Time", oCmd.GetAdoType(AMFADOType.briterexDate)).Value = oExpense.ExpTime
+                oCmd.Parameters.Add("Duration", oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Duration
+                oCmd.Parameters.Add("Cost", oCmd.GetAdoType(AMFADOType.briterexNumeric)).Value = oExpense.Cost
+                oCmd.Parameters.Add("PaymentMethod", oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oExpense.PaymentMethod
+                oCmd.Parameters.Add("Vendor", oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Vendor
+                oCmd.Parameters.Add("Title", oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Title
+                oCmd.Parameters.Add("Description", oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Description
+                oCmd.Parameters.Add("Notes", oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Notes
+                oCmd.Parameters.Add("Type", oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oExpense.EType
+                oCmd.Parameters.Add("Reimbursed", oCmd.GetAdoType(AMFADOType.briterexBoolean)).Value = oExpense.Reimbursed
+                oCmd.Parameters.Add("Curr", oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = oExpense.Curr
                 ' The key goes last because WHERE EXP_ID=? is the last placeholder in the
                 ' statement.
-                m_oCmd.Parameters.Add("ID", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = oExpense.ID
-                m_oCmd.ExecuteNonQuery()
+                oCmd.Parameters.Add("ID", oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = oExpense.ID
+                oCmd.ExecuteNonQuery()
 
                 ' The existing key was updated.
                 oExpense.ResetFlags()
             End If
         Catch ex As Exception
-            m_oCmd = Nothing
+            oCmd = Nothing
             Throw New Exception("CExpenses Update: " & ex.Message)
         End Try
     End Function
@@ -164,23 +164,23 @@ Public Class CExpenses
     ''' raises no error here.
     ''' </summary>
     Public Sub Delete(ByVal lngExpenseID As Integer)
-        Dim m_oCmd As CAMFADO.Command
-        m_oCmd = New CAMFADO.Command(m_Session.AdoMode)
+        Dim oCmd As CAMFADO.Command
+        oCmd = New CAMFADO.Command(m_Session.AdoMode)
         Try
             If m_Session.IsDataViewer Then
                 MsgBox("You don't have rights to insert/edit data", MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
             Else
 
-                m_oCmd.Connection = m_Session.Connect2Database()
-                m_oCmd.CommandText = "DELETE FROM Expenses WHERE EXP_ID=?"
-                m_oCmd.Parameters.Add("ID", m_oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = lngExpenseID
+                oCmd.Connection = m_Session.Connect2Database()
+                oCmd.CommandText = "DELETE FROM Expenses WHERE EXP_ID=?"
+                oCmd.Parameters.Add("ID", oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = lngExpenseID
 
-                m_oCmd.ExecuteNonQuery()
+                oCmd.ExecuteNonQuery()
             End If
         Catch ex As Exception
             Throw New Exception("CExpenses Delete: " & ex.Message)
         Finally
-            m_oCmd = Nothing
+            oCmd = Nothing
         End Try
     End Sub
     ''' <summary>
@@ -191,35 +191,35 @@ Public Class CExpenses
         LoadExpenses4Folder = LoadExpensesWithCriteria("EXP_FolderID=" & CStr(lngFolderID))
     End Function
     Public Function LoadExpensesWithCriteria(ByRef strCriteria As String) As CExpense
-        Dim m_rs As Object
-        Dim m_oCmd As CAMFADO.Command
+        Dim oRs As Object
+        Dim oCmd As CAMFADO.Command
         Dim udtExpense As CExpense
-        m_oCmd = New CAMFADO.Command(m_Session.AdoMode)
+        oCmd = New CAMFADO.Command(m_Session.AdoMode)
         Try
             ' Connect to the database.
-            m_oCmd.Connection = m_Session.Connect2Database()
-            m_oCmd.CommandText = "SELECT * FROM Expenses"
+            oCmd.Connection = m_Session.Connect2Database()
+            oCmd.CommandText = "SELECT * FROM Expenses"
             ' The criteria text is appended as it stands, so it must be valid SQL for the Expenses
             ' table. An empty string loads every expense.
-            If strCriteria <> "" Then m_oCmd.CommandText = m_oCmd.CommandText & " WHERE " & strCriteria
+            If strCriteria <> "" Then oCmd.CommandText = oCmd.CommandText & " WHERE " & strCriteria
 
             ' The collection is emptied only after the query has run, so a failing query leaves
             ' the earlier contents in place. A failure while reading rows leaves a partial set.
-            m_rs = m_oCmd.ExecuteReader
+            oRs = oCmd.ExecuteReader
             ' Create new collection.
             Me.Clear()
-            While m_rs.Read
+            While oRs.Read
                 udtExpense = New CExpense
-                Call udtExpense.GetValuesFromRS(m_rs)
+                Call udtExpense.GetValuesFromRS(oRs)
                 Me.AddToCollection(udtExpense)
             End While
 
-            m_rs.Close()
+            oRs.Close()
         Catch ex As Exception
             Throw New Exception("CExpenses LoadExpensesWithCriteria: " & ex.Message)
         Finally
-            m_rs = Nothing
-            m_oCmd = Nothing
+            oRs = Nothing
+            oCmd = Nothing
         End Try
     End Function
     ''' <summary>
@@ -329,14 +329,14 @@ Public Class CExpenses
         End Try
     End Function
     Public Function GotoFirst(ByVal udtExpense As CExpense, ByVal OrderBy As String) As CExpense
-        Dim m_rs As Object
-        Dim m_oCmd As CAMFADO.Command
+        Dim oRs As Object
+        Dim oCmd As CAMFADO.Command
         Dim intRes As Integer
         Dim strSql As String
-        m_oCmd = New CAMFADO.Command(m_Session.AdoMode)
+        oCmd = New CAMFADO.Command(m_Session.AdoMode)
         Try
             ' Connect to the database.
-            m_oCmd.Connection = m_Session.Connect2Database()
+            oCmd.Connection = m_Session.Connect2Database()
             ' If the user declines to lose unsaved changes, the result is Nothing, the same value
             ' returned for an empty folder. Callers cannot tell the two cases apart by the result
             ' alone.
@@ -359,38 +359,38 @@ Public Class CExpenses
                 strSql = "SELECT Top 1 * FROM Expenses WHERE EXP_FolderID=? ORDER BY " & SafeOrderBy(OrderBy) & " ASC, EXP_ID ASC"
             End If
 
-            m_oCmd.CommandText = strSql
-            m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = udtExpense.FolderID
+            oCmd.CommandText = strSql
+            oCmd.Parameters.Add("FolderID", oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = udtExpense.FolderID
 
-            m_rs = m_oCmd.ExecuteReader()
+            oRs = oCmd.ExecuteReader()
 
-            If m_rs.Read Then
+            If oRs.Read Then
                 GotoFirst = New CExpense
-                Call GotoFirst.GetValuesFromRS(m_rs)
-                m_rs.Close()
+                Call GotoFirst.GetValuesFromRS(oRs)
+                oRs.Close()
             Else
                 GotoFirst = Nothing
             End If
-            m_rs.Close()
+            oRs.Close()
             GC.Collect()
             GC.WaitForPendingFinalizers()
         Catch ex As Exception
             GotoFirst = Nothing
             Throw New Exception("CExpenses GotoFirst: " & ex.Message)
         Finally
-            m_oCmd = Nothing
+            oCmd = Nothing
         End Try
     End Function
 
     Public Function GotoLast(ByVal udtExpense As CExpense, ByVal OrderBy As String) As CExpense
-        Dim m_rs As Object
-        Dim m_oCmd As CAMFADO.Command
+        Dim oRs As Object
+        Dim oCmd As CAMFADO.Command
         Dim intRes As Integer
         Dim strSql As String
-        m_oCmd = New CAMFADO.Command(m_Session.AdoMode)
+        oCmd = New CAMFADO.Command(m_Session.AdoMode)
         Try
             ' Connect to the database.
-            m_oCmd.Connection = m_Session.Connect2Database()
+            oCmd.Connection = m_Session.Connect2Database()
             If udtExpense.IsModified Or udtExpense.IsNew Then
                 intRes = CInt(MsgBox("All changes will be lost. Do you want to continue?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "BRITEREX Daily Planner and PIM"))
                 If intRes = MsgBoxResult.No Then
@@ -404,26 +404,26 @@ Public Class CExpenses
                 strSql = "SELECT Top 1 * FROM Expenses WHERE EXP_FolderID=? ORDER BY " & SafeOrderBy(OrderBy) & " DESC, EXP_ID DESC"
             End If
 
-            m_oCmd.CommandText = strSql
-            m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = udtExpense.FolderID
+            oCmd.CommandText = strSql
+            oCmd.Parameters.Add("FolderID", oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = udtExpense.FolderID
 
-            m_rs = m_oCmd.ExecuteReader()
+            oRs = oCmd.ExecuteReader()
 
-            If m_rs.Read Then
+            If oRs.Read Then
                 GotoLast = New CExpense
-                Call GotoLast.GetValuesFromRS(m_rs)
-                m_rs.Close()
+                Call GotoLast.GetValuesFromRS(oRs)
+                oRs.Close()
             Else
                 GotoLast = Nothing
             End If
-            m_rs.Close()
+            oRs.Close()
             GC.Collect()
             GC.WaitForPendingFinalizers()
         Catch ex As Exception
             GotoLast = Nothing
             Throw New Exception("CExpenses GotoLast: " & ex.Message)
         Finally
-            m_oCmd = Nothing
+            oCmd = Nothing
         End Try
     End Function
     ''' <summary>
@@ -431,17 +431,17 @@ Public Class CExpenses
     ''' past the last record.
     ''' </summary>
     Public Function GotoNext(ByVal udtExpense As CExpense, ByVal OrderBy As String) As CExpense
-        Dim m_rs As Object
-        Dim m_oCmd As CAMFADO.Command
+        Dim oRs As Object
+        Dim oCmd As CAMFADO.Command
         Dim blnTemp As Boolean
         Dim intRes As Integer
         Dim strSql As String
-        m_oCmd = New CAMFADO.Command(m_Session.AdoMode)
+        oCmd = New CAMFADO.Command(m_Session.AdoMode)
         Try
             ' Connect to the database.
             GotoNext = Nothing
 
-            m_oCmd.Connection = m_Session.Connect2Database()
+            oCmd.Connection = m_Session.Connect2Database()
             If udtExpense.IsModified Or udtExpense.IsNew Then
                 intRes = CInt(MsgBox("All changes will be lost. Do you want to continue?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "BRITEREX Daily Planner and PIM"))
                 If intRes = MsgBoxResult.No Then
@@ -455,45 +455,45 @@ Public Class CExpenses
                 strSql = "SELECT * FROM Expenses WHERE EXP_FolderID=? ORDER BY " & SafeOrderBy(OrderBy) & " ASC, EXP_ID ASC"
             End If
 
-            m_oCmd.CommandText = strSql
-            m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = udtExpense.FolderID
+            oCmd.CommandText = strSql
+            oCmd.Parameters.Add("FolderID", oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = udtExpense.FolderID
 
-            m_rs = m_oCmd.ExecuteReader()
+            oRs = oCmd.ExecuteReader()
 
             blnTemp = False
-            While m_rs.Read
+            While oRs.Read
                 If blnTemp Then
                     GotoNext = New CExpense
-                    Call GotoNext.GetValuesFromRS(m_rs)
+                    Call GotoNext.GetValuesFromRS(oRs)
                     Exit While
                 End If
                 ' The current key is checked after the branch above, so the row returned is the
                 ' one read right after the current record. If the current key is not in this
                 ' folder, or is the last row, the result stays Nothing.
-                If m_rs.Item("EXP_ID") = udtExpense.ID Then blnTemp = True
+                If oRs.Item("EXP_ID") = udtExpense.ID Then blnTemp = True
             End While
-            m_rs.Close()
+            oRs.Close()
             GC.Collect()
             GC.WaitForPendingFinalizers()
         Catch ex As Exception
             GotoNext = Nothing
             Throw New Exception("CExpenses GotoNext: " & ex.Message)
         Finally
-            m_oCmd = Nothing
+            oCmd = Nothing
         End Try
     End Function
     Public Function GotoPrevious(ByVal udtExpense As CExpense, ByVal OrderBy As String) As CExpense
-        Dim m_rs As Object
-        Dim m_oCmd As CAMFADO.Command
+        Dim oRs As Object
+        Dim oCmd As CAMFADO.Command
         Dim blnTemp As Boolean
         Dim intRes As Integer
         Dim strSql As String
-        m_oCmd = New CAMFADO.Command(m_Session.AdoMode)
+        oCmd = New CAMFADO.Command(m_Session.AdoMode)
         Try
             ' Connect to the database.
             GotoPrevious = Nothing
 
-            m_oCmd.Connection = m_Session.Connect2Database()
+            oCmd.Connection = m_Session.Connect2Database()
             If udtExpense.IsModified Or udtExpense.IsNew Then
                 intRes = CInt(MsgBox("All changes will be lost. Do you want to continue?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "BRITEREX Daily Planner and PIM"))
                 If intRes = MsgBoxResult.No Then
@@ -510,31 +510,31 @@ Public Class CExpenses
                 strSql = "SELECT * FROM Expenses WHERE EXP_FolderID=? ORDER BY " & SafeOrderBy(OrderBy) & " DESC, EXP_ID DESC"
             End If
 
-            m_oCmd.CommandText = strSql
-            m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = udtExpense.FolderID
+            oCmd.CommandText = strSql
+            oCmd.Parameters.Add("FolderID", oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = udtExpense.FolderID
 
-            m_rs = m_oCmd.ExecuteReader()
+            oRs = oCmd.ExecuteReader()
 
             blnTemp = False
-            While m_rs.Read
+            While oRs.Read
                 If blnTemp Then
                     GotoPrevious = New CExpense
-                    Call GotoPrevious.GetValuesFromRS(m_rs)
+                    Call GotoPrevious.GetValuesFromRS(oRs)
                     Exit While
                 End If
                 ' This is the same scan as in GotoNext but over the descending order. The row
                 ' following the current one here is the one before it in the ascending order that
                 ' GotoNext and GotoFirst use.
-                If m_rs.Item("EXP_ID") = udtExpense.ID Then blnTemp = True
+                If oRs.Item("EXP_ID") = udtExpense.ID Then blnTemp = True
             End While
-            m_rs.Close()
+            oRs.Close()
             GC.Collect()
             GC.WaitForPendingFinalizers()
         Catch ex As Exception
             GotoPrevious = Nothing
             Throw New Exception("CExpenses GotoPrevious: " & ex.Message)
         Finally
-            m_oCmd = Nothing
+            oCmd = Nothing
         End Try
     End Function
     ''' <summary>
@@ -543,36 +543,36 @@ Public Class CExpenses
     ''' </summary>
     Public Function LoadExpensesReport(ByVal expDateFrom As Date, ByVal expDateTo As Date, ByVal expCategory As Long, ByVal expType As Long, _
             ByVal expReimbursed As Boolean, ByVal olnlyFolder As Boolean, ByVal expFolder As Long) As Boolean
-        Dim m_rs As Object
-        Dim m_oCmd As CAMFADO.Command
+        Dim oRs As Object
+        Dim oCmd As CAMFADO.Command
         Dim udtExpense As CExpense
         Dim strFoldersList As String
         Dim oFolders As CFolders
-        m_oCmd = New CAMFADO.Command(m_Session.AdoMode)
+        oCmd = New CAMFADO.Command(m_Session.AdoMode)
         Try
             ' Connect to the database.
-            m_oCmd.Connection = m_Session.Connect2Database()
+            oCmd.Connection = m_Session.Connect2Database()
             ' The reimbursed flag is always part of the filter, so a report holds either
             ' reimbursed or unreimbursed expenses, never both. Both dates are inclusive.
-            m_oCmd.CommandText = "SELECT * FROM Expenses WHERE EXP_Date>=? AND EXP_Date<=? AND EXP_Reimbursed=? "
-            m_oCmd.Parameters.Add("FromDate", m_oCmd.GetAdoType(AMFADOType.briterexDBDate)).Value = expDateFrom
-            m_oCmd.Parameters.Add("ToDate", m_oCmd.GetAdoType(AMFADOType.briterexDBDate)).Value = expDateTo
-            m_oCmd.Parameters.Add("Reimbursed", m_oCmd.GetAdoType(AMFADOType.briterexBoolean)).Value = expReimbursed
+            oCmd.CommandText = "SELECT * FROM Expenses WHERE EXP_Date>=? AND EXP_Date<=? AND EXP_Reimbursed=? "
+            oCmd.Parameters.Add("FromDate", oCmd.GetAdoType(AMFADOType.briterexDBDate)).Value = expDateFrom
+            oCmd.Parameters.Add("ToDate", oCmd.GetAdoType(AMFADOType.briterexDBDate)).Value = expDateTo
+            oCmd.Parameters.Add("Reimbursed", oCmd.GetAdoType(AMFADOType.briterexBoolean)).Value = expReimbursed
             ' A category or type of 0 or less means no filter on that field. Each optional
             ' placeholder is appended together with its parameter so that their positions stay in
             ' step.
             If expCategory > 0 Then
-                m_oCmd.CommandText = m_oCmd.CommandText & " AND EXP_CategoryID=?"
-                m_oCmd.Parameters.Add("CategoryID", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = expCategory
+                oCmd.CommandText = oCmd.CommandText & " AND EXP_CategoryID=?"
+                oCmd.Parameters.Add("CategoryID", oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = expCategory
             End If
             If expType > 0 Then
-                m_oCmd.CommandText = m_oCmd.CommandText & " AND EXP_Type=?"
-                m_oCmd.Parameters.Add("Type", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = expType
+                oCmd.CommandText = oCmd.CommandText & " AND EXP_Type=?"
+                oCmd.Parameters.Add("Type", oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = expType
             End If
             If olnlyFolder Then
                 ' Include only current folder
-                m_oCmd.CommandText = m_oCmd.CommandText & " AND EXP_FolderID=?"
-                m_oCmd.Parameters.Add("FolderID", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = expFolder
+                oCmd.CommandText = oCmd.CommandText & " AND EXP_FolderID=?"
+                oCmd.Parameters.Add("FolderID", oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = expFolder
             Else
                 'Include all children folders also
                 oFolders = New CFolders(m_Session)
@@ -580,28 +580,28 @@ Public Class CExpenses
                 ' Substring(1) drops the first character of the returned list, so the list must
                 ' carry one leading character before the first ID. An empty list makes Substring
                 ' throw, and that surfaces as a LoadExpensesReport error.
-                m_oCmd.CommandText = m_oCmd.CommandText & " AND EXP_FolderID in (" & strFoldersList.Substring(1) & ")"
+                oCmd.CommandText = oCmd.CommandText & " AND EXP_FolderID in (" & strFoldersList.Substring(1) & ")"
 
             End If
-            m_rs = m_oCmd.ExecuteReader
+            oRs = oCmd.ExecuteReader
 
             ' Create new collection.
             Me.Clear()
 
-            While m_rs.Read
+            While oRs.Read
                 udtExpense = New CExpense
-                Call udtExpense.GetValuesFromRS(m_rs)
+                Call udtExpense.GetValuesFromRS(oRs)
                 Me.AddToCollection(udtExpense)
             End While
             LoadExpensesReport = True
 
-            m_rs.Close()
+            oRs.Close()
         Catch ex As Exception
             LoadExpensesReport = False
             Throw New Exception("CExpenses LoadExpensesReport: " & ex.Message)
         Finally
-            m_rs = Nothing
-            m_oCmd = Nothing
+            oRs = Nothing
+            oCmd = Nothing
         End Try
     End Function
     ''' <summary>
@@ -610,62 +610,62 @@ Public Class CExpenses
     ''' </summary>
     Public Function LoadExpensesSearch(ByVal expDateFrom As Date, ByVal expDateTo As Date, ByVal minCost As Decimal, ByVal maxCost As Decimal, ByVal expCategory As Long, ByVal expType As Long, _
            ByVal expPaymentMethod As Long, ByVal expReimbursed As Boolean, ByVal expTitle As String, ByVal expDescription As String) As Boolean
-        Dim m_rs As Object
-        Dim m_oCmd As CAMFADO.Command
+        Dim oRs As Object
+        Dim oCmd As CAMFADO.Command
         Dim udtExpense As CExpense
-        m_oCmd = New CAMFADO.Command(m_Session.AdoMode)
+        oCmd = New CAMFADO.Command(m_Session.AdoMode)
         Try
             ' Connect to the database.
-            m_oCmd.Connection = m_Session.Connect2Database()
-            m_oCmd.CommandText = "SELECT * FROM Expenses WHERE EXP_Date>=? AND EXP_Date<=?  AND EXP_Reimbursed=? AND EXP_Title like ? AND EXP_Description like ? "
-            m_oCmd.Parameters.Add("FromDate", m_oCmd.GetAdoType(AMFADOType.briterexDBDate)).Value = expDateFrom
-            m_oCmd.Parameters.Add("ToDate", m_oCmd.GetAdoType(AMFADOType.briterexDBDate)).Value = expDateTo
-            m_oCmd.Parameters.Add("Reimbursed", m_oCmd.GetAdoType(AMFADOType.briterexBoolean)).Value = expReimbursed
+            oCmd.Connection = m_Session.Connect2Database()
+            oCmd.CommandText = "SELECT * FROM Expenses WHERE EXP_Date>=? AND EXP_Date<=?  AND EXP_Reimbursed=? AND EXP_Title like ? AND EXP_Description like ? "
+            oCmd.Parameters.Add("FromDate", oCmd.GetAdoType(AMFADOType.briterexDBDate)).Value = expDateFrom
+            oCmd.Parameters.Add("ToDate", oCmd.GetAdoType(AMFADOType.briterexDBDate)).Value = expDateTo
+            oCmd.Parameters.Add("Reimbursed", oCmd.GetAdoType(AMFADOType.briterexBoolean)).Value = expReimbursed
             ' Wrapping in % makes these substring matches. An empty string matches every title or
             ' description that is not null, and any % or _ in the input also acts as a wildcard.
-            m_oCmd.Parameters.Add("Title", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = "%" & expTitle & "%"
-            m_oCmd.Parameters.Add("Description", m_oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = "%" & expDescription & "%"
+            oCmd.Parameters.Add("Title", oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = "%" & expTitle & "%"
+            oCmd.Parameters.Add("Description", oCmd.GetAdoType(AMFADOType.briterexVarChar)).Value = "%" & expDescription & "%"
             ' A bound of 0 or less is left out, so 0 means no minimum or no maximum. Both bounds
             ' are inclusive.
             If minCost > 0 Then
-                m_oCmd.CommandText = m_oCmd.CommandText & " AND EXP_Cost>=? "
-                m_oCmd.Parameters.Add("minCost", m_oCmd.GetAdoType(AMFADOType.briterexNumeric)).Value = minCost
+                oCmd.CommandText = oCmd.CommandText & " AND EXP_Cost>=? "
+                oCmd.Parameters.Add("minCost", oCmd.GetAdoType(AMFADOType.briterexNumeric)).Value = minCost
             End If
             If maxCost > 0 Then
-                m_oCmd.CommandText = m_oCmd.CommandText & " AND EXP_Cost<=?"
-                m_oCmd.Parameters.Add("maxCost", m_oCmd.GetAdoType(AMFADOType.briterexNumeric)).Value = maxCost
+                oCmd.CommandText = oCmd.CommandText & " AND EXP_Cost<=?"
+                oCmd.Parameters.Add("maxCost", oCmd.GetAdoType(AMFADOType.briterexNumeric)).Value = maxCost
             End If
             If expCategory > 0 Then
-                m_oCmd.CommandText = m_oCmd.CommandText & " AND EXP_CategoryID=?"
-                m_oCmd.Parameters.Add("CategoryID", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = expCategory
+                oCmd.CommandText = oCmd.CommandText & " AND EXP_CategoryID=?"
+                oCmd.Parameters.Add("CategoryID", oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = expCategory
             End If
             If expType > 0 Then
-                m_oCmd.CommandText = m_oCmd.CommandText & " AND EXP_Type=?"
-                m_oCmd.Parameters.Add("Type", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = expType
+                oCmd.CommandText = oCmd.CommandText & " AND EXP_Type=?"
+                oCmd.Parameters.Add("Type", oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = expType
             End If
             If expPaymentMethod > 0 Then
-                m_oCmd.CommandText = m_oCmd.CommandText & " AND EXP_PaymentMethod=?"
-                m_oCmd.Parameters.Add("Method", m_oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = expPaymentMethod
+                oCmd.CommandText = oCmd.CommandText & " AND EXP_PaymentMethod=?"
+                oCmd.Parameters.Add("Method", oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = expPaymentMethod
             End If
-            m_rs = m_oCmd.ExecuteReader
+            oRs = oCmd.ExecuteReader
 
             ' Create new collection.
             Me.Clear()
 
-            While m_rs.Read
+            While oRs.Read
                 udtExpense = New CExpense
-                Call udtExpense.GetValuesFromRS(m_rs)
+                Call udtExpense.GetValuesFromRS(oRs)
                 Me.AddToCollection(udtExpense)
             End While
             LoadExpensesSearch = True
 
-            m_rs.Close()
+            oRs.Close()
         Catch ex As Exception
             LoadExpensesSearch = False
             Throw New Exception("CExpenses LoadExpensesSearch: " & ex.Message)
         Finally
-            m_rs = Nothing
-            m_oCmd = Nothing
+            oRs = Nothing
+            oCmd = Nothing
         End Try
     End Function
 
