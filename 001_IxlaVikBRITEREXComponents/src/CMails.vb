@@ -125,7 +125,7 @@ Public Class CMails
 
         Dim iCommand As CAMFADO.Command
         Dim nID As Long
-        Dim B As System.Text.UTF8Encoding = New UTF8Encoding()
+        Dim utfEncode As System.Text.UTF8Encoding = New UTF8Encoding()
 
         iCommand = New CAMFADO.Command(m_Session.AdoMode)
 
@@ -180,7 +180,7 @@ Public Class CMails
             iCommand.Parameters.Add("Subject", iCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.Subject
             ' The message is stored as UTF-8 bytes, as GetValuesFromRS reads it back. PlainText is
             ' built from the original string, not from these bytes.
-            iCommand.Parameters.Add("Message", iCommand.GetAdoType(AMFADOType.briterexLongVarBinary)).Value = B.GetBytes(oMSG.Message)
+            iCommand.Parameters.Add("Message", iCommand.GetAdoType(AMFADOType.briterexLongVarBinary)).Value = utfEncode.GetBytes(oMSG.Message)
             ' PlainText is the message with every tag removed, e.g. "<p>Hi <b>there</b></p>"
             ' becomes "Hi there". A lone "<" with no closing ">" is kept.
             iCommand.Parameters.Add("PlainText", iCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = Regex.Replace(oMSG.Message, "<[\/\!]*?[^<>]*?>", "", RegexOptions.IgnoreCase)
@@ -241,7 +241,7 @@ Public Class CMails
 
         Dim oCommand As CAMFADO.Command
         Dim TransactionObject As Object
-        Dim B As System.Text.UTF8Encoding = New UTF8Encoding()
+        Dim utfEncode As System.Text.UTF8Encoding = New UTF8Encoding()
 
         oCommand = New CAMFADO.Command(m_Session.AdoMode)
 
@@ -295,7 +295,7 @@ Public Class CMails
 
             oCommand.Parameters.Add("FolderID", oCommand.GetAdoType(AMFADOType.briterexInteger)).Value = oMSG.FolderID
             oCommand.Parameters.Add("Subject", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.Subject
-            oCommand.Parameters.Add("Message", oCommand.GetAdoType(AMFADOType.briterexBinary)).Value = B.GetBytes(oMSG.Message)
+            oCommand.Parameters.Add("Message", oCommand.GetAdoType(AMFADOType.briterexBinary)).Value = utfEncode.GetBytes(oMSG.Message)
             oCommand.Parameters.Add("PlainText", oCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = Regex.Replace(oMSG.Message, "<[\/\!]*?[^<>]*?>", "", RegexOptions.IgnoreCase)
             oCommand.Parameters.Add("EmailFrom", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.EmailFrom
             oCommand.Parameters.Add("EmailTo", oCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oMSG.EmailTo
@@ -528,12 +528,12 @@ Public Class CMails
     '********************************************************************************
     Public Function Save2File(ByVal oMail As CMail, ByRef strFile As String) As Boolean
 
-        Dim foldr As CNotes
+        Dim oNotes As CNotes
         Dim SW As StreamWriter
         'Prepares the definition file with the output in an
         'external file.
 
-        foldr = New CNotes(m_Session)
+        oNotes = New CNotes(m_Session)
 
         Try
             'Creates the file if it doesn't exist otherwise
@@ -553,7 +553,7 @@ Public Class CMails
             SW.WriteLine("Subject:   " & oMail.Subject)
             SW.WriteLine("Message:   " & oMail.GetPlainText)
             ' The folder name is looked up at save time from oMail.FolderID through CNotes.
-            SW.WriteLine("Folder:   " & foldr.GetFolderName(oMail.FolderID))
+            SW.WriteLine("Folder:   " & oNotes.GetFolderName(oMail.FolderID))
 
             Save2File = True
 
@@ -653,7 +653,7 @@ Public Class CMails
     Public Function LoadMailsWithCriteria(ByVal oFolder_ID As Long)
         Dim oCommand As CAMFADO.Command
         Dim oReader As Object
-        Dim oOrder As CMail
+        Dim oMail As CMail
 
         oCommand = New CAMFADO.Command(m_Session.AdoMode)
 
@@ -679,9 +679,9 @@ Public Class CMails
             'Loops through the records returned.
             While oReader.Read()
 
-                oOrder = New CMail()
-                oOrder.GetValuesFromRS(oReader)
-                AddToCollection(oOrder)
+                oMail = New CMail()
+                oMail.GetValuesFromRS(oReader)
+                AddToCollection(oMail)
 
             End While
 
@@ -709,7 +709,7 @@ Public Class CMails
     Public Function LoadMailsWithCriteria(ByVal strHeader As String, ByVal bFlag As Boolean)
         Dim oCommand As CAMFADO.Command
         Dim oReader As Object
-        Dim oOrder As CMail
+        Dim oMail As CMail
 
         oCommand = New CAMFADO.Command(m_Session.AdoMode)
 
@@ -735,9 +735,9 @@ Public Class CMails
             'Loops through the records returned.
             While oReader.Read()
 
-                oOrder = New CMail()
-                oOrder.GetValuesFromRS(oReader)
-                AddToCollection(oOrder)
+                oMail = New CMail()
+                oMail.GetValuesFromRS(oReader)
+                AddToCollection(oMail)
 
             End While
 
