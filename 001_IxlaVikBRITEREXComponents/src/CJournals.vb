@@ -89,9 +89,9 @@ Public Class CJournals
                 ' the year folder by its year text alone. If both are found, the existing month
                 ' folder is used. Otherwise a month folder is created, plus a year folder under the
                 ' main journal folder when none exists.
-                Dim Journal_type_ID As Long = folder.GetFolderIDByCriteria(" FLD_Name ='" + MonthName(oJournal.JournalDate.Month) + "' AND FLD_ParentID IN (SELECT FLD_ID FROM Folders WHERE FLD_Name ='" & oJournal.JournalDate.Year.ToString & "')")
+                Dim Journal_Month As Long = folder.GetFolderIDByCriteria(" FLD_Name ='" + MonthName(oJournal.JournalDate.Month) + "' AND FLD_ParentID IN (SELECT FLD_ID FROM Folders WHERE FLD_Name ='" & oJournal.JournalDate.Year.ToString & "')")
                 Dim Journal_Year As Long = folder.GetFolderIDByCriteria(" FLD_Name ='" & oJournal.JournalDate.Year.ToString & "'")
-                If Journal_type_ID = -1 Then
+                If Journal_Month = -1 Then
                     If Journal_Year = -1 Then
                         udtFolder.Name = oJournal.JournalDate.Year.ToString
                         udtFolder.ParentID = GetMainJournalFolderID()
@@ -143,7 +143,7 @@ Public Class CJournals
                         oJournal.FolderID = folder.Add(udtFolder, cmdJournal)
                         new_folder = True
                     Else
-                        oJournal.FolderID = Journal_type_ID
+                        oJournal.FolderID = Journal_Month
                     End If
 
                 End If
@@ -200,9 +200,9 @@ Public Class CJournals
                 .Transaction = objADOTransaction
 
                 Dim udtFolder As New CFolder
-                Dim Journal_type_ID As Long = folder.GetFolderIDByCriteria(" FLD_Name ='" + MonthName(oJournal.JournalDate.Month) + "' AND FLD_ParentID IN (SELECT FLD_ID FROM Folders WHERE FLD_Name ='" & oJournal.JournalDate.Year.ToString & "')")
+                Dim Journal_Month As Long = folder.GetFolderIDByCriteria(" FLD_Name ='" + MonthName(oJournal.JournalDate.Month) + "' AND FLD_ParentID IN (SELECT FLD_ID FROM Folders WHERE FLD_Name ='" & oJournal.JournalDate.Year.ToString & "')")
                 Dim Journal_Year As Long = folder.GetFolderIDByCriteria(" FLD_Name ='" & oJournal.JournalDate.Year.ToString & "'")
-                If Journal_type_ID = -1 Then
+                If Journal_Month = -1 Then
                     If Journal_Year = -1 Then
                         udtFolder.Name = oJournal.JournalDate.Year.ToString
                         udtFolder.ParentID = GetMainJournalFolderID()
@@ -248,7 +248,7 @@ Public Class CJournals
                         oJournal.FolderID = folder.Add(udtFolder, cmdJournal)
                         new_folder = True
                     Else
-                        oJournal.FolderID = Journal_type_ID
+                        oJournal.FolderID = Journal_Month
                     End If
 
                 End If
