@@ -327,7 +327,7 @@ Public Class CFolders
             oCmd.Parameters.Add("mvarlngParentID", oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = oFolder.mvarlngParentID
             oCmd.Parameters.Add("mvarenmType", oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = oFolder.mvarenmType
             oCmd.Parameters.Add("mvarlngOptions ", oCmd.GetAdoType(AMFADOType.briterexInteger)).Value = oFolder.mvarlngOptions
-            oCmd.Parameters.Add("DateLastUpdate", oCmd.GetAdoType(AMFADOType.briterexDate)).Value = System.Convert.ToDateTime(Now())
+            oCmd.Parameters.Add("DateLastUpdate", oCmd.GetAdoType(AMFADOType.briterexDate)).Value = Now()
             oCmd.Parameters.Add("Protected", oCmd.GetAdoType(AMFADOType.briterexBoolean)).Value = oFolder.mvarblnProtected
             oCmd.Parameters.Add("ID", oCmd.GetAdoType(AMFADOType.briterexBigInt)).Value = oFolder.ID
 
