@@ -53,7 +53,7 @@ Public Class CScheduleContacts
             Command.Connection = m_Session.Connect2Database()
 
             Command.CommandText = "SELECT * FROM ScheduleUsers WHERE SCH_ID=?"
-            Command.Parameters.Add("ID", Command.GetAdoType(20)).Value = oSCH
+            Command.Parameters.Add("ID", Command.GetAdoType(AMFADOType.briterexBigInt)).Value = oSCH
             oReader = Command.ExecuteReader()
 
             ' Only the first matching row is read; with no match Load stays Nothing.
@@ -99,11 +99,11 @@ Public Class CScheduleContacts
 
             ' Parameters are bound by position to the ? marks, so the order of these Add calls
             ' must match the column list: EventID, ContactID, Status, Comments, ReplyDate.
-            Command.Parameters.Add("EventID", Command.GetAdoType(20)).Value = oSCH.EventID
-            Command.Parameters.Add("ContactID", Command.GetAdoType(20)).Value = oSCH.ContactID
-            Command.Parameters.Add("Status", Command.GetAdoType(20)).Value = oSCH.Status
-            Command.Parameters.Add("Comments", Command.GetAdoType(201)).Value = oSCH.Comments
-            Command.Parameters.Add("ReplyDate", Command.GetAdoType(7)).Value = oSCH.ReplyDate
+            Command.Parameters.Add("EventID", Command.GetAdoType(AMFADOType.briterexBigInt)).Value = oSCH.EventID
+            Command.Parameters.Add("ContactID", Command.GetAdoType(AMFADOType.briterexBigInt)).Value = oSCH.ContactID
+            Command.Parameters.Add("Status", Command.GetAdoType(AMFADOType.briterexBigInt)).Value = oSCH.Status
+            Command.Parameters.Add("Comments", Command.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oSCH.Comments
+            Command.Parameters.Add("ReplyDate", Command.GetAdoType(AMFADOType.briterexDate)).Value = oSCH.ReplyDate
             Command.ExecuteNonQuery()
 
             'get id of new record
@@ -144,12 +144,12 @@ Public Class CScheduleContacts
 
             ' Bound by position: the five SET values first, then ID last for the WHERE clause.
             ' Moving the ID line would write the key into a SET column.
-            Command.Parameters.Add("EventID", Command.GetAdoType(20)).Value = oSCH.EventID
-            Command.Parameters.Add("ContactID", Command.GetAdoType(20)).Value = oSCH.ContactID
-            Command.Parameters.Add("Status", Command.GetAdoType(20)).Value = oSCH.Status
-            Command.Parameters.Add("Comments", Command.GetAdoType(201)).Value = oSCH.Comments
-            Command.Parameters.Add("ReplyDate", Command.GetAdoType(7)).Value = oSCH.ReplyDate
-            Command.Parameters.Add("ID", Command.GetAdoType(20)).Value = oSCH.ID
+            Command.Parameters.Add("EventID", Command.GetAdoType(AMFADOType.briterexBigInt)).Value = oSCH.EventID
+            Command.Parameters.Add("ContactID", Command.GetAdoType(AMFADOType.briterexBigInt)).Value = oSCH.ContactID
+            Command.Parameters.Add("Status", Command.GetAdoType(AMFADOType.briterexBigInt)).Value = oSCH.Status
+            Command.Parameters.Add("Comments", Command.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oSCH.Comments
+            Command.Parameters.Add("ReplyDate", Command.GetAdoType(AMFADOType.briterexDate)).Value = oSCH.ReplyDate
+            Command.Parameters.Add("ID", Command.GetAdoType(AMFADOType.briterexBigInt)).Value = oSCH.ID
 
             Command.CommandType = CommandType.Text
 
@@ -179,7 +179,7 @@ Public Class CScheduleContacts
             Command.Connection = m_Session.Connect2Database()
 
             Command.CommandText = "DELETE FROM ScheduleUsers WHERE SCH_ID=?"
-            Command.Parameters.Add("ID", Command.GetAdoType(20)).Value = SCHID
+            Command.Parameters.Add("ID", Command.GetAdoType(AMFADOType.briterexBigInt)).Value = SCHID
             Command.ExecuteNonQuery()
 
             Delete = True
@@ -213,8 +213,8 @@ Public Class CScheduleContacts
 
             '1. delete values from ScheduleUsers
             Cmd = "DELETE FROM ScheduleUsers WHERE SCH_EventID=? AND SCH_ContactID=?"
-            Command.Parameters.Add("EventID", Command.GetAdoType(20)).Value = EventID
-            Command.Parameters.Add("ContactID", Command.GetAdoType(20)).Value = ContactID
+            Command.Parameters.Add("EventID", Command.GetAdoType(AMFADOType.briterexBigInt)).Value = EventID
+            Command.Parameters.Add("ContactID", Command.GetAdoType(AMFADOType.briterexBigInt)).Value = ContactID
             Command.CommandText = Cmd
             Command.ExecuteNonQuery()
 
@@ -248,7 +248,7 @@ Public Class CScheduleContacts
 
             '1. delete values from ScheduleUsers
             Cmd = "DELETE FROM ScheduleUsers WHERE SCH_EventID=?"
-            Command.Parameters.Add("EventID", Command.GetAdoType(20)).Value = EventID
+            Command.Parameters.Add("EventID", Command.GetAdoType(AMFADOType.briterexBigInt)).Value = EventID
             Command.CommandText = Cmd
             Command.ExecuteNonQuery()
 
@@ -272,7 +272,7 @@ Public Class CScheduleContacts
             Command.Connection = m_Session.Connect2Database()
 
             Command.CommandText = "SELECT * FROM ScheduleUsers WHERE SCH_EventID=?"
-            Command.Parameters.Add("EventID", Command.GetAdoType(20)).Value = EventID
+            Command.Parameters.Add("EventID", Command.GetAdoType(AMFADOType.briterexBigInt)).Value = EventID
             oReader = Command.ExecuteReader()
 
             Clear()
@@ -317,8 +317,8 @@ Public Class CScheduleContacts
                                 "SET SCH_Status=? " & _
                                 "WHERE SCH_ID=?"
 
-            Command.Parameters.Add("Status", Command.GetAdoType(20)).Value = Status
-            Command.Parameters.Add("ID", Command.GetAdoType(20)).Value = SCH_ID
+            Command.Parameters.Add("Status", Command.GetAdoType(AMFADOType.briterexBigInt)).Value = Status
+            Command.Parameters.Add("ID", Command.GetAdoType(AMFADOType.briterexBigInt)).Value = SCH_ID
 
             Command.CommandType = CommandType.Text
 
@@ -354,11 +354,11 @@ Public Class CScheduleContacts
             ' Bound by position: Status, Comments and ReplyDate for SET, then EventID and
             ' ContactID for WHERE. Every row with this event and contact pair is updated, whatever
             ' its SCH_ID.
-            Command.Parameters.Add("Status", Command.GetAdoType(20)).Value = oSchedule.Status
-            Command.Parameters.Add("Comments", Command.GetAdoType(201)).Value = oSchedule.Comments
-            Command.Parameters.Add("ReplyDate", Command.GetAdoType(7)).Value = oSchedule.ReplyDate
-            Command.Parameters.Add("EventID", Command.GetAdoType(20)).Value = oSchedule.EventID
-            Command.Parameters.Add("ContactID", Command.GetAdoType(20)).Value = oSchedule.ContactID
+            Command.Parameters.Add("Status", Command.GetAdoType(AMFADOType.briterexBigInt)).Value = oSchedule.Status
+            Command.Parameters.Add("Comments", Command.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oSchedule.Comments
+            Command.Parameters.Add("ReplyDate", Command.GetAdoType(AMFADOType.briterexDate)).Value = oSchedule.ReplyDate
+            Command.Parameters.Add("EventID", Command.GetAdoType(AMFADOType.briterexBigInt)).Value = oSchedule.EventID
+            Command.Parameters.Add("ContactID", Command.GetAdoType(AMFADOType.briterexBigInt)).Value = oSchedule.ContactID
             Command.CommandType = CommandType.Text
 
 
@@ -380,7 +380,7 @@ Public Class CScheduleContacts
             Command.Connection = m_Session.Connect2Database()
 
             Command.CommandText = "SELECT * FROM ScheduleUsers WHERE SCH_EventID=?"
-            Command.Parameters.Add("EventID", Command.GetAdoType(20)).Value = EventID
+            Command.Parameters.Add("EventID", Command.GetAdoType(AMFADOType.briterexBigInt)).Value = EventID
             oReader = Command.ExecuteReader()
 
             Clear()
@@ -414,7 +414,7 @@ Public Class CScheduleContacts
             Command.Connection = m_Session.Connect2Database()
 
             Command.CommandText = "SELECT * FROM ScheduleUsers WHERE SCH_EventID=?"
-            Command.Parameters.Add("EventID", Command.GetAdoType(20)).Value = EventID
+            Command.Parameters.Add("EventID", Command.GetAdoType(AMFADOType.briterexBigInt)).Value = EventID
             oReader = Command.ExecuteReader()
 
             ' The collection is emptied first, so it then holds exactly the rows for this event,

@@ -227,9 +227,9 @@ Public Class CSession
             Dim strSQL As String
             strSQL = "SELECT * FROM Users WHERE USR_Name=? AND USR_Password=?"
             objCommand.CommandText = strSQL
-            objCommand.Parameters.Add("Name", objCommand.GetAdoType(200))
+            objCommand.Parameters.Add("Name", objCommand.GetAdoType(AMFADOType.briterexVarChar))
             objCommand.Parameters(0).Value = strConnectName
-            objCommand.Parameters.Add("Password", objCommand.GetAdoType(200))
+            objCommand.Parameters.Add("Password", objCommand.GetAdoType(AMFADOType.briterexVarChar))
             objCommand.Parameters(1).Value = strConnectPwd
 
             'execute sql
@@ -510,9 +510,9 @@ Public Class CSession
                         ocm.CommandText = sql
                         ' The event ID is stored negated with user 0; for example, event 42 is
                         ' written as -42.
-                        ocm.Parameters.Add("EventID", ocm.GetAdoType(20)).Value = oEvent.ID * (-1)
-                        ocm.Parameters.Add("UserID", ocm.GetAdoType(20)).Value = 0
-                        ocm.Parameters.Add("ViewAlarmDate", ocm.GetAdoType(7)).Value = Now
+                        ocm.Parameters.Add("EventID", ocm.GetAdoType(AMFADOType.briterexBigInt)).Value = oEvent.ID * (-1)
+                        ocm.Parameters.Add("UserID", ocm.GetAdoType(AMFADOType.briterexBigInt)).Value = 0
+                        ocm.Parameters.Add("ViewAlarmDate", ocm.GetAdoType(AMFADOType.briterexDate)).Value = Now
                         ocm.ExecuteNonQuery()
                         otr.Commit()
 
@@ -533,7 +533,7 @@ Public Class CSession
                                 ' is bound as a parameter.
                                 ocm1.CommandText = "INSERT INTO EventDates values(" + Convert.ToString(oEvent.ID) + ",?)"
                                 ocm1.Parameters.Clear()
-                                ocm1.Parameters.Add("FolderName", ocm1.GetAdoType(7)).Value = oEvent.StartDate
+                                ocm1.Parameters.Add("FolderName", ocm1.GetAdoType(AMFADOType.briterexDate)).Value = oEvent.StartDate
 
                                 ocm1.ExecuteNonQuery()
                                 otr1.commit()
@@ -603,9 +603,9 @@ Public Class CSession
                             ocm.Transaction = otr
                             sql = "insert into ViewedAlarms values(? ,?, ?)"
                             ocm.CommandText = sql
-                            ocm.Parameters.Add("AlarmID", ocm.GetAdoType(20)).Value = oalarm.ID * (-1)
-                            ocm.Parameters.Add("UserID", ocm.GetAdoType(20)).Value = 0
-                            ocm.Parameters.Add("ViewAlarmDate", ocm.GetAdoType(7)).Value = Now
+                            ocm.Parameters.Add("AlarmID", ocm.GetAdoType(AMFADOType.briterexBigInt)).Value = oalarm.ID * (-1)
+                            ocm.Parameters.Add("UserID", ocm.GetAdoType(AMFADOType.briterexBigInt)).Value = 0
+                            ocm.Parameters.Add("ViewAlarmDate", ocm.GetAdoType(AMFADOType.briterexDate)).Value = Now
                             ocm.ExecuteNonQuery()
                             otr.Commit()
                         Catch ex As Exception

@@ -53,7 +53,7 @@ Partial Public Class CTasks
             udtTask = Nothing
 
             strSQL = "SELECT * FROM Tasks WHERE TSK_ID=? ORDER BY TSK_Name"
-            cmdCommand.Parameters.Add("ID", cmdCommand.GetAdoType(20)).Value = TaskID
+            cmdCommand.Parameters.Add("ID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = TaskID
             cmdCommand.CommandText = strSQL
 
             rsADOObject = cmdCommand.ExecuteReader()
@@ -135,20 +135,20 @@ Partial Public Class CTasks
             cmdCommand.Parameters.Clear()
             ' The placeholders are positional, so parameters must be added in the same order as
             ' the column list: 14 columns, 14 parameters.
-            cmdCommand.Parameters.Add("FolderID", cmdCommand.GetAdoType(20)).Value = oTask.FolderID
-            cmdCommand.Parameters.Add("RecurrenceID", cmdCommand.GetAdoType(20)).Value = oTask.RecurrenceID
-            cmdCommand.Parameters.Add("NotificationID", cmdCommand.GetAdoType(20)).Value = oTask.NotificationID
-            cmdCommand.Parameters.Add("CategoryID", cmdCommand.GetAdoType(20)).Value = oTask.CategoryID
-            cmdCommand.Parameters.Add("Priority", cmdCommand.GetAdoType(200)).Value = oTask.Priority
-            cmdCommand.Parameters.Add("StatusID", cmdCommand.GetAdoType(20)).Value = oTask.StatusID
-            cmdCommand.Parameters.Add("Name", cmdCommand.GetAdoType(201)).Value = oTask.Name
-            cmdCommand.Parameters.Add("Description", cmdCommand.GetAdoType(201)).Value = oTask.Description
-            cmdCommand.Parameters.Add("DueDate", cmdCommand.GetAdoType(7)).Value = oTask.DueDate
-            cmdCommand.Parameters.Add("StartDate", cmdCommand.GetAdoType(7)).Value = oTask.StartDate
-            cmdCommand.Parameters.Add("AssignedTo", cmdCommand.GetAdoType(200)).Value = oTask.AssignedTo
-            cmdCommand.Parameters.Add("Completed", cmdCommand.GetAdoType(20)).Value = oTask.Completed
-            cmdCommand.Parameters.Add("DateCompleted", cmdCommand.GetAdoType(7)).Value = oTask.DateCompleted
-            cmdCommand.Parameters.Add("ColorCoding", cmdCommand.GetAdoType(20)).Value = oTask.ColorCodingID
+            cmdCommand.Parameters.Add("FolderID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.FolderID
+            cmdCommand.Parameters.Add("RecurrenceID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.RecurrenceID
+            cmdCommand.Parameters.Add("NotificationID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.NotificationID
+            cmdCommand.Parameters.Add("CategoryID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.CategoryID
+            cmdCommand.Parameters.Add("Priority", cmdCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oTask.Priority
+            cmdCommand.Parameters.Add("StatusID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.StatusID
+            cmdCommand.Parameters.Add("Name", cmdCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oTask.Name
+            cmdCommand.Parameters.Add("Description", cmdCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oTask.Description
+            cmdCommand.Parameters.Add("DueDate", cmdCommand.GetAdoType(AMFADOType.briterexDate)).Value = oTask.DueDate
+            cmdCommand.Parameters.Add("StartDate", cmdCommand.GetAdoType(AMFADOType.briterexDate)).Value = oTask.StartDate
+            cmdCommand.Parameters.Add("AssignedTo", cmdCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oTask.AssignedTo
+            cmdCommand.Parameters.Add("Completed", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.Completed
+            cmdCommand.Parameters.Add("DateCompleted", cmdCommand.GetAdoType(AMFADOType.briterexDate)).Value = oTask.DateCompleted
+            cmdCommand.Parameters.Add("ColorCoding", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.ColorCodingID
 
             cmdCommand.ExecuteNonQuery()
             cmdCommand.Parameters.Clear()
@@ -225,20 +225,20 @@ Partial Public Class CTasks
 
             cmdCommand.Parameters.Clear()
             ' The placeholders are positional; parameter order must match the column list.
-            cmdCommand.Parameters.Add("FolderID", cmdCommand.GetAdoType(20)).Value = oTask.FolderID
-            cmdCommand.Parameters.Add("RecurrenceID", cmdCommand.GetAdoType(20)).Value = oTask.RecurrenceID
-            cmdCommand.Parameters.Add("NotificationID", cmdCommand.GetAdoType(20)).Value = oTask.NotificationID
-            cmdCommand.Parameters.Add("CategoryID", cmdCommand.GetAdoType(20)).Value = oTask.CategoryID
-            cmdCommand.Parameters.Add("Priority", cmdCommand.GetAdoType(200)).Value = oTask.Priority
-            cmdCommand.Parameters.Add("StatusID", cmdCommand.GetAdoType(20)).Value = oTask.StatusID
-            cmdCommand.Parameters.Add("Name", cmdCommand.GetAdoType(201)).Value = oTask.Name
-            cmdCommand.Parameters.Add("Description", cmdCommand.GetAdoType(201)).Value = oTask.Description
-            cmdCommand.Parameters.Add("DueDate", cmdCommand.GetAdoType(7)).Value = oTask.DueDate
-            cmdCommand.Parameters.Add("StartDate", cmdCommand.GetAdoType(7)).Value = oTask.StartDate
-            cmdCommand.Parameters.Add("AssignedTo", cmdCommand.GetAdoType(200)).Value = oTask.AssignedTo
-            cmdCommand.Parameters.Add("Completed", cmdCommand.GetAdoType(20)).Value = oTask.Completed
-            cmdCommand.Parameters.Add("DateCompleted", cmdCommand.GetAdoType(7)).Value = oTask.DateCompleted
-            cmdCommand.Parameters.Add("ColorCoding", cmdCommand.GetAdoType(20)).Value = oTask.ColorCodingID
+            cmdCommand.Parameters.Add("FolderID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.FolderID
+            cmdCommand.Parameters.Add("RecurrenceID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.RecurrenceID
+            cmdCommand.Parameters.Add("NotificationID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.NotificationID
+            cmdCommand.Parameters.Add("CategoryID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.CategoryID
+            cmdCommand.Parameters.Add("Priority", cmdCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oTask.Priority
+            cmdCommand.Parameters.Add("StatusID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.StatusID
+            cmdCommand.Parameters.Add("Name", cmdCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oTask.Name
+            cmdCommand.Parameters.Add("Description", cmdCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oTask.Description
+            cmdCommand.Parameters.Add("DueDate", cmdCommand.GetAdoType(AMFADOType.briterexDate)).Value = oTask.DueDate
+            cmdCommand.Parameters.Add("StartDate", cmdCommand.GetAdoType(AMFADOType.briterexDate)).Value = oTask.StartDate
+            cmdCommand.Parameters.Add("AssignedTo", cmdCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oTask.AssignedTo
+            cmdCommand.Parameters.Add("Completed", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.Completed
+            cmdCommand.Parameters.Add("DateCompleted", cmdCommand.GetAdoType(AMFADOType.briterexDate)).Value = oTask.DateCompleted
+            cmdCommand.Parameters.Add("ColorCoding", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.ColorCodingID
 
             cmdCommand.ExecuteNonQuery()
             cmdCommand.Parameters.Clear()
@@ -341,25 +341,25 @@ Partial Public Class CTasks
             cmdCommand.CommandText = strSQL
 
             cmdCommand.Parameters.Clear()
-            cmdCommand.Parameters.Add("FolderID", cmdCommand.GetAdoType(20)).Value = oTask.FolderID
-            cmdCommand.Parameters.Add("RecurrenceID", cmdCommand.GetAdoType(20)).Value = oTask.RecurrenceID
-            cmdCommand.Parameters.Add("NotificationID", cmdCommand.GetAdoType(20)).Value = oTask.NotificationID
-            cmdCommand.Parameters.Add("CategoryID", cmdCommand.GetAdoType(20)).Value = oTask.CategoryID
-            cmdCommand.Parameters.Add("Priority", cmdCommand.GetAdoType(200)).Value = oTask.Priority
-            cmdCommand.Parameters.Add("StatusID", cmdCommand.GetAdoType(20)).Value = oTask.StatusID
-            cmdCommand.Parameters.Add("Name", cmdCommand.GetAdoType(201)).Value = oTask.Name
-            cmdCommand.Parameters.Add("Description", cmdCommand.GetAdoType(201)).Value = oTask.Description
-            cmdCommand.Parameters.Add("DueDate", cmdCommand.GetAdoType(7)).Value = oTask.DueDate
-            cmdCommand.Parameters.Add("StartDate", cmdCommand.GetAdoType(7)).Value = oTask.StartDate
-            cmdCommand.Parameters.Add("AssignedTo", cmdCommand.GetAdoType(200)).Value = oTask.AssignedTo
-            cmdCommand.Parameters.Add("Completed", cmdCommand.GetAdoType(20)).Value = oTask.Completed
-            cmdCommand.Parameters.Add("DateCompleted", cmdCommand.GetAdoType(7)).Value = oTask.DateCompleted
+            cmdCommand.Parameters.Add("FolderID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.FolderID
+            cmdCommand.Parameters.Add("RecurrenceID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.RecurrenceID
+            cmdCommand.Parameters.Add("NotificationID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.NotificationID
+            cmdCommand.Parameters.Add("CategoryID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.CategoryID
+            cmdCommand.Parameters.Add("Priority", cmdCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oTask.Priority
+            cmdCommand.Parameters.Add("StatusID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.StatusID
+            cmdCommand.Parameters.Add("Name", cmdCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oTask.Name
+            cmdCommand.Parameters.Add("Description", cmdCommand.GetAdoType(AMFADOType.briterexLongVarChar)).Value = oTask.Description
+            cmdCommand.Parameters.Add("DueDate", cmdCommand.GetAdoType(AMFADOType.briterexDate)).Value = oTask.DueDate
+            cmdCommand.Parameters.Add("StartDate", cmdCommand.GetAdoType(AMFADOType.briterexDate)).Value = oTask.StartDate
+            cmdCommand.Parameters.Add("AssignedTo", cmdCommand.GetAdoType(AMFADOType.briterexVarChar)).Value = oTask.AssignedTo
+            cmdCommand.Parameters.Add("Completed", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.Completed
+            cmdCommand.Parameters.Add("DateCompleted", cmdCommand.GetAdoType(AMFADOType.briterexDate)).Value = oTask.DateCompleted
             ' The last-update stamp is the local clock at save time, not a value taken from the
             ' task.
-            cmdCommand.Parameters.Add("DateLastUpdate", cmdCommand.GetAdoType(7)).Value = Convert.ToDateTime(Now)
-            cmdCommand.Parameters.Add("ColorCoding", cmdCommand.GetAdoType(20)).Value = oTask.ColorCodingID
+            cmdCommand.Parameters.Add("DateLastUpdate", cmdCommand.GetAdoType(AMFADOType.briterexDate)).Value = Convert.ToDateTime(Now)
+            cmdCommand.Parameters.Add("ColorCoding", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.ColorCodingID
 
-            cmdCommand.Parameters.Add("ID", cmdCommand.GetAdoType(20)).Value = oTask.ID
+            cmdCommand.Parameters.Add("ID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.ID
 
             cmdCommand.ExecuteNonQuery()
 
@@ -419,7 +419,7 @@ Partial Public Class CTasks
             cmdCommand.CommandText = strSQL
 
             cmdCommand.Parameters.Clear()
-            cmdCommand.Parameters.Add("ID", cmdCommand.GetAdoType(20)).Value = lngTaskID
+            cmdCommand.Parameters.Add("ID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = lngTaskID
 
             cmdCommand.ExecuteNonQuery()
 
@@ -1259,7 +1259,7 @@ Partial Public Class CTasks
 
             cmdCommand.CommandText = strSQL
             ' The folder ID is bound as a parameter; only the sort column is concatenated.
-            cmdCommand.Parameters.Add("FolderID", cmdCommand.GetAdoType(20)).Value = udtTask.FolderID
+            cmdCommand.Parameters.Add("FolderID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = udtTask.FolderID
 
             rsADOObject = cmdCommand.ExecuteReader()
 
@@ -1319,7 +1319,7 @@ Partial Public Class CTasks
             End If
 
             cmdCommand.CommandText = strSQL
-            cmdCommand.Parameters.Add("FolderID", cmdCommand.GetAdoType(20)).Value = udtTask.FolderID
+            cmdCommand.Parameters.Add("FolderID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = udtTask.FolderID
 
             rsADOObject = cmdCommand.ExecuteReader()
 
@@ -1383,7 +1383,7 @@ Partial Public Class CTasks
             End If
 
             cmdCommand.CommandText = strSQL
-            cmdCommand.Parameters.Add("FolderID", cmdCommand.GetAdoType(3)).Value = udtTask.FolderID
+            cmdCommand.Parameters.Add("FolderID", cmdCommand.GetAdoType(AMFADOType.briterexInteger)).Value = udtTask.FolderID
 
             rsADOObject = cmdCommand.ExecuteReader()
             blnReturnNext = False
@@ -1449,7 +1449,7 @@ Partial Public Class CTasks
             End If
 
             cmdCommand.CommandText = strSQL
-            cmdCommand.Parameters.Add("FolderID", cmdCommand.GetAdoType(3)).Value = udtTask.FolderID
+            cmdCommand.Parameters.Add("FolderID", cmdCommand.GetAdoType(AMFADOType.briterexInteger)).Value = udtTask.FolderID
 
             rsADOObject = cmdCommand.ExecuteReader
             blnReturnPrevious = False
