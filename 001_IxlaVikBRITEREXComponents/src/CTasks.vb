@@ -356,7 +356,7 @@ Partial Public Class CTasks
             cmdCommand.Parameters.Add("DateCompleted", cmdCommand.GetAdoType(AMFADOType.briterexDate)).Value = oTask.DateCompleted
             ' The last-update stamp is the local clock at save time, not a value taken from the
             ' task.
-            cmdCommand.Parameters.Add("DateLastUpdate", cmdCommand.GetAdoType(AMFADOType.briterexDate)).Value = Convert.ToDateTime(Now)
+            cmdCommand.Parameters.Add("DateLastUpdate", cmdCommand.GetAdoType(AMFADOType.briterexDate)).Value = Now
             cmdCommand.Parameters.Add("ColorCoding", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.ColorCodingID
 
             cmdCommand.Parameters.Add("ID", cmdCommand.GetAdoType(AMFADOType.briterexBigInt)).Value = oTask.ID
@@ -803,8 +803,8 @@ Partial Public Class CTasks
                     .WriteLine("Message:   " & oTask.Notification.Message)
                     .WriteLine("Recurrence")
 
-                    Dim Day, GOODay As String
-                    GOODay = ""
+                    Dim Day, OccurDays As String
+                    OccurDays = ""
 
                     ' Options1 and Options2 change meaning with the type, as the labels show. For
                     ' daily, Options1 is the day interval. For weekly, it is the week interval.
@@ -827,27 +827,27 @@ Partial Public Class CTasks
                             .WriteLine("Occur in the following days:")
 
                             If oTask.Recurrence.Monday Then _
-                                GOODay = GOODay & "Monday "
+                                OccurDays = OccurDays & "Monday "
 
                             If oTask.Recurrence.Tuesday Then _
-                                GOODay = GOODay & "Tuesday "
+                                OccurDays = OccurDays & "Tuesday "
 
                             If oTask.Recurrence.Wendsday Then _
-                                GOODay = GOODay & "Wendsday "
+                                OccurDays = OccurDays & "Wendsday "
 
                             If oTask.Recurrence.Thursday Then _
-                                GOODay = GOODay & "Thursday "
+                                OccurDays = OccurDays & "Thursday "
 
                             If oTask.Recurrence.Friday Then _
-                                GOODay = GOODay & "Friday "
+                                OccurDays = OccurDays & "Friday "
 
                             If oTask.Recurrence.Saturday Then _
-                                GOODay = GOODay & "Saturday "
+                                OccurDays = OccurDays & "Saturday "
 
                             If oTask.Recurrence.Sunday Then _
-                                GOODay = GOODay & "Sunday "
+                                OccurDays = OccurDays & "Sunday "
 
-                            .WriteLine(GOODay)
+                            .WriteLine(OccurDays)
 
                         Case CRecurrence.RecurrenceType.REC_MONTHLY
                             .WriteLine("Type:   Monthly")
@@ -949,7 +949,7 @@ Partial Public Class CTasks
     ''' Nothing, and VB concatenation treats that as an empty string.
     ''' </summary>
     Public Function Copy(ByRef oTask As CTask) As String
-        Dim Day, GOODay As String
+        Dim Day, OccurDays As String
         Dim oNotes As CNotes = New CNotes(m_Session)
 
         Try
@@ -983,7 +983,7 @@ Partial Public Class CTasks
                 Copy &= "Message:   " & oTask.Notification.Message & vbCrLf
                 Copy &= "Recurrence" & vbCrLf
 
-                GOODay = ""
+                OccurDays = ""
 
                 Select Case oTask.Recurrence.RType
                     Case CRecurrence.RecurrenceType.REC_EMPTY
@@ -1003,27 +1003,27 @@ Partial Public Class CTasks
                         Copy &= "Occur in the following days:" & vbCrLf
 
                         If oTask.Recurrence.Monday Then _
-                            GOODay = GOODay & "Monday "
+                            OccurDays = OccurDays & "Monday "
 
                         If oTask.Recurrence.Tuesday Then _
-                            GOODay = GOODay & "Tuesday "
+                            OccurDays = OccurDays & "Tuesday "
 
                         If oTask.Recurrence.Wendsday Then _
-                            GOODay = GOODay & "Wendsday "
+                            OccurDays = OccurDays & "Wendsday "
 
                         If oTask.Recurrence.Thursday Then _
-                            GOODay = GOODay & "Thursday "
+                            OccurDays = OccurDays & "Thursday "
 
                         If oTask.Recurrence.Friday Then _
-                            GOODay = GOODay & "Friday "
+                            OccurDays = OccurDays & "Friday "
 
                         If oTask.Recurrence.Saturday Then _
-                            GOODay = GOODay & "Saturday "
+                            OccurDays = OccurDays & "Saturday "
 
                         If oTask.Recurrence.Sunday Then _
-                            GOODay = GOODay & "Sunday "
+                            OccurDays = OccurDays & "Sunday "
 
-                        Copy &= GOODay & vbCrLf
+                        Copy &= OccurDays & vbCrLf
 
                     Case CRecurrence.RecurrenceType.REC_MONTHLY
                         Copy &= "Type:   Monthly" & vbCrLf
@@ -1096,7 +1096,7 @@ Partial Public Class CTasks
                             Copy &= "Occurrences number:   " & oTask.Recurrence.OccurencesNo & vbCrLf
                         Else
                             If oTask.Recurrence.EndDate <> Date.FromOADate(0) Then
-                                Copy &= "End on:   " & Format(CDate(oTask.Recurrence.EndDate), "Short Date") & vbCrLf
+                                Copy &= "End on:   " & Format(oTask.Recurrence.EndDate, "Short Date") & vbCrLf
                             Else
                                 Copy &= "End on:   No end" & vbCrLf
                             End If
