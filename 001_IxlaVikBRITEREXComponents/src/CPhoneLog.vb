@@ -139,21 +139,21 @@ Public Class CPhoneLog
 
     Public ReadOnly Property IsAdministrator() As Boolean
         Get
-            Return (m_Rights And 1) <> 0
+            Return (m_Rights And USR_RIGHTS_ADMINISTRATOR) <> 0
         End Get
     End Property
 
 
     Public ReadOnly Property IsDataEditor() As Boolean
         Get
-            Return (m_Rights And 2) <> 0
+            Return (m_Rights And USR_RIGHTS_DATAEDIT) <> 0
         End Get
     End Property
 
 
     Public ReadOnly Property IsDataViewer() As Boolean
         Get
-            Return (m_Rights And 4) <> 0
+            Return (m_Rights And USR_RIGHTS_DATAVIEW) <> 0
         End Get
     End Property
 

@@ -134,19 +134,19 @@ Public Class CUser
 		Get
 			' Rights is a bit mask: 1 administrator, 2 data editor, 4 data viewer. For example
 			' 6 gives editor and viewer but not administrator.
-			IsAdministrator = ((m_Rights And 1) <> 0)
+			IsAdministrator = ((m_Rights And USR_RIGHTS_ADMINISTRATOR) <> 0)
 		End Get
 	End Property
 
 	Public ReadOnly Property IsDataEditor() As Boolean
 		Get
-			IsDataEditor = ((m_Rights And 2) <> 0)
+			IsDataEditor = ((m_Rights And USR_RIGHTS_DATAEDIT) <> 0)
 		End Get
 	End Property
 
 	Public ReadOnly Property IsDataViewer() As Boolean
 		Get
-			IsDataViewer = ((m_Rights And 4) <> 0)
+			IsDataViewer = ((m_Rights And USR_RIGHTS_DATAVIEW) <> 0)
 		End Get
 	End Property
 
