@@ -139,17 +139,17 @@ Partial Public Class CAMFIO
     ''' </summary>
     Private Function ImportTasksFromOutlook(ByRef BRITEREXFolder As IxlaVik.BRITEREXComponents.CFolder, ByVal udtMode As IMPORTEXPORT_OUTLOOK_MODE) As Boolean
         Dim objBRITEREXTask As New IxlaVik.BRITEREXComponents.CTask
-        Dim ov
-        Dim o
+        Dim objOutlook
+        Dim objNamespace
         Dim oTasksFolder
 
         Try
             ' Late-bound, so Outlook must be installed to run this.
-            ov = CreateObject("Outlook.Application")
-            o = ov.GetNamespace("MAPI")
+            objOutlook = CreateObject("Outlook.Application")
+            objNamespace = objOutlook.GetNamespace("MAPI")
             
             'Get the Tasks folder
-            oTasksFolder = o.GetDefaultFolder(CShort(13))
+            oTasksFolder = objNamespace.GetDefaultFolder(CShort(13))
 
             ImportTasksFromOutlook = ImportTasksFromOutlookFolder(BRITEREXFolder, oTasksFolder, udtMode)
 
@@ -159,8 +159,8 @@ Partial Public Class CAMFIO
             Throw New Exception("CAMFIO ImportTasksFromOutlook: " & Ex.Message)
         Finally
             oTasksFolder = Nothing
-            o = Nothing
-            ov = Nothing
+            objNamespace = Nothing
+            objOutlook = Nothing
         End Try
     End Function
 

@@ -16,8 +16,8 @@ Partial Public Class CAMFIO
     Private Function ExportEvents2Outlook(ByRef oEvents As IxlaVik.BRITEREXComponents.CEvents, ByVal Mode As IMPORTEXPORT_OUTLOOK_MODE) As Boolean
         Dim IsFound As Boolean
         Dim oOutlookApp As Outlook.Application
-        Dim oBRITEREXNameSpace As Outlook.NameSpace
-        Dim oBRITEREXDefaultFolder As Outlook.MAPIFolder
+        Dim oOutlookNameSpace As Outlook.NameSpace
+        Dim oOutlookDefaultFolder As Outlook.MAPIFolder
         Dim olAppointment As Outlook.AppointmentItem
         Dim olAppointmentItems As Outlook.Items
         Dim oEvent As IxlaVik.BRITEREXComponents.CEvent
@@ -31,11 +31,11 @@ Partial Public Class CAMFIO
 
         Try
             oOutlookApp = New Outlook.ApplicationClass
-            oBRITEREXNameSpace = oOutlookApp.GetNamespace("MAPI")
-            oBRITEREXDefaultFolder = oBRITEREXNameSpace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar)
+            oOutlookNameSpace = oOutlookApp.GetNamespace("MAPI")
+            oOutlookDefaultFolder = oOutlookNameSpace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar)
             ' Fetched once, before the loop, and scanned in full for every event, so matching
             ' costs events times appointments.
-            olAppointmentItems = oBRITEREXDefaultFolder.Items
+            olAppointmentItems = oOutlookDefaultFolder.Items
             For Each oEvent In oEvents
                 With oEvent
                     Select Case Mode
@@ -127,8 +127,8 @@ Partial Public Class CAMFIO
         Finally
             ' This only drops the references. The mail client is not closed here.
             olAppointmentItems = Nothing
-            oBRITEREXDefaultFolder = Nothing
-            oBRITEREXNameSpace = Nothing
+            oOutlookDefaultFolder = Nothing
+            oOutlookNameSpace = Nothing
             oOutlookApp = Nothing
             ' The box is shown on failure too, before the exception reaches the caller. It then
             ' counts only the events done before the error.

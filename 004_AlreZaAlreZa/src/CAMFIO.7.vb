@@ -216,12 +216,12 @@ Partial Public Class CAMFIO
       Dim i As Integer = 0
       Dim oApp As Outlook.Application
       Dim ons As Outlook.NameSpace
-      Dim calFolder As Outlook.MAPIFolder
+      Dim taskFolder As Outlook.MAPIFolder
       Try
          oApp = New Outlook.ApplicationClass()
          ons = oApp.GetNamespace("MAPI")
-         calFolder = ons.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderTasks)
-         oItems = calFolder.Items
+         taskFolder = ons.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderTasks)
+         oItems = taskFolder.Items
          Dim ti As Outlook.TaskItem
          Dim oTask As CTask
          For Each oTask In oTasks
@@ -348,7 +348,7 @@ Partial Public Class CAMFIO
       Finally
          ' Only the references are dropped here; Outlook is not quit.
          oItems = Nothing
-         calFolder = Nothing
+         taskFolder = Nothing
          ons = Nothing
          oApp = Nothing
          msg = "Successfully exported " & dItems & " items."

@@ -380,11 +380,11 @@ Partial Public Class CAMFIO
         Dim lCounter As Integer, lCounterError As Integer
         Dim oNote As IxlaVik.BRITEREXComponents.CNote
         Dim oFldr As Outlook.MAPIFolder
-        Dim oNFldr As Outlook.Application
+        Dim oOutlookApp As Outlook.Application
         Dim oItems As Outlook.Items
         Dim oNSpc As Outlook.NameSpace
         Dim lCounter1 As Long, lCounter2 As Long
-        Dim oOotItem As Outlook.NoteItem
+        Dim oNoteItem As Outlook.NoteItem
         Dim Match As Boolean
 
         msg = ""
@@ -392,8 +392,8 @@ Partial Public Class CAMFIO
         lCounterError = 0
 
         Try
-            oNFldr = New Outlook.Application
-            oNSpc = oNFldr.GetNamespace("MAPI")
+            oOutlookApp = New Outlook.Application
+            oNSpc = oOutlookApp.GetNamespace("MAPI")
             oFldr = oNSpc.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderNotes)
             oItems = oFldr.Items
 
@@ -404,50 +404,50 @@ Partial Public Class CAMFIO
                 ' ones unchanged.
                 Select Case Mode
                     Case IMPORTEXPORT_OUTLOOK_MODE.IEOM_ADDALL
-                        oOotItem = oNFldr.CreateItem(Outlook.OlItemType.olNoteItem)
+                        oNoteItem = oOutlookApp.CreateItem(Outlook.OlItemType.olNoteItem)
                         With oNote
                             ' NoteItem.Subject is read-only and Outlook takes it from the first
                             ' line of Body. The Body therefore starts with the note's Title, so a
                             ' later export can match the note by Subject.
-                            oOotItem.Body = .Title & vbNewLine & .Text
+                            oNoteItem.Body = .Title & vbNewLine & .Text
                         End With
-                        oOotItem.Save()
+                        oNoteItem.Save()
                     Case IMPORTEXPORT_OUTLOOK_MODE.IEOM_AMFOVEROUTLOOK
                         Match = False
                         ' Outlook Items is 1-based. Every note scans the whole folder, so the work
                         ' grows with notes times Outlook items.
                         For lCounter1 = 1 To oItems.Count
-                            oOotItem = oItems.Item(lCounter1)
+                            oNoteItem = oItems.Item(lCounter1)
                             ' Option Compare Text makes this comparison case-insensitive, so
                             ' titles differing only in case count as a match. Only the first
                             ' matching Outlook note is overwritten.
-                            If oOotItem.Subject = oNote.Title Then
+                            If oNoteItem.Subject = oNote.Title Then
                                 Match = True
                                 Exit For
                             End If
                         Next lCounter1
                         If Match = False Then
-                            oOotItem = oNFldr.CreateItem(Outlook.OlItemType.olNoteItem)
+                            oNoteItem = oOutlookApp.CreateItem(Outlook.OlItemType.olNoteItem)
                         End If
                         With oNote
-                            oOotItem.Body = .Title & vbNewLine & .Text
+                            oNoteItem.Body = .Title & vbNewLine & .Text
                         End With
-                        oOotItem.Save()
+                        oNoteItem.Save()
                     Case IMPORTEXPORT_OUTLOOK_MODE.IEOM_OUTLOOKOVERAMF
                         Match = False
                         For lCounter2 = 1 To oItems.Count
-                            oOotItem = oItems.Item(lCounter2)
-                            If oOotItem.Subject = oNote.Title Then
+                            oNoteItem = oItems.Item(lCounter2)
+                            If oNoteItem.Subject = oNote.Title Then
                                 Match = True
                                 Exit For
                             End If
                         Next lCounter2
                         If Match = False Then
-                            oOotItem = oNFldr.CreateItem(Outlook.OlItemType.olNoteItem)
+                            oNoteItem = oOutlookApp.CreateItem(Outlook.OlItemType.olNoteItem)
                             With oNote
-                                oOotItem.Body = .Title & vbNewLine & .Text
+                                oNoteItem.Body = .Title & vbNewLine & .Text
                             End With
-                            oOotItem.Save()
+                            oNoteItem.Save()
                         End If
                 End Select
                 ' Counts every note in the loop, including notes that OUTLOOKOVERAMF mode leaves
@@ -463,7 +463,7 @@ Partial Public Class CAMFIO
             oItems = Nothing
             oFldr = Nothing
             oNSpc = Nothing
-            oNFldr = Nothing
+            oOutlookApp = Nothing
             msg = "Successfully exported " & lCounter & " items."
             MsgBox(msg, MsgBoxStyle.OkOnly + MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
         End Try
