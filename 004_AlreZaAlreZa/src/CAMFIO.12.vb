@@ -240,7 +240,7 @@ Partial Public Class CAMFIO
 
                             ' Every imported contact is placed in the main folder, whatever folder
                             ' is passed in.
-                            BRITEREXContact.FolderID = BRITEREXFolders.GetMainFolderID(1)
+                            BRITEREXContact.FolderID = BRITEREXFolders.GetMainFolderID(IxlaVik.BRITEREXComponents.CFolder.FolderType.FT_CONTACTS)
                             If BRITEREXContacts.AddContacts(BRITEREXContact) <> True Then
                                 NumErrorContact = NumErrorContact + 1
                             End If

@@ -43,8 +43,8 @@ Partial Public Class CAMFIO
                 ' as errors.
                 oContact = TryCast(contactEntry, Outlook.ContactItem)
                 If Not oContact Is Nothing Then
-                    ' Contacts from every subfolder land in the same folder, GetMainFolderID(1).
-                    Contact.FolderID = ContactFolders.GetMainFolderID(1)
+                    ' Contacts from every subfolder land in the same folder, GetMainFolderID(FT_CONTACTS).
+                    Contact.FolderID = ContactFolders.GetMainFolderID(CFolder.FolderType.FT_CONTACTS)
                     ' Left cuts each value to its stored width, e.g. a 40-character last name
                     ' keeps its first 32 characters.
                     Contact.LastName = Left(contactEntry.LastName, 32)

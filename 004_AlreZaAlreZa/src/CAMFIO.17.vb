@@ -64,7 +64,7 @@ Partial Public Class CAMFIO
                             ' row throws, which stops the import; rows already added stay.
                             Dim LineArray = Split(Line, strDelimiter)
 
-                            objBRITEREXTask.FolderID = BRITEREXFols.GetMainFolderID(2)
+                            objBRITEREXTask.FolderID = BRITEREXFols.GetMainFolderID(CFolder.FolderType.FT_TASKS)
                             objBRITEREXTask.CategoryID = GetCategoryIDByName(LineArray(0))
                             objBRITEREXTask.Name = LineArray(1)
                             objBRITEREXTask.Description = LineArray(2)
@@ -149,7 +149,7 @@ Partial Public Class CAMFIO
             objNamespace = objOutlook.GetNamespace("MAPI")
             
             'Get the Tasks folder
-            oTasksFolder = objNamespace.GetDefaultFolder(CShort(13))
+            oTasksFolder = objNamespace.GetDefaultFolder(olFolderTasks)
 
             ImportTasksFromOutlook = ImportTasksFromOutlookFolder(BRITEREXFolder, oTasksFolder, udtMode)
 
@@ -195,7 +195,7 @@ Partial Public Class CAMFIO
 
                 If Not olTask Is Nothing Then
                     'transfer the Task into BRITEREX Task
-                    objBRITEREXTask.FolderID = BRITEREXFols.GetMainFolderID(2)
+                    objBRITEREXTask.FolderID = BRITEREXFols.GetMainFolderID(CFolder.FolderType.FT_TASKS)
                     ' Subjects longer than 255 characters are cut to 255.
                     objBRITEREXTask.Name = Left(oTask.Subject, 255)
                     objBRITEREXTask.Description = oTask.Body

@@ -14,7 +14,7 @@ Partial Public Class CAMFIO
     ''' <summary>
     ''' Fields are double-quoted, with "" for an embedded quote. The columns are category name,
     ''' text, start date, reminder and last-update date. Every alarm goes to the folder
-    ''' GetMainFolderID(6) returns.
+    ''' GetMainFolderID(FT_ALARMS) returns.
     ''' </summary>
     Private Function ImportAlarmsFromCSV(ByRef BRITEREXFolder As BRITEREXComponents.CFolder, ByRef FileName As String) As Boolean
 
@@ -140,7 +140,7 @@ Partial Public Class CAMFIO
                         If ArrOut1(4) = "" Or ArrOut1(4) = "0000-00-00" Then ArrOut1(4) = "1899-12-30"
                         tempdate = Split(ArrOut1(4), "-", , CompareMethod.Text)
                         objAlarm.DateLastUpdate = New Date(tempdate(0), tempdate(1), tempdate(2))
-                        objAlarm.FolderID = objFolders.GetMainFolderID(6)
+                        objAlarm.FolderID = objFolders.GetMainFolderID(BRITEREXComponents.CFolder.FolderType.FT_ALARMS)
 
                         If Not objAlarms.AddAlarms(objAlarm) Then
 
@@ -227,7 +227,7 @@ Partial Public Class CAMFIO
                         AlarmData = Split(Line, FieldSplitOn)
 
 
-                        objAlarm.FolderID = objFolders.GetMainFolderID(6)
+                        objAlarm.FolderID = objFolders.GetMainFolderID(BRITEREXComponents.CFolder.FolderType.FT_ALARMS)
                         objAlarm.CategoryID = GetCategoryIDByName(AlarmData(0))
 
                         objAlarm.Text = AlarmData(1)

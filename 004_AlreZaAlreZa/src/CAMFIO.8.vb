@@ -185,12 +185,12 @@ Partial Public Class CAMFIO
                     ' column and is left out.
                     .CommandText = "INSERT INTO Notes (NOT_FolderID,NOT_CategoryID,NOT_Text,NOT_Title,NOT_DateLastUpdate,NOT_ColorCodingID) VALUES (?,?,?,?,?,?)"
                     .Parameters.Clear()
-                    .Parameters.Add("FolderID", .GetAdoType(3)).Value = oNote.FolderID
-                    .Parameters.Add("CategoryID", .GetAdoType(3)).Value = oNote.CategoryID
-                    .Parameters.Add("Text", .GetAdoType(201)).Value = oNote.Text
-                    .Parameters.Add("Title", .GetAdoType(201)).Value = oNote.Title
-                    .Parameters.Add("DateLastUpdate", .GetAdoType(7)).Value = oNote.DateLastUpdate
-                    .Parameters.Add("ColorCodingID", .GetAdoType(20)).Value = oNote.ColorCodingID
+                    .Parameters.Add("FolderID", .GetAdoType(CAMFADO.AMFADOType.briterexInteger)).Value = oNote.FolderID
+                    .Parameters.Add("CategoryID", .GetAdoType(CAMFADO.AMFADOType.briterexInteger)).Value = oNote.CategoryID
+                    .Parameters.Add("Text", .GetAdoType(CAMFADO.AMFADOType.briterexLongVarChar)).Value = oNote.Text
+                    .Parameters.Add("Title", .GetAdoType(CAMFADO.AMFADOType.briterexLongVarChar)).Value = oNote.Title
+                    .Parameters.Add("DateLastUpdate", .GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = oNote.DateLastUpdate
+                    .Parameters.Add("ColorCodingID", .GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oNote.ColorCodingID
                     .ExecuteNonQuery()
                 End With
                 lCounter += 1

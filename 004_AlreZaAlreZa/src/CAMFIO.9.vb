@@ -149,18 +149,18 @@ Partial Public Class CAMFIO
                 ' The same command is reused for every row, so the parameters are cleared each
                 ' time to keep them from piling up.
                 oADOCommand.Parameters.Clear()
-                oADOCommand.Parameters.Add("FolderID", oADOCommand.GetAdoType(20)).Value = oAlarm.FolderID
-                oADOCommand.Parameters.Add("CategoryID", oADOCommand.GetAdoType(20)).Value = oAlarm.CategoryID
-                oADOCommand.Parameters.Add("NotificationID", oADOCommand.GetAdoType(20)).Value = oAlarm.NotificationID
-                oADOCommand.Parameters.Add("RecurrenceID", oADOCommand.GetAdoType(20)).Value = oAlarm.RecurrenceID
-                oADOCommand.Parameters.Add("AttachementID", oADOCommand.GetAdoType(20)).Value = oAlarm.AttachementID
-                oADOCommand.Parameters.Add("Text", oADOCommand.GetAdoType(200)).Value = oAlarm.Text
-                oADOCommand.Parameters.Add("StartDate", oADOCommand.GetAdoType(7)).Value = oAlarm.StartDate
-                oADOCommand.Parameters.Add("ReminderDate", oADOCommand.GetAdoType(7)).Value = oAlarm.ReminderDate
-                oADOCommand.Parameters.Add("Status", oADOCommand.GetAdoType(2)).Value = oAlarm.Status
-                oADOCommand.Parameters.Add("Reminder", oADOCommand.GetAdoType(20)).Value = oAlarm.Reminder
-                oADOCommand.Parameters.Add("DateLastUpdate", oADOCommand.GetAdoType(7)).Value = oAlarm.DateLastUpdate
-                oADOCommand.Parameters.Add("ColorCodingID", oADOCommand.GetAdoType(20)).Value = oAlarm.ColorCodingID
+                oADOCommand.Parameters.Add("FolderID", oADOCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oAlarm.FolderID
+                oADOCommand.Parameters.Add("CategoryID", oADOCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oAlarm.CategoryID
+                oADOCommand.Parameters.Add("NotificationID", oADOCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oAlarm.NotificationID
+                oADOCommand.Parameters.Add("RecurrenceID", oADOCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oAlarm.RecurrenceID
+                oADOCommand.Parameters.Add("AttachementID", oADOCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oAlarm.AttachementID
+                oADOCommand.Parameters.Add("Text", oADOCommand.GetAdoType(CAMFADO.AMFADOType.briterexVarChar)).Value = oAlarm.Text
+                oADOCommand.Parameters.Add("StartDate", oADOCommand.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = oAlarm.StartDate
+                oADOCommand.Parameters.Add("ReminderDate", oADOCommand.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = oAlarm.ReminderDate
+                oADOCommand.Parameters.Add("Status", oADOCommand.GetAdoType(CAMFADO.AMFADOType.briterexSmallInt)).Value = oAlarm.Status
+                oADOCommand.Parameters.Add("Reminder", oADOCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oAlarm.Reminder
+                oADOCommand.Parameters.Add("DateLastUpdate", oADOCommand.GetAdoType(CAMFADO.AMFADOType.briterexDate)).Value = oAlarm.DateLastUpdate
+                oADOCommand.Parameters.Add("ColorCodingID", oADOCommand.GetAdoType(CAMFADO.AMFADOType.briterexBigInt)).Value = oAlarm.ColorCodingID
                 oADOCommand.ExecuteNonQuery()
                 lExportCounter += 1
             Next oAlarm
