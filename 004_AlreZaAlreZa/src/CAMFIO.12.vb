@@ -34,7 +34,7 @@ Partial Public Class CAMFIO
             Dim intIndex0 As Long
             Dim intIndex1 As Long
             Dim intIndex2 As Long
-            Dim Contacts As Object
+            Dim DateParts As Object
             Dim i As Long
             Dim j As Long
             Dim StrChar As String
@@ -130,8 +130,8 @@ Partial Public Class CAMFIO
                             ' part throws here, which stops the whole import in the Catch rather
                             ' than skipping this row.
                             If arrRecords(6) = "" Or arrRecords(6) = "0000-00-00" Then arrRecords(6) = "1899-12-30"
-                            Contacts = Split(arrRecords(6), "-")
-                            BRITEREXContact.BirthDate = New Date(Contacts(0), Contacts(1), Contacts(2))
+                            DateParts = Split(arrRecords(6), "-")
+                            BRITEREXContact.BirthDate = New Date(DateParts(0), DateParts(1), DateParts(2))
                             '7.Personal Address
                             arrRecords(7) = Replace(arrRecords(7), """""", "@#")
                             arrRecords(7) = Replace(arrRecords(7), """", "")
@@ -207,8 +207,8 @@ Partial Public Class CAMFIO
                             '34.LastMeetingDate
                             arrRecords(34) = Replace(arrRecords(34), """", "")
                             If arrRecords(34) = "" Or arrRecords(34) = "0000-00-00" Then arrRecords(34) = "1899-12-30"
-                            Contacts = Split(arrRecords(34), "-")
-                            BRITEREXContact.LastmeetingDate = New Date(Contacts(0), Contacts(1), Contacts(2))
+                            DateParts = Split(arrRecords(34), "-")
+                            BRITEREXContact.LastmeetingDate = New Date(DateParts(0), DateParts(1), DateParts(2))
                             '35.Referred By
                             BRITEREXContact.ReferredBy = arrRecords(35)
                             '36.Notes
@@ -219,8 +219,8 @@ Partial Public Class CAMFIO
                             '37.Anniversary 
                             arrRecords(37) = Replace(arrRecords(37), """", "")
                             If arrRecords(37) = "" Or arrRecords(37) = "0000-00-00" Then arrRecords(37) = "1899-12-30"
-                            Contacts = Split(arrRecords(37), "-")
-                            BRITEREXContact.Anniversary = New Date(Contacts(0), Contacts(1), Contacts(2))
+                            DateParts = Split(arrRecords(37), "-")
+                            BRITEREXContact.Anniversary = New Date(DateParts(0), DateParts(1), DateParts(2))
                             '38.User Field 1
                             arrRecords(38) = Replace(arrRecords(38), """""", "@#")
                             arrRecords(38) = Replace(arrRecords(38), """", "")
@@ -234,9 +234,9 @@ Partial Public Class CAMFIO
                             '40.Date Modified
                             arrRecords(40) = Replace(arrRecords(40), """", "")
                             If arrRecords(40) = "" Or arrRecords(40) = "0000-00-00" Then arrRecords(40) = "1899-12-30"
-                            Contacts = Split(arrRecords(40), "-")
-                            'Contacts(0) = Year - Contacts(1) = Month - Contacts(2) = Day
-                            BRITEREXContact.DateLastUpdate = New Date(Contacts(0), Contacts(1), Contacts(2))
+                            DateParts = Split(arrRecords(40), "-")
+                            'DateParts(0) = Year - DateParts(1) = Month - DateParts(2) = Day
+                            BRITEREXContact.DateLastUpdate = New Date(DateParts(0), DateParts(1), DateParts(2))
 
                             ' Every imported contact is placed in the main folder, whatever folder
                             ' is passed in.

@@ -25,7 +25,7 @@ Partial Public Class CAMFIO
         Dim MessageText As String
         MessageText = ""
 
-        Dim ExportedItems As Integer = 0
+        Dim ImportedItems As Integer = 0
         Dim ErrorItems As Integer = 0
 
         Try
@@ -141,7 +141,7 @@ Partial Public Class CAMFIO
                             End If
                             ' This counts every attempted row, so the "successfully imported"
                             ' total includes the rows also counted in ErrorItems.
-                            ExportedItems += 1
+                            ImportedItems += 1
 
                             If newEvent.EndDate < Now Then
                                 ' Marks the highest event ID as viewed, on the basis that this is
@@ -152,7 +152,7 @@ Partial Public Class CAMFIO
                         Else
                             'skip the first line
 
-                            ExportedItems += 0
+                            ImportedItems += 0
                         End If 'end if sting not first string 
 
                     End If 'end if string not nothing
@@ -173,7 +173,7 @@ Partial Public Class CAMFIO
 
             ' This runs in Finally, so the summary is shown even after an exception, and shows 0
             ' and 0 when the file is missing.
-            MessageText = "Successfully imported " & CStr(ExportedItems) & " items. Errors on importing " & _
+            MessageText = "Successfully imported " & CStr(ImportedItems) & " items. Errors on importing " & _
              CStr(ErrorItems) & " items."
             MsgBox(MessageText, MsgBoxStyle.OKOnly + MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
 
@@ -196,7 +196,7 @@ Partial Public Class CAMFIO
         Dim MessageText As String
         MessageText = ""
 
-        Dim ExportedItems As Integer = 0
+        Dim ImportedItems As Integer = 0
         Dim ErrorItems As Integer = 0
 
         Try
@@ -261,7 +261,7 @@ Partial Public Class CAMFIO
                             If Not oEvents.AddEvents(newEvent) Then
                                 ErrorItems += 1
                             End If
-                            ExportedItems += 1
+                            ImportedItems += 1
 
                             If newEvent.EndDate < Now Then
                                 SaveInViewedEvents(GetMaxEventID)
@@ -270,7 +270,7 @@ Partial Public Class CAMFIO
                         Else
                             'skip the first line
 
-                            ExportedItems += 0
+                            ImportedItems += 0
                         End If 'end if sting not first string 
 
                     End If 'end if string not nothing
@@ -289,7 +289,7 @@ Partial Public Class CAMFIO
 
         Finally
 
-            MessageText = "Successfully imported " & CStr(ExportedItems) & " items. Errors on importing " & _
+            MessageText = "Successfully imported " & CStr(ImportedItems) & " items. Errors on importing " & _
              CStr(ErrorItems) & " items."
             MsgBox(MessageText, MsgBoxStyle.OKOnly + MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
 
@@ -361,7 +361,7 @@ Partial Public Class CAMFIO
         Dim MessageText As String
         MessageText = ""
 
-        Dim ExportedItems As Integer = 0
+        Dim ImportedItems As Integer = 0
         Dim ErrorItems As Integer = 0
 
         Try
@@ -397,7 +397,7 @@ Partial Public Class CAMFIO
                     If Not oEvents.AddEvents(newEvent) Then
                         ErrorItems += 1
                     End If
-                    ExportedItems += 1
+                    ImportedItems += 1
 
                     If newEvent.EndDate < Now Then
                         SaveInViewedEvents(GetMaxEventID)
@@ -406,7 +406,7 @@ Partial Public Class CAMFIO
 
                 Else
                     'skip problem item
-                    ExportedItems += 0
+                    ImportedItems += 0
                 End If
 
 
@@ -432,7 +432,7 @@ Partial Public Class CAMFIO
             ' oEventsFolder is ByRef, so this also clears the caller's folder variable.
             oEventsFolder = Nothing
 
-            MessageText = "Successfully imported " & CStr(ExportedItems) & " items. Errors on importing " & _
+            MessageText = "Successfully imported " & CStr(ImportedItems) & " items. Errors on importing " & _
              CStr(ErrorItems) & " items."
             MsgBox(MessageText, MsgBoxStyle.OKOnly + MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
 

@@ -13,7 +13,7 @@ Partial Public Class CAMFIO
 	''' so it appears even when the import fails, with the counts reached so far.
 	''' </summary>
 	Private Function ImportTasksFromMDB(ByRef BRITEREXFolder As CFolder, ByRef FileName As String) As Boolean
-		Dim BaseItems As Integer
+		Dim ErrorItems As Integer
 		Dim Commander As CAMFADO.Command
 
 		Dim rst As Object
@@ -31,7 +31,7 @@ Partial Public Class CAMFIO
 
 		Out = ""
 		Items_Saved = 0
-		BaseItems = 0
+		ErrorItems = 0
 
 		Try
 			Cnn = New CAMFADO.Connection(CAMFADO.ADOMODE.OleDb, False)
@@ -75,7 +75,7 @@ Partial Public Class CAMFIO
 					' An Add result of 0 is counted as a failed row. Items_Saved is still raised
 					' for that row.
 					If BRITEREXTasks.Add(BRITEREXTask) = 0 Then
-						BaseItems += 1
+						ErrorItems += 1
 					End If
 
 					Items_Saved += 1
@@ -96,7 +96,7 @@ Partial Public Class CAMFIO
 			Commander = Nothing
 			If Not Cnn Is Nothing Then Cnn.InnerConnection.Close()
 
-			Out = "Successfully imported " & Items_Saved & " items. Errors on importing " & BaseItems & " items."
+			Out = "Successfully imported " & Items_Saved & " items. Errors on importing " & ErrorItems & " items."
 			MsgBox(Out, MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
 		End Try
 

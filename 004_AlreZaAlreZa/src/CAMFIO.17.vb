@@ -241,7 +241,7 @@ Partial Public Class CAMFIO
 
         Dim strFileName As String = FileName
 
-        Dim objrstADO As IxlaVik.BRITEREXComponents.CAMFADO.Command = New IxlaVik.BRITEREXComponents.CAMFADO.Command(IxlaVik.BRITEREXComponents.CAMFADO.ADOMODE.OleDb)
+        Dim objADOCommand As IxlaVik.BRITEREXComponents.CAMFADO.Command = New IxlaVik.BRITEREXComponents.CAMFADO.Command(IxlaVik.BRITEREXComponents.CAMFADO.ADOMODE.OleDb)
         Dim objrst As Object
         Dim strError As String = ""
         Dim intRow As Integer = 0
@@ -261,11 +261,11 @@ Partial Public Class CAMFIO
             objADOdb.InnerConnection.ConnectionString = strProvider
             objADOdb.InnerConnection.Open()
 
-            objrstADO.Connection = objADOdb.InnerConnection
+            objADOCommand.Connection = objADOdb.InnerConnection
 
             ' The source table must have the NOT_ columns read below.
-            objrstADO.CommandText = "SELECT * FROM Notes"
-            objrst = objrstADO.ExecuteReader
+            objADOCommand.CommandText = "SELECT * FROM Notes"
+            objrst = objADOCommand.ExecuteReader
 
             basUtils.Clear()
 
@@ -297,7 +297,7 @@ Partial Public Class CAMFIO
         Finally
             If Not objrst Is Nothing Then objrst.Close()
             objrst = Nothing
-            objrstADO = Nothing
+            objADOCommand = Nothing
             If Not objADOdb Is Nothing Then objADOdb.InnerConnection.Close()
 
             strError = "Successfully imported " & intRow & " items. Errors on importing " & intError & " items."

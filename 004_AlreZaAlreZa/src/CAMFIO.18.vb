@@ -27,10 +27,10 @@ Partial Public Class CAMFIO
         Dim arrFields As ArrayList
         Dim sFieldData As String
         Dim i As Long
-        Dim m_lMatchPosition As Long
+        Dim lMatchPosition As Long
         Dim arrDateFields As Object
-        Dim m_lSearchStart As Long
-        Dim m_lSearchEnd As Long
+        Dim lSearchStart As Long
+        Dim lQuoteCount As Long
         Dim sLastChar As String
 
         ' One CNote is reused for every row. Each row overwrites every field set below, so
@@ -70,10 +70,10 @@ Partial Public Class CAMFIO
                             lStartPosition = 1
                             sFieldData = sLine
                             arrFields = New ArrayList
-                            m_lSearchStart = lStartPosition
-                            m_lMatchPosition = InStr(m_lSearchStart, sFieldData, """,""", CompareMethod.Text)
-                            Do While m_lMatchPosition > 0 And m_lMatchPosition <= sFieldData.Length
-                                m_lSearchEnd = 1
+                            lSearchStart = lStartPosition
+                            lMatchPosition = InStr(lSearchStart, sFieldData, """,""", CompareMethod.Text)
+                            Do While lMatchPosition > 0 And lMatchPosition <= sFieldData.Length
+                                lQuoteCount = 1
                                 ' Counts the run of quote characters ending at the match,
                                 ' starting at 1 for the quote that opens the "," delimiter and
                                 ' stopping at the field's opening quote, not counted. An
@@ -82,27 +82,27 @@ Partial Public Class CAMFIO
                                 ' search moves past it. In "a""","b" the match is at 5, and
                                 ' the quotes at 4 and 3 make the run 3, so the field ends
                                 ' there.
-                                For i = m_lMatchPosition - 1 To lStartPosition + 1 Step -1
+                                For i = lMatchPosition - 1 To lStartPosition + 1 Step -1
                                     sLastChar = Mid(sFieldData, i, 1)
                                     If sLastChar = """" Then
-                                        m_lSearchEnd = m_lSearchEnd + 1
+                                        lQuoteCount = lQuoteCount + 1
                                     Else
                                         Exit For
                                     End If
                                 Next i
-                                If m_lSearchEnd Mod 2 = 0 Then
-                                    m_lSearchStart = m_lMatchPosition + 1
+                                If lQuoteCount Mod 2 = 0 Then
+                                    lSearchStart = lMatchPosition + 1
                                 Else
                                     ' Takes the text between the opening quote at
                                     ' lStartPosition and the delimiter. In "a","b"
                                     ' lStartPosition is 1 and the match is at 3, so Mid(line,
                                     ' 2, 1) gives a, and the next field starts at the quote in
                                     ' position 5.
-                                    arrFields.Add(Mid(sFieldData, lStartPosition + 1, m_lMatchPosition - lStartPosition - 1))
-                                    m_lSearchStart = m_lMatchPosition + 2
-                                    lStartPosition = m_lSearchStart
+                                    arrFields.Add(Mid(sFieldData, lStartPosition + 1, lMatchPosition - lStartPosition - 1))
+                                    lSearchStart = lMatchPosition + 2
+                                    lStartPosition = lSearchStart
                                 End If
-                                m_lMatchPosition = InStr(m_lSearchStart, sFieldData, """,""", CompareMethod.Text)
+                                lMatchPosition = InStr(lSearchStart, sFieldData, """,""", CompareMethod.Text)
 
                             Loop
                             ' The length sLine.Length - 2 is longer than what is left, so Mid
@@ -343,18 +343,18 @@ Partial Public Class CAMFIO
 #End Region
 
     Private Function ImportAlarmsFromMDB(ByRef BRITEREXFolder As BRITEREXComponents.CFolder, ByRef FileName As String) As Boolean
-        Dim m_lMDBPath As String
+        Dim sMDBPath As String
         Dim oBRITEREXAdo As CAMFADO.Command
         Dim udtRS As Object
         Dim udtAlarm As CAlarm
         Dim udtAlarms As CAlarms
-        Dim m_sConnection As String
+        Dim sConnection As String
         Dim udtConnection As CAMFADO.Connection
         Dim sMessage As String
         Dim lRecords As Integer
         Dim lErrors As Integer
 
-        m_lMDBPath = FileName
+        sMDBPath = FileName
 
         oBRITEREXAdo = New CAMFADO.Command(CAMFADO.ADOMODE.OleDb)
         sMessage = ""
@@ -362,10 +362,10 @@ Partial Public Class CAMFIO
         lErrors = 0
         Try
             udtConnection = New CAMFADO.Connection(CAMFADO.ADOMODE.OleDb, False)
-            m_sConnection = ""
-            m_sConnection = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & m_lMDBPath & ""
+            sConnection = ""
+            sConnection = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & sMDBPath & ""
 
-            udtConnection.InnerConnection.ConnectionString = m_sConnection
+            udtConnection.InnerConnection.ConnectionString = sConnection
             udtConnection.InnerConnection.Open()
             oBRITEREXAdo.Connection = udtConnection.InnerConnection
 

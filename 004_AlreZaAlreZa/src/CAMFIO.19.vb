@@ -238,9 +238,9 @@ Partial Public Class CAMFIO
                         If AlarmData(2) = "0000-00-00" Then
                             objAlarm.StartDate = DateTime.FromOADate(0)
                         Else
-                            Dim StartYear As Object
-                            StartYear = Split(AlarmData(2), "-", , CompareMethod.Text)
-                            objAlarm.StartDate = New Date(StartYear(0), StartYear(1), StartYear(2))
+                            Dim StartDateParts As Object
+                            StartDateParts = Split(AlarmData(2), "-", , CompareMethod.Text)
+                            objAlarm.StartDate = New Date(StartDateParts(0), StartDateParts(1), StartDateParts(2))
                         End If
 
                         objAlarm.Reminder = AlarmData(3)
@@ -248,9 +248,9 @@ Partial Public Class CAMFIO
                         If AlarmData(4) = "0000-00-00" Then
                             objAlarm.DateLastUpdate = DateTime.FromOADate(0)
                         Else
-                            Dim EndYear As Object
-                            EndYear = Split(AlarmData(4), "-", , CompareMethod.Text)
-                            objAlarm.DateLastUpdate = New Date(EndYear(0), EndYear(1), EndYear(2))
+                            Dim UpdateDateParts As Object
+                            UpdateDateParts = Split(AlarmData(4), "-", , CompareMethod.Text)
+                            objAlarm.DateLastUpdate = New Date(UpdateDateParts(0), UpdateDateParts(1), UpdateDateParts(2))
 
                         End If
 

@@ -49,7 +49,7 @@ Partial Public Class CAMFIO
 
 		Dim oCmd As IxlaVik.BRITEREXComponents.CAMFADO.Command = New IxlaVik.BRITEREXComponents.CAMFADO.Command(IxlaVik.BRITEREXComponents.CAMFADO.ADOMODE.OleDb)
 		Dim oConn As IxlaVik.BRITEREXComponents.CAMFADO.Connection
-		Dim iAddedItems As String = ""
+		Dim sMessage As String = ""
 		Dim cEvent As IxlaVik.BRITEREXComponents.CEvent
 		Dim iCountItems As Int32 = 0
 		Dim bec As Int32 = 0
@@ -130,8 +130,8 @@ Partial Public Class CAMFIO
 		Finally
 			oCmd = Nothing
 			If Not oConn Is Nothing Then oConn.InnerConnection.Close()
-			iAddedItems = "Successfully exported " & CStr(iCountItems) & " items."
-			MsgBox(iAddedItems, MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
+			sMessage = "Successfully exported " & CStr(iCountItems) & " items."
+			MsgBox(sMessage, MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
 		End Try
 	End Function
 
@@ -142,7 +142,7 @@ Partial Public Class CAMFIO
 	Private Function ExportEvents2CSV(ByRef oEvents As CEvents, ByRef FileName As String) As Boolean
 		Dim file_no As Short
 
-		Dim iAddedItems As String = ""
+		Dim sMessage As String = ""
 		Dim iCountItems As Int32 = 0
 		Dim bec As Int32 = 0
 
@@ -190,8 +190,8 @@ Partial Public Class CAMFIO
 			ExportEvents2CSV = False
 			Throw New Exception("CAMFIO ExportEvents2CSV: " & ex.Message)
 		Finally
-			iAddedItems = "Successfully exported " & CStr(iCountItems) & " items."
-			MsgBox(iAddedItems, MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
+			sMessage = "Successfully exported " & CStr(iCountItems) & " items."
+			MsgBox(sMessage, MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
 		End Try
 	End Function
 
@@ -201,7 +201,7 @@ Partial Public Class CAMFIO
 	''' </summary>
 	Private Function ExportEvents2HTML(ByRef oEvents As CEvents, ByRef FileName As String) As Boolean
 		Dim oFile As System.IO.StreamWriter
-		Dim iAddedItems As String = ""
+		Dim sMessage As String = ""
 		Dim iCountItems As Int32 = 0
 		Dim bec As Int32 = 0
 
@@ -259,8 +259,8 @@ Partial Public Class CAMFIO
 			Throw New Exception("CAMFIO ExportEvents2HTML: " & ex.Message)
 		Finally
 			oFile.Close()
-			iAddedItems = "Successfully exported " & CStr(iCountItems) & " items."
-			MsgBox(iAddedItems, MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
+			sMessage = "Successfully exported " & CStr(iCountItems) & " items."
+			MsgBox(sMessage, MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
 		End Try
 	End Function
 
@@ -269,7 +269,7 @@ Partial Public Class CAMFIO
 	''' </summary>
 	Private Function ExportEvents2Text(ByRef oEvents As CEvents, ByRef FileName As String) As Boolean
 		Dim oFile As System.IO.StreamWriter
-		Dim iAddedItems As String = ""
+		Dim sMessage As String = ""
 		Dim iCountItems As Int32 = 0
 		Dim bec As Int32 = 0
 
@@ -321,8 +321,8 @@ Partial Public Class CAMFIO
 			Throw New Exception("CAMFIO ExportEvents2Text: " & ex.Message)
 		Finally
 			oFile.Close()
-			iAddedItems = "Successfully exported " & CStr(iCountItems) & " items."
-			MsgBox(iAddedItems, MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
+			sMessage = "Successfully exported " & CStr(iCountItems) & " items."
+			MsgBox(sMessage, MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
 		End Try
 	End Function
 

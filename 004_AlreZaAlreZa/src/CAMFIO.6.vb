@@ -25,7 +25,7 @@ Partial Public Class CAMFIO
         Dim x As Long
         Dim y As Long
 
-        Dim ImportMessage As String = ""
+        Dim ExportMessage As String = ""
         Dim ExportCount As Integer = 0
         Dim DoneFlag As Integer = 0
 
@@ -132,8 +132,8 @@ Partial Public Class CAMFIO
             oOutlookApp = Nothing
             ' The box is shown on failure too, before the exception reaches the caller. It then
             ' counts only the events done before the error.
-            ImportMessage = "Successfully exported " & ExportCount & " items."
-            MsgBox(ImportMessage, MsgBoxStyle.OkOnly + MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
+            ExportMessage = "Successfully exported " & ExportCount & " items."
+            MsgBox(ExportMessage, MsgBoxStyle.OkOnly + MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
 
         End Try
 
@@ -145,7 +145,7 @@ Partial Public Class CAMFIO
     ''' </summary>
     Private Function ExportEvents2XML(ByRef oEvents As IxlaVik.BRITEREXComponents.CEvents, _
                             ByRef FileName As String) As Boolean
-        Dim ImportMessage As String = ""
+        Dim ExportMessage As String = ""
         Dim ExportCount As Integer = 0
         Dim DoneFlag As Integer = 0
         Dim swFile As IO.StreamWriter
@@ -247,8 +247,8 @@ Partial Public Class CAMFIO
             ExportEvents2XML = False
             Throw New Exception("CAMFIO ExportEvents2XML: " & Ex.Message)
         Finally
-            ImportMessage = "Successfully exported " & ExportCount & " items."
-            MsgBox(ImportMessage, MsgBoxStyle.OkOnly + MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
+            ExportMessage = "Successfully exported " & ExportCount & " items."
+            MsgBox(ExportMessage, MsgBoxStyle.OkOnly + MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
         End Try
 
     End Function

@@ -131,7 +131,7 @@ Partial Public Class CAMFIO
         sql &= ",[NOT_Title] memo NOT NULL,[NOT_Text] memo NOT NULL,[NOT_DateLastUpdate] datetime NOT NULL"
         sql &= ",[NOT_ColorCodingID] number NOT NULL)"
         Dim ConStr As String
-        Dim NewFile As String = FileSource
+        Dim TemplateFile As String = FileSource
         Dim FullFileName As String = FileName
         Dim oCon As IxlaVik.BRITEREXComponents.CAMFADO.Connection
         Dim oFile As StreamWriter
@@ -150,7 +150,7 @@ Partial Public Class CAMFIO
             oFile.Close()
 
             'Overwrite it by copying the template file
-            System.IO.File.Copy(NewFile, FullFileName, True)
+            System.IO.File.Copy(TemplateFile, FullFileName, True)
 
             oCon = New IxlaVik.BRITEREXComponents.CAMFADO.Connection(IxlaVik.BRITEREXComponents.CAMFADO.ADOMODE.OleDb, False)
             ConStr = ""
