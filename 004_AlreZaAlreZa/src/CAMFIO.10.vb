@@ -100,7 +100,7 @@ Partial Public Class CAMFIO
         Finally
             ' The Finally block also runs when an exception is rethrown, so on failure this
             ' message still appears and shows only the alarms built before the error.
-            sMsg = "Successfully exported " & CInt(ItemsExported) & " items."
+            sMsg = "Successfully exported " & ItemsExported & " items."
             MsgBox(sMsg, MsgBoxStyle.Exclamation, "BRITEREX Daily Planner and PIM")
         End Try
         Return bRetVal

@@ -33,7 +33,7 @@ Partial Public Class CAMFIO
 
                 Dim oList As New ArrayList
                 Dim Line As String
-                Dim strDelimiter As String = "" & Chr(9) & ""
+                Dim strDelimiter As String = vbTab
 
                 Do
                     Line = oText.ReadLine

@@ -235,8 +235,8 @@ Partial Public Class CAMFIO
 				With oEvent
 					oFile.WriteLine("<tr>")
 
-					oFile.Write("<td>" & Net.WebUtility.HtmlEncode(CStr(oEvent.EventText)) & "</td>")
-					oFile.Write("<td>" & Net.WebUtility.HtmlEncode(CStr(oEvent.Location)) & "</td>")
+					oFile.Write("<td>" & Net.WebUtility.HtmlEncode(oEvent.EventText) & "</td>")
+					oFile.Write("<td>" & Net.WebUtility.HtmlEncode(oEvent.Location) & "</td>")
 
 					oFile.Write("<td>" & Net.WebUtility.HtmlEncode(GetContactNameByID(oEvent.ContactID)) & "</td>")
 					' A date equal to Date.FromOADate(0) counts as unset and gives an empty cell.
