@@ -739,7 +739,7 @@ Partial Public Class CAlarms
         Try
             cmd.Connection = m_Session.Connect2Database()
             If oAlarm.IsModified Or oAlarm.IsNew Then
-                lngAnswer = MsgBox("All changes will be lost. Do you want to continue?", 36, "BRITEREX Daily Planner and PIM")
+                lngAnswer = MsgBox("All changes will be lost. Do you want to continue?", MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "BRITEREX Daily Planner and PIM")
                 If lngAnswer = MsgBoxResult.No Then
                     GotoFirst = Nothing
                     Exit Function
@@ -777,7 +777,7 @@ Partial Public Class CAlarms
         Try
             cmd.Connection = m_Session.Connect2Database()
             If oAlarm.IsModified Or oAlarm.IsNew Then
-                lngAnswer = MsgBox("All changes will be lost. Do you want to continue?", 36, "BRITEREX Daily Planner and PIM")
+                lngAnswer = MsgBox("All changes will be lost. Do you want to continue?", MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "BRITEREX Daily Planner and PIM")
                 If lngAnswer = MsgBoxResult.No Then
                     GotoLast = Nothing
                     Exit Function
@@ -816,7 +816,7 @@ Partial Public Class CAlarms
         Try
             cmd.Connection = m_Session.Connect2Database()
             If oAlarm.IsModified Or oAlarm.IsNew Then
-                lngAnswer = MsgBox("All changes will be lost. Do you want to continue?", 36, "BRITEREX Daily Planner and PIM")
+                lngAnswer = MsgBox("All changes will be lost. Do you want to continue?", MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "BRITEREX Daily Planner and PIM")
                 If lngAnswer = MsgBoxResult.No Then
                     GotoNext = Nothing
                     Exit Function
@@ -856,7 +856,7 @@ Partial Public Class CAlarms
         Try
             cmd.Connection = m_Session.Connect2Database()
             If oAlarm.IsModified Or oAlarm.IsNew Then
-                lngAnswer = MsgBox("All changes will be lost. Do you want to continue?", 36, "BRITEREX Daily Planner and PIM")
+                lngAnswer = MsgBox("All changes will be lost. Do you want to continue?", MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "BRITEREX Daily Planner and PIM")
                 If lngAnswer = MsgBoxResult.No Then
                     GotoPrevious = Nothing
                     Exit Function
