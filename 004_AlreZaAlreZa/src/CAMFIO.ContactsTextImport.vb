@@ -150,7 +150,7 @@ Partial Public Class CAMFIO
             objNamespace = objOutlook.GetNamespace("MAPI")
             ' Outlook is late-bound through CreateObject, so the enumeration value is passed to
             ' GetDefaultFolder as a plain Short.
-            objFolder = objNamespace.GetDefaultFolder(CShort(Outlook.OlDefaultFolders.olFolderContacts))
+            objFolder = objNamespace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderContacts)
 
             ImportContactsFromOutlook = ImportContactsFromOutlookFolder(BRITEREXFolder, objFolder, udtMode)
             Return True

@@ -250,7 +250,7 @@ Partial Public Class CAMFIO
             objApplication = CreateObject("Outlook.Application")
             oNamespace = objApplication.GetNamespace("MAPI")
 
-            oNotesFolder = oNamespace.GetDefaultFolder(CShort(Outlook.OlDefaultFolders.olFolderNotes))
+            oNotesFolder = oNamespace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderNotes)
 
             ImportNotesFromOutlook = ImportNotesFromOutlookFolder(BRITEREXFolder, oNotesFolder, udtMode)
 
